@@ -68,7 +68,7 @@ Namespace DataAccess
             Dim sql As String = ""
 
             Try
-                cnUpdate = Connect(oSecurity, "ACT", DirectCast(oDatabase, String), DirectCast(oUser, String), DirectCast(oPassword, String), 90, 500, "")
+                cnUpdate = CreateConnection(oSecurity, "ACT", DirectCast(oDatabase, String), DirectCast(oUser, String), DirectCast(oPassword, String), 90, 500, "")
                 If cnUpdate.State <> ConnectionState.Open Then cnUpdate.Open()
 
                 Dim keyColumn As String = DbCmd(cnUpdate, tableName)

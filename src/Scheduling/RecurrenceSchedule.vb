@@ -302,7 +302,7 @@ Namespace Scheduling
             End If
 
             dt = Now
-            For i = dt.Day To Date.DaysInMonth(Now.Year, Now.Month)
+            For i = dt.Day + 1 To Date.DaysInMonth(Now.Year, Now.Month)
                 dt = CDate(Now.Year & "." & Now.Month & "." & i)
 
                 If dt.DayOfWeek = dayToday Then
