@@ -16,8 +16,8 @@ Partial Module ActivityFactory
 
     Private _scriptHelper As Object
 
-    Public Function TryCreateActivity(ByVal reg_contacts, ByVal reg_accts, ByVal reg_grps, ByVal act_sd As Date, ByVal act_ed As Date, _
-                                ByVal act_type, ByVal act_subtype, Optional ByVal show_calendar As Boolean = False, Optional ByVal isScheduled As Boolean = False, _
+    Public Function TryCreateActivity(ByVal reg_contacts As Object, ByVal reg_accts As Object, ByVal reg_grps As Object, ByVal act_sd As Date, ByVal act_ed As Date, _
+                                ByVal act_type As Object, ByVal act_subtype As Object, Optional ByVal show_calendar As Boolean = False, Optional ByVal isScheduled As Boolean = False, _
                                 Optional ByVal scheduleID As Integer = 0, Optional ByVal actText As String = "", Optional ByVal assignedSessionUser As String = "", _
                                 Optional ByVal assignedUser As String = "", Optional ByVal isPublic As Boolean = False, Optional ByVal actDetails As String = "", _
                                 Optional ByVal actPriority As String = "Low", Optional ByVal usr As User = Nothing, Optional ByVal newUser As User = Nothing, _
@@ -287,8 +287,8 @@ Partial Module ActivityFactory
         End Try
     End Function
 
-    Public Function BuildActivity(ByVal reg_contacts, ByVal reg_accts, ByVal reg_grps, ByVal act_sd As Date, ByVal act_ed As Date, _
-        ByVal act_type, ByVal act_subtype, ByVal updateHistory As Boolean, Optional ByVal show_calendar As Boolean = False, Optional ByVal isScheduled As Boolean = False, _
+    Public Function BuildActivity(ByVal reg_contacts As Object, ByVal reg_accts As Object, ByVal reg_grps As Object, ByVal act_sd As Date, ByVal act_ed As Date, _
+        ByVal act_type As Object, ByVal act_subtype As Object, ByVal updateHistory As Boolean, Optional ByVal show_calendar As Boolean = False, Optional ByVal isScheduled As Boolean = False, _
         Optional ByVal scheduleID As Integer = 0, Optional ByVal actText As String = "", Optional ByVal assignedSessionUser As String = "", _
         Optional ByVal assignedUser As String = "", Optional ByVal isPublic As Boolean = False, Optional ByVal actDetails As String = "", _
         Optional ByVal actPriority As String = "Low", Optional ByVal usr As User = Nothing, Optional ByVal newUser As User = Nothing, _
