@@ -1,0 +1,156 @@
+' A stand-in for the host's framework: opportunities, sales processes and products.
+
+Namespace Act.Framework.Opportunities
+    Public Enum OpportunityStatus
+        Open = 0
+        ClosedWon = 1
+        ClosedLost = 2
+        Inactive = 3
+        Won = ClosedWon
+        Lost = ClosedLost
+    End Enum
+
+    Public Class Stage
+        Public Property ID As Guid = Guid.NewGuid()
+        Public Property Name As String
+        Public Property Probability As Integer
+        Public Property Process As Process
+        Public ReadOnly Property Body As Process
+            Get
+                Return Process
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A sales process and its stages in order.</summary>
+    Public Class Process
+        Public Property ID As Guid = Guid.NewGuid()
+        Public Property Name As String
+        Public Property Stages As Stage() = {}
+        Public ReadOnly Property Text As String
+            Get
+                Return Name
+            End Get
+        End Property
+        Public Function AddStage(ByVal name As String) As Stage
+            Dim added As New Stage With {.Name = name, .Process = Me}
+            Stages = Stages.Concat({added}).ToArray()
+            Return added
+        End Function
+    End Class
+
+    Public Class Product
+        Public Property ID As Guid = Guid.NewGuid()
+        Public Property Name As String
+        Public Property ItemNumber As String
+        Public Property Price As Decimal
+        Public Property Cost As Decimal
+    End Class
+
+    ''' <summary>A product line of an opportunity.</summary>
+    Public Class OpportunityProduct
+        Public Property Name As String
+        Public Property User As String
+        Public Property ItemNumber As String
+        Public Property Quantity As Decimal
+        Public Property Price As Decimal
+        Public Property Cost As Decimal
+        Public Property Budget As Decimal
+        Public Property Discount As Decimal
+        Public Property Total As Decimal
+    End Class
+
+    Public Structure OpportunityProductInfo
+        Public Name As String
+        Public Description As String
+        Public Quantity As Decimal
+        Public BasePrice As Decimal
+        Public ActivePrice As Decimal
+        Public TotalPrice As Decimal
+    End Structure
+
+    Public Class Opportunity
+        Inherits MutableEntity
+        Public Property Name As String
+        Public Property Status As OpportunityStatus
+        Public Property Stage As Stage
+        Public Property OpenDate As Date
+        Public Property EndDate As Date
+        Public Property ActualCloseDate As Date
+        Public Property Probability As Integer
+        Public Property ProductTotal As Decimal
+        Public Property Contacts As Object
+        Public ReadOnly Property Products As New List(Of OpportunityProduct)
+
+        ''' <summary>Sets the stage, given as a value or with the user who sets it; gives the stage.</summary>
+        Public Property AddStage(Optional ByVal newStage As Stage = Nothing, Optional ByVal user As Act.Framework.Users.User = Nothing) As Stage
+            Get
+                If newStage IsNot Nothing Then Stage = newStage
+                Return Stage
+            End Get
+            Set(ByVal value As Stage)
+                Stage = value
+            End Set
+        End Property
+
+        Public Sub ClearProducts()
+            Products.Clear()
+        End Sub
+        Public Sub AddProduct(ByVal product As Product, ByVal amount As Double)
+            Products.Add(New OpportunityProduct With {.Name = product.Name, .ItemNumber = product.ItemNumber, .Price = product.Price, .Cost = product.Cost, .Quantity = CDec(amount), .Total = product.Price * CDec(amount)})
+        End Sub
+        Public Sub AddProducts(ByVal items As IEnumerable, ByVal tag As Object)
+            Products.AddRange(items.Cast(Of OpportunityProduct)())
+        End Sub
+        Public Sub SetOwnerUser(ByVal owner As Act.Framework.Users.User, ByVal changedBy As Act.Framework.Users.User)
+            Me.Owner = owner
+        End Sub
+    End Class
+
+    Public Class OpportunityList
+        Inherits DataList(Of IData)
+        Public Sub New(ByVal items As IEnumerable)
+            MyBase.New(items.Cast(Of IData)())
+        End Sub
+        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Opportunity
+            Get
+                Return CType(MyBase.Item(index), Opportunity)
+            End Get
+        End Property
+    End Class
+
+    Public Class OpportunityManager
+        Friend ReadOnly Stored As New List(Of Opportunity)
+        Public ReadOnly Property Processes As New List(Of Process)
+
+        Public ReadOnly Property ActiveProcesses As Process()
+            Get
+                Return Processes.ToArray()
+            End Get
+        End Property
+
+        Public Function GetProcesses() As Process()
+            Return Processes.ToArray()
+        End Function
+
+        Public Function GetOpportunities(ByVal sorts As Act.Shared.Collections.SortCriteria()) As OpportunityList
+            Return New OpportunityList(Stored)
+        End Function
+
+        Friend Function NewOpportunity() As Opportunity
+            Return New Opportunity With {.Store = Stored, .OpenDate = Date.Today}
+        End Function
+
+        ''' <summary>A new opportunity with its name, status, stage, close date and privacy, saved.</summary>
+        Public Function Add(ByVal name As String, ByVal status As OpportunityStatus, ByVal stage As Stage, ByVal closeDate As Date, ByVal isPrivate As Boolean) As Opportunity
+            Dim added As Opportunity = NewOpportunity()
+            added.Name = name
+            added.Status = status
+            added.Stage = stage
+            added.EndDate = closeDate
+            added.IsPrivate = isPrivate
+            added.Update()
+            Return added
+        End Function
+    End Class
+End Namespace
