@@ -23,4 +23,20 @@ Friend Module HiddenStrings
         Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
     End Function
 
+    Friend Function DecodeString(ByVal id As Integer) As String
+        Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
+    End Function
+
+    Friend Function GetText(ByVal id As Integer) As String
+        Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
+    End Function
+
+    Friend Function DecryptString(ByVal id As Integer) As String
+        Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
+    End Function
+
+    Friend Function MbiaiKPMkAQH9H66s5E(ByVal id As Integer) As String
+        Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
+    End Function
+
 End Module

@@ -115,7 +115,7 @@ Partial Friend Module ActivityFactory
                 Try
                     ' If conversion fails, the error is shown and the unconverted value is still
                     ' written below.
-                    ctlValue = ConvertValueForField(o, ctlValue)
+                    ctlValue = ConvertValue(o, ctlValue)
                 Catch ex As Exception
                     Try
                         ' The field name is read late-bound. If that read fails too, a shorter

@@ -16,12 +16,12 @@ Partial Module ActivityFactory
 
     Private _scriptHelper As Object
 
-    Public Function TryCreateActivity(ByVal reg_contacts As Object, ByVal reg_accts As Object, ByVal reg_grps As Object, ByVal act_sd As Date, ByVal act_ed As Date, _
+    Public Function CreateActivity(ByVal reg_contacts As Object, ByVal reg_accts As Object, ByVal reg_grps As Object, ByVal act_sd As Date, ByVal act_ed As Date, _
                                 ByVal act_type As Object, ByVal act_subtype As Object, Optional ByVal show_calendar As Boolean = False, Optional ByVal isScheduled As Boolean = False, _
                                 Optional ByVal scheduleID As Integer = 0, Optional ByVal actText As String = "", Optional ByVal assignedSessionUser As String = "", _
                                 Optional ByVal assignedUser As String = "", Optional ByVal isPublic As Boolean = False, Optional ByVal actDetails As String = "", _
                                 Optional ByVal actPriority As String = "Low", Optional ByVal usr As User = Nothing, Optional ByVal newUser As User = Nothing, _
-                                Optional ByVal ol As OpportunityList = Nothing, Optional ByVal attachmentFile As String = "") As Boolean
+                                Optional ByVal ol As OpportunityList = Nothing, Optional ByVal attachmentFile As String = "") As Activity
 
         ' The template is created outside the Try, so a failure here reaches the caller instead of
         ' the message box.
@@ -141,7 +141,7 @@ Partial Module ActivityFactory
                         Next
                         If Not contactFound Then
                             'try to find contact by lookup
-                            Dim c As Contact = FindContact("FullName", Trim(tmpSplit(ix)), CType(3, OperatorEnum))
+                            Dim c As Contact = FirstContact(FindContact("FullName", Trim(tmpSplit(ix)), CType(3, OperatorEnum)))
                             If c Is Nothing Then
                                 'try to find contact by id
                                 Try
@@ -276,14 +276,12 @@ Partial Module ActivityFactory
                     tempAct.Regarding.Add(App.Contacts.GetContactsByID(Nothing, New Guid() {App.GetCurrentUser().ContactID})(0))
                 End If
             End If
-            ActivityX.UtilizeWorkflow(tempAct)
-
-            TryCreateActivity = True
+            CreateActivity = ActivityX.UtilizeWorkflow(tempAct)
         Catch ex As Exception
-            ' Any failure shows the message and stack trace and returns False. No activity is
+            ' Any failure shows the message and stack trace and returns Nothing. No activity is
             ' created.
             MsgBox("Adding the activity failed: " & ex.Message & vbCrLf & ex.StackTrace, MsgBoxStyle.OkOnly)
-            Return False
+            Return Nothing
         End Try
     End Function
 

@@ -367,7 +367,7 @@ Partial Module ActivityFactory
                 End Try
             End If
 
-            ' Descriptors are looked up so ConvertFieldValue can turn each text value into its
+            ' Descriptors are looked up so ConvertValue can turn each text value into its
             ' field's type before it is passed to Add.
             Try
                 Dim oCustomTextField As Object = GetFieldDescriptor(CryptoHelper.DecryptResourceString(6746), CryptoHelper.DecryptResourceString(1708), False, False)
@@ -418,14 +418,14 @@ Partial Module ActivityFactory
                                                                                  user, _
                                                                                  sOpportunityNumber, _
                                                                                  sReferredBy, _
-                                                                                 ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                 ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                 ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                 ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                 ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                 ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                 ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                 ConvertFieldValue(oGuageField, sGuage), _
+                                                                                 ConvertValue(oCustomTextField, sCustomText), _
+                                                                                 ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                 ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                 ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                 ConvertValue(oDescriptionField, sDescription), _
+                                                                                 ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                 ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                 ConvertValue(oGuageField, sGuage), _
                                                                                  productInfos, _
                                                                                  Groups, _
                                                                                  Companies, _
@@ -445,14 +445,14 @@ Partial Module ActivityFactory
                                                                                  user, _
                                                                                  sOpportunityNumber, _
                                                                                  sReferredBy, _
-                                                                                 ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                 ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                 ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                 ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                 ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                 ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                 ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                 ConvertFieldValue(oGuageField, sGuage), _
+                                                                                 ConvertValue(oCustomTextField, sCustomText), _
+                                                                                 ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                 ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                 ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                 ConvertValue(oDescriptionField, sDescription), _
+                                                                                 ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                 ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                 ConvertValue(oGuageField, sGuage), _
                                                                                  productInfos, _
                                                                                  Groups, _
                                                                                  Companies, _
@@ -474,14 +474,14 @@ Partial Module ActivityFactory
                                                                                  user, _
                                                                                  sOpportunityNumber, _
                                                                                  sReferredBy, _
-                                                                                 ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                 ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                 ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                 ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                 ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                 ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                 ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                 ConvertFieldValue(oGuageField, sGuage), _
+                                                                                 ConvertValue(oCustomTextField, sCustomText), _
+                                                                                 ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                 ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                 ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                 ConvertValue(oDescriptionField, sDescription), _
+                                                                                 ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                 ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                 ConvertValue(oGuageField, sGuage), _
                                                                                  productInfos, _
                                                                                  Groups, _
                                                                                  Companies, _
@@ -500,14 +500,14 @@ Partial Module ActivityFactory
                                                                                  user, _
                                                                                  sOpportunityNumber, _
                                                                                  sReferredBy, _
-                                                                                 ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                 ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                 ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                 ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                 ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                 ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                 ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                 ConvertFieldValue(oGuageField, sGuage), _
+                                                                                 ConvertValue(oCustomTextField, sCustomText), _
+                                                                                 ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                 ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                 ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                 ConvertValue(oDescriptionField, sDescription), _
+                                                                                 ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                 ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                 ConvertValue(oGuageField, sGuage), _
                                                                                  productInfos, _
                                                                                  Groups, _
                                                                                  Companies, _
@@ -534,14 +534,14 @@ Partial Module ActivityFactory
                                                                                      user, _
                                                                                      sOpportunityNumber, _
                                                                                      sReferredBy, _
-                                                                                     ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                     ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                     ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                     ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                     ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                     ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                     ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                     ConvertFieldValue(oGuageField, sGuage), _
+                                                                                     ConvertValue(oCustomTextField, sCustomText), _
+                                                                                     ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                     ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                     ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                     ConvertValue(oDescriptionField, sDescription), _
+                                                                                     ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                     ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                     ConvertValue(oGuageField, sGuage), _
                                                                                      productInfoList, _
                                                                                      Groups, _
                                                                                      Companies, _
@@ -561,14 +561,14 @@ Partial Module ActivityFactory
                                                                                      user, _
                                                                                      sOpportunityNumber, _
                                                                                      sReferredBy, _
-                                                                                     ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                     ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                     ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                     ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                     ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                     ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                     ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                     ConvertFieldValue(oGuageField, sGuage), _
+                                                                                     ConvertValue(oCustomTextField, sCustomText), _
+                                                                                     ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                     ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                     ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                     ConvertValue(oDescriptionField, sDescription), _
+                                                                                     ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                     ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                     ConvertValue(oGuageField, sGuage), _
                                                                                      productInfoList, _
                                                                                      Groups, _
                                                                                      Companies, _
@@ -589,14 +589,14 @@ Partial Module ActivityFactory
                                                                                      user, _
                                                                                      sOpportunityNumber, _
                                                                                      sReferredBy, _
-                                                                                     ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                     ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                     ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                     ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                     ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                     ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                     ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                     ConvertFieldValue(oGuageField, sGuage), _
+                                                                                     ConvertValue(oCustomTextField, sCustomText), _
+                                                                                     ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                     ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                     ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                     ConvertValue(oDescriptionField, sDescription), _
+                                                                                     ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                     ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                     ConvertValue(oGuageField, sGuage), _
                                                                                      productInfoList, _
                                                                                      Groups, _
                                                                                      Companies, _
@@ -615,14 +615,14 @@ Partial Module ActivityFactory
                                                                                      user, _
                                                                                      sOpportunityNumber, _
                                                                                      sReferredBy, _
-                                                                                     ConvertFieldValue(oCustomTextField, sCustomText), _
-                                                                                     ConvertFieldValue(oCustomLongTextField, sCustomLongText), _
-                                                                                     ConvertFieldValue(oCustomContactField, sCustomContact), _
-                                                                                     ConvertFieldValue(oCustomLookupField, sCustomLookup), _
-                                                                                     ConvertFieldValue(oDescriptionField, sDescription), _
-                                                                                     ConvertFieldValue(oCustomValueField, sCustomValue), _
-                                                                                     ConvertFieldValue(oCustomSourceField, sCustomSource), _
-                                                                                     ConvertFieldValue(oGuageField, sGuage), _
+                                                                                     ConvertValue(oCustomTextField, sCustomText), _
+                                                                                     ConvertValue(oCustomLongTextField, sCustomLongText), _
+                                                                                     ConvertValue(oCustomContactField, sCustomContact), _
+                                                                                     ConvertValue(oCustomLookupField, sCustomLookup), _
+                                                                                     ConvertValue(oDescriptionField, sDescription), _
+                                                                                     ConvertValue(oCustomValueField, sCustomValue), _
+                                                                                     ConvertValue(oCustomSourceField, sCustomSource), _
+                                                                                     ConvertValue(oGuageField, sGuage), _
                                                                                      productInfoList, _
                                                                                      Groups, _
                                                                                      Companies, _
@@ -749,42 +749,42 @@ Partial Module ActivityFactory
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7562), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomText))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7562), CallType.Let, ConvertValue(oCustomTextField, sCustomText))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7576), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomLongText))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7576), CallType.Let, ConvertValue(oCustomTextField, sCustomLongText))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7590), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomContact))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7590), CallType.Let, ConvertValue(oCustomTextField, sCustomContact))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7604), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomLookup))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7604), CallType.Let, ConvertValue(oCustomTextField, sCustomLookup))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7618), CallType.Let, ConvertFieldValue(oCustomTextField, sDescription))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7618), CallType.Let, ConvertValue(oCustomTextField, sDescription))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7632), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomValue))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7632), CallType.Let, ConvertValue(oCustomTextField, sCustomValue))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7646), CallType.Let, ConvertFieldValue(oCustomTextField, sCustomSource))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7646), CallType.Let, ConvertValue(oCustomTextField, sCustomSource))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7660), CallType.Let, ConvertFieldValue(oCustomTextField, sGuage))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7660), CallType.Let, ConvertValue(oCustomTextField, sGuage))
                         Catch
                         End Try
 

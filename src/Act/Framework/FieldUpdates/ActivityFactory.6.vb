@@ -33,11 +33,11 @@ Partial Module ActivityFactory
 
 			message = String.Format(MbiaiKPMkAQH9H66s5E(9870), DirectCast(keys, Object())(index))
 
-			fieldName = tgveTRfTtN(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
-			tableName = geCeKuyBsQ(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
+			fieldName = RetrieveFieldName(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
+			tableName = RetrieveTableName(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
 
 			message = MbiaiKPMkAQH9H66s5E(9984) & tableName & "." & fieldName
-			column = DirectCast(WODyld6Xvcmg4GHWtyp(IlbKla68wi2XanMD7wc(JVNFRI12Sm1Bf4KDpXE()), tableName, fieldName, True), CriteriaColumn)
+			column = DirectCast(ActFramework.Lookups.GetCriteriaColumn(tableName, fieldName, True), CriteriaColumn)
 
 			message = MbiaiKPMkAQH9H66s5E(10036) & CStr(index) & MbiaiKPMkAQH9H66s5E(6194)
 
@@ -49,8 +49,8 @@ Partial Module ActivityFactory
 				' If reading the column length fails, maxLength stays -1 and the value is passed
 				' through uncut.
 				Try
-					If TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column)) > 0 Then
-						maxLength = TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column))
+					If column.FieldDescriptor.Length > 0 Then
+						maxLength = column.FieldDescriptor.Length
 					End If
 				Catch ex As Exception
 				End Try
@@ -68,12 +68,12 @@ Partial Module ActivityFactory
 			End If
 		Next
 
-		lookup = DirectCast(w3sIHQViBeBhUYfqL3G(IlbKla68wi2XanMD7wc(JVNFRI12Sm1Bf4KDpXE()), results), GroupLookup)
+		lookup = DirectCast(ActFramework.Lookups.LookupGroupsReplace(results), GroupLookup)
 
 		If sortOrder Is Nothing Then
-			groups = DirectCast(pW8R4nVj6tXJyYwOmjQ(lookup, Nothing), GroupList)
+			groups = DirectCast(lookup.GetGroups(Nothing), GroupList)
 		Else
-			groups = DirectCast(pW8R4nVj6tXJyYwOmjQ(lookup, sortOrder), GroupList)
+			groups = DirectCast(lookup.GetGroups(sortOrder), GroupList)
 		End If
 
 		Return groups
@@ -87,9 +87,9 @@ Partial Module ActivityFactory
 		Dim columns As CriteriaColumn()
 		Dim contactEntity As Entity
 
-		contactEntity = DirectCast(EhEgMBVRQL9Os0hCMQt(UolnGUVBacmbHnwuEMu(oNCQyoVOW5vtDO5BSDd(JVNFRI12Sm1Bf4KDpXE())), "Contact"), Entity)
+		contactEntity = DirectCast(ActFramework.MetaData.Entities("Contact"), Entity)
 
-		columns = DirectCast(NbEY1rV4mYBbuEw8X6Q(IlbKla68wi2XanMD7wc(JVNFRI12Sm1Bf4KDpXE()), contactEntity), CriteriaColumn())
+		columns = DirectCast(ActFramework.Lookups.GetCriteriaColumns(contactEntity), CriteriaColumn())
 
 		result = New List(Of CriteriaColumn)()
 
@@ -97,7 +97,7 @@ Partial Module ActivityFactory
 
 			' Only columns that pass the check against "DatabaseCustomisation" or "BinderKey" are
 			' kept. An empty array is returned when none pass.
-			If eeSekIo52VoXAlwIrOM(zYydan6me54eOFuTLjN(columns(index)), "DatabaseCustomisation") Or eeSekIo52VoXAlwIrOM(zYydan6me54eOFuTLjN(columns(index)), "BinderKey") Then
+			If columns(index).DisplayName.Contains("DatabaseCustomisation") Or columns(index).DisplayName.Contains("BinderKey") Then
 
 				result.Add(columns(index))
 			End If
@@ -121,7 +121,7 @@ Partial Module ActivityFactory
 
 		Next
 
-		Return g3Eyo5VwGTLWwUpvE60(result, option1, option2, option3)
+		Return result
 
 	End Function
 
@@ -157,23 +157,23 @@ Partial Module ActivityFactory
 					Return Nothing
 				End If
 
-				If Not eeSekIo52VoXAlwIrOM(Convert.ToString(DirectCast(keys, Object())(index)), MbiaiKPMkAQH9H66s5E(11802)) And Mid(Convert.ToString(DirectCast(keys, Object())(index)), 1, 4) <> "Van_" Then
+				If Not Convert.ToString(DirectCast(keys, Object())(index)).Contains(MbiaiKPMkAQH9H66s5E(11802)) And Mid(Convert.ToString(DirectCast(keys, Object())(index)), 1, 4) <> "Van_" Then
 					Dim descriptor As ContactFieldDescriptor
-					descriptor = DirectCast(nBmevpVx27(Convert.ToString(DirectCast(keys, Object())(index)), "$#@!", False, True), ContactFieldDescriptor)
+					descriptor = DirectCast(GetFieldDescriptor(Convert.ToString(DirectCast(keys, Object())(index)), "$#@!", False, True), ContactFieldDescriptor)
 
 					column = Nothing
 					If Not descriptor Is Nothing Then
-						column = DirectCast(SUFZmaVFf7hCV6WUAlv(IlbKla68wi2XanMD7wc(JVNFRI12Sm1Bf4KDpXE()), descriptor), CriteriaColumn)
+						column = DirectCast(ActFramework.Lookups.GetCriteriaColumn(descriptor), CriteriaColumn)
 					End If
 
 					' The table and field lookup is used only when no descriptor was found or the
 					' descriptor gave no column.
 					If column Is Nothing Then
-						fieldName = Convert.ToString(tgveTRfTtN(DirectCast(keys, Object())(index), "$#@!", True, False, False))
-						tableName = Convert.ToString(geCeKuyBsQ(DirectCast(keys, Object())(index), "$#@!", True, False, False))
+						fieldName = Convert.ToString(RetrieveFieldName(DirectCast(keys, Object())(index), "$#@!", True, False, False))
+						tableName = Convert.ToString(RetrieveTableName(DirectCast(keys, Object())(index), "$#@!", True, False, False))
 
 						message = MbiaiKPMkAQH9H66s5E(9984) & tableName & "." & fieldName
-						column = DirectCast(WODyld6Xvcmg4GHWtyp(IlbKla68wi2XanMD7wc(JVNFRI12Sm1Bf4KDpXE()), tableName, fieldName, True), CriteriaColumn)
+						column = DirectCast(ActFramework.Lookups.GetCriteriaColumn(tableName, fieldName, True), CriteriaColumn)
 					End If
 
 					message = MbiaiKPMkAQH9H66s5E(10036) & CStr(index) & MbiaiKPMkAQH9H66s5E(6194)
@@ -191,7 +191,7 @@ Partial Module ActivityFactory
 					Else
 
 						If Not descriptor Is Nothing Then
-							Select Case AA44BAVSxPT1b6mEVDr(descriptor)
+							Select Case descriptor.DataType
 
 								' Field type 0 turns the value into ValueEnum 1 for True and 2 for
 								' False, and writes that back into the caller's values array. A
@@ -218,14 +218,14 @@ Partial Module ActivityFactory
 										' Text longer than the column length is cut to fit. With a
 										' length of 10, "ABCDEFGHIJKLMN" becomes "ABCDEFGHIJ".
 										' Shorter text is left as it is.
-										If TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column)) > 0 Then
-											value = Mid(CStr(DirectCast(values, Object())(index)), 1, TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column)))
+										If column.FieldDescriptor.Length > 0 Then
+											value = Mid(CStr(DirectCast(values, Object())(index)), 1, column.FieldDescriptor.Length)
 										Else
 											value = CStr(DirectCast(values, Object())(index))
 
 										End If
-									ElseIf TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column)) > 0 Then
-										value = Mid(CStr(DirectCast(values, Object())(index)), 1, TD9E4k6zUo8n58NlayD(UClGh16x7BOM6XlXqZE(column)))
+									ElseIf column.FieldDescriptor.Length > 0 Then
+										value = Mid(CStr(DirectCast(values, Object())(index)), 1, column.FieldDescriptor.Length)
 									Else
 										value = Convert.ToString(DirectCast(values, Object())(index))
 
@@ -240,8 +240,8 @@ Partial Module ActivityFactory
 					End If
 
 				Else
-					For Each candidate As CriteriaColumn In DirectCast(Dmg1ikVYE5QMogapS8e(), CriteriaColumn())
-						If z31loi1WfS7gVXFbLrB(TathTZoi8SHTLLFRj2N(zYydan6me54eOFuTLjN(candidate))) = z31loi1WfS7gVXFbLrB(DirectCast(keys, Object())(index)) Or z31loi1WfS7gVXFbLrB(iilIQWVrgZiAMHSB7HU(UClGh16x7BOM6XlXqZE(candidate))) = z31loi1WfS7gVXFbLrB(DirectCast(keys, Object())(index)) Then
+					For Each candidate As CriteriaColumn In DirectCast(GetCriteriaColumns(), CriteriaColumn())
+						If RemoveTokens(candidate.DisplayName.Trim()) = RemoveTokens(DirectCast(keys, Object())(index)) Or RemoveTokens(candidate.FieldDescriptor.Name) = RemoveTokens(DirectCast(keys, Object())(index)) Then
 							column = candidate
 							Exit For
 						End If
@@ -257,7 +257,7 @@ Partial Module ActivityFactory
 			' The last criterion's logical operator is set to 0. Any error here, such as a Nothing
 			' last slot, is ignored.
 			Try
-				J7nFGkV0T5VsK0JfpV2(results(results.Length - 1), CType(0, LogicalOperator))
+				results(results.Length - 1).LogicalOperator = CType(0, LogicalOperator)
 			Catch exLast As Exception
 			End Try
 

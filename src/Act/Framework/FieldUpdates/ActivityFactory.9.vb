@@ -126,7 +126,7 @@ Namespace Act.Framework.FieldUpdates
                 End Try
                 Try
                     If CStr(defaultValue) <> "" Then
-                        SetFieldDefault(fieldName, context, defaultValue)
+                        ApplyDefaultValue(fieldName, context, defaultValue)
                     End If
                 Catch ex As Exception
                 End Try
@@ -135,20 +135,20 @@ Namespace Act.Framework.FieldUpdates
                         If length = 0 Then
                             length = 1
                         End If
-                        SetFieldLength(fieldName, context, length)
+                        ApplyLengthAttribute(fieldName, context, length)
                     End If
                 Catch ex As Exception
                 End Try
                 Try
                     If CStr(format) <> "" Then
-                        SetFieldFormat(fieldName, context, format)
+                        ApplyMaskAttribute(fieldName, context, format)
                     End If
                 Catch ex As Exception
                 End Try
                 Try
                     If position = ActivityFactory.ColumnPosition.Currency Or ActivityFactory.ColumnPosition.Decimal Then
                         If Not (precision = "") And Not (decimals = "") Then
-                            SetFieldPrecision(fieldName, context, precision, decimals)
+                            ApplyDecimalPrecision(fieldName, context, precision, decimals)
                         End If
                     End If
                 Catch ex As Exception

@@ -164,7 +164,7 @@ Partial Friend Module ActivityFactory
 			End If
 
 			' nColor is read as a packed ARGB integer.
-			eTemplate.Color = Color.FromArgb(nColor)
+			eTemplate.Color = System.Drawing.Color.FromArgb(nColor)
 			eTemplate.Update()
 
 			Return True
