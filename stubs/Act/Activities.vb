@@ -234,12 +234,17 @@ Namespace Act.Framework.Activities
             Return New ActivityTemplate With {.Store = Stored, .Scheduler = Framework.CurrentUser}
         End Function
 
-        Public Function CreateActivityTemplate(ByVal activityType As Object, ByVal startTime As Date, ByVal endTime As Date, ByVal userID As Guid) As ActivityTemplate
+        ''' <summary>A template on the calendar of the user given by ID, or of the first of a user list.</summary>
+        Public Function CreateActivityTemplate(ByVal activityType As Object, ByVal startTime As Date, ByVal endTime As Date, ByVal users As Object) As ActivityTemplate
             Dim template As ActivityTemplate = CreateActivityTemplate()
             template.ActivityType = activityType
             template.StartTime = startTime
             template.EndTime = endTime
-            template.Scheduler = Framework.Users.GetUsers().FirstOrDefault(Function(u) u.ID = userID)
+            If TypeOf users Is Guid Then
+                template.Scheduler = Framework.Users.GetUsers().FirstOrDefault(Function(u) u.ID = CType(users, Guid))
+            ElseIf TypeOf users Is IEnumerable Then
+                template.Scheduler = CType(users, IEnumerable).Cast(Of Act.Framework.Users.User)().FirstOrDefault()
+            End If
             Return template
         End Function
 

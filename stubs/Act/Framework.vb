@@ -19,6 +19,8 @@ Namespace Act.Framework
         Public ReadOnly Property Database As New Act.Framework.Database.DatabaseManager
         Public ReadOnly Property PickLists As New Act.Framework.PickLists.PickListManager
         Public ReadOnly Property MetaData As New Act.Framework.MetaData.MetaDataManager
+        Public ReadOnly Property Products As New Act.Framework.Opportunities.ProductManager
+        Public Property Features As Object
         Public Property CurrentUser As Act.Framework.Users.User
         Public Property CTIVersion As String = "1.0"
         Public Property CurrentUserToken As Guid = Guid.NewGuid()
@@ -38,7 +40,29 @@ Namespace Act.Framework
 
         Public Sub New()
             Fields.Database = Database
+            Contacts.Fields = Fields
         End Sub
+
+        Public ReadOnly Property EntityFactory As ActFramework
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public ReadOnly Property CustomEntities As ActFramework
+            Get
+                Return Me
+            End Get
+        End Property
+
+        ''' <summary>A new opportunity, saved by its Update.</summary>
+        Public Function NewOpportunity() As Act.Framework.Opportunities.Opportunity
+            Return Opportunities.NewOpportunity()
+        End Function
+
+        Public Function GetManager(Of T)(ByVal name As String) As Act.Framework.Opportunities.OpportunityProductFactory
+            Return New Act.Framework.Opportunities.OpportunityProductFactory
+        End Function
 
         Public Function GetCurrentUser() As Act.Framework.Users.User
             Return CurrentUser
@@ -74,6 +98,11 @@ End Namespace
 Namespace Act.Framework.Contacts
     Public Class ContactManager
         Friend ReadOnly Stored As New List(Of Contact)
+        Friend Fields As Act.Framework.Database.FieldManager
+
+        Public Function GetContactFieldDescriptors() As ContactFieldDescriptor()
+            Return Fields.GetFields(Act.Framework.Database.RecordType.Contact).OfType(Of ContactFieldDescriptor)().ToArray()
+        End Function
 
         Public Function Add(ByVal fullName As String) As Contact
             Dim added As New Contact With {.Store = Stored}

@@ -107,6 +107,25 @@ Namespace Act.Framework.Opportunities
         End Sub
     End Class
 
+    Public NotInheritable Class OpportunityEntity
+        Public Const FIELDNAME_OWNER As String = "Owner"
+    End Class
+
+    ''' <summary>The product catalogue.</summary>
+    Public Class ProductManager
+        Public ReadOnly Property Items As New List(Of Product)
+        Public Function Find(Of T)(ByVal name As String) As Object
+            Return Items.FirstOrDefault(Function(p) p.Name = name)
+        End Function
+    End Class
+
+    ''' <summary>Makes new product lines of an opportunity.</summary>
+    Public Class OpportunityProductFactory
+        Public Function NewItem() As OpportunityProduct
+            Return New OpportunityProduct
+        End Function
+    End Class
+
     Public Class OpportunityList
         Inherits DataList(Of IData)
         Public Sub New(ByVal items As IEnumerable)
@@ -128,6 +147,24 @@ Namespace Act.Framework.Opportunities
                 Return Processes.ToArray()
             End Get
         End Property
+
+        ''' <summary>A new opportunity with all its imported values, saved.</summary>
+        Public Function Add(ByVal name As String, ByVal description As String, ByVal isPrivate As Boolean, ByVal contacts As Object, ByVal stage As Stage, ByVal openDate As Date, ByVal closeDate As Date, ByVal probability As Integer, ByVal actualCloseDate As Date, ByVal revenue As Decimal, ByVal currency As Object, ByVal status As OpportunityStatus, ByVal user As Object, ByVal number As Object, ByVal referredBy As Object, ByVal customText As Object, ByVal customLongText As Object, ByVal customContact As Object, ByVal customLookup As Object, ByVal descriptionValue As Object, ByVal customValue As Object, ByVal customSource As Object, ByVal gauge As Object, ByVal products As Object, ByVal groups As Object, ByVal companies As Object, ByVal created As Date) As Opportunity
+            Dim added As Opportunity = Add(name, status, stage, closeDate, isPrivate)
+            added.Contacts = contacts
+            added.OpenDate = openDate
+            added.Probability = probability
+            added.ActualCloseDate = actualCloseDate
+            added.ProductTotal = revenue
+            added.Owner = user
+            added.Fields("Description") = description
+            If products IsNot Nothing Then
+                For Each info As OpportunityProductInfo In CType(products, IEnumerable)
+                    added.Products.Add(New OpportunityProduct With {.Name = info.Name, .Quantity = info.Quantity, .Price = info.ActivePrice, .Total = info.TotalPrice})
+                Next
+            End If
+            Return added
+        End Function
 
         Public Function GetProcesses() As Process()
             Return Processes.ToArray()

@@ -2,8 +2,21 @@
 
 
 Namespace Act.Framework.Contacts
+    Public Enum AccessType
+        [Public]
+        [Private]
+        Limited
+    End Enum
+
+    Public Enum ContactType
+        Contact
+        User
+    End Enum
+
     Public Class Contact
         Inherits MutableEntity
+        Public Property AccessType As AccessType
+        Public Property ContactType As ContactType
         Public ReadOnly Property Histories As New Act.Framework.Histories.HistoryList
         Public ReadOnly Property FullName As String
             Get

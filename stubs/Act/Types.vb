@@ -35,6 +35,13 @@ Namespace Act.Framework.MutableEntities
         Friend ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Friend Store As IList
         Public Property Owner As Object
+            Get
+                Return Fields("Owner")
+            End Get
+            Set(ByVal value As Object)
+                Fields("Owner") = value
+            End Set
+        End Property
         Public ReadOnly Property UId As Guid
             Get
                 Return ID
