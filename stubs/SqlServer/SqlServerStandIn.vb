@@ -396,7 +396,7 @@ Namespace Stubs
                         End Using
                     End Using
                 Catch ex As Mono.Data.Sqlite.SqliteException
-                    WriteError(w, 50000, ex.Message)
+                    WriteError(w, 50000, System.Text.RegularExpressions.Regex.Replace(ex.Message, "^SQLite error\s*", ""))
                     failed = True
                 End Try
             End SyncLock
