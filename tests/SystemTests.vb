@@ -1,5 +1,7 @@
 Public Class SystemTests
 
+    Private Declare Function unshare Lib "libc" (ByVal flags As Integer) As Integer
+
     ' Runs the action; a timer closes the message box that it opens and keeps the box's text.
     Private Shared Function TextOfMessageBox(ByVal action As Action) As String
         Dim text As String = Nothing
@@ -150,6 +152,22 @@ Public Class SystemTests
         Dim lan As Boolean = up.Any(Function(n) n.NetworkInterfaceType <> Net.NetworkInformation.NetworkInterfaceType.Loopback)
         Assert.Equal(lan, General.HasConnection())
         Assert.Equal(lan, General.IsInternetConnected())
+    End Sub
+
+    <Fact>
+    Public Sub IsInternetConnectedIsFalseWhereOnlyLoopbackIsThere()
+        ' A thread of its own in a new network namespace (CLONE_NEWNET) sees only a loopback
+        ' interface. A machine that allows no namespace (no root) leaves nothing to check.
+        Dim moved As Integer = -1
+        Dim connected As Boolean = True
+        Dim thread As New Threading.Thread(
+            Sub()
+                moved = unshare(&H40000000)
+                If moved = 0 Then connected = General.IsInternetConnected()
+            End Sub)
+        thread.Start()
+        thread.Join()
+        If moved = 0 Then Assert.False(connected)
     End Sub
 
 End Class
