@@ -1,5 +1,3 @@
-Imports Scheduling
-
 Public Class ScheduleTests
 
     ' IsDueToday compares the time to the second: set it to now and ask again when the second turned.

@@ -1,5 +1,3 @@
-Imports ListView4Act
-
 Public Class TextAndDateTests
 
     <Fact>
