@@ -122,15 +122,16 @@ Namespace Act.Framework.Lookups
             Return found
         End Function
 
-        ' The criteria as a token list: "(", True or False, ")", "And", "Or".
+        ' The criteria as a token list: "(", True or False, ")", "And", "Or". Empty slots are left out.
         Private Function Tokens(ByVal record As Object) As List(Of Object)
             Dim list As New List(Of Object)
-            For index As Integer = 0 To Conditions.Length - 1
-                Dim current As Criteria = Conditions(index)
+            Dim present As Criteria() = Conditions.Where(Function(c) c IsNot Nothing).ToArray()
+            For index As Integer = 0 To present.Length - 1
+                Dim current As Criteria = present(index)
                 For count As Integer = 1 To current.OpenParens : list.Add("(") : Next
                 list.Add(current.Matches(record))
                 For count As Integer = 1 To current.CloseParens : list.Add(")") : Next
-                If index < Conditions.Length - 1 Then list.Add(If(current.LogicalOperator = LogicalOperator.Or, "Or", "And"))
+                If index < present.Length - 1 Then list.Add(If(current.LogicalOperator = LogicalOperator.Or, "Or", "And"))
             Next
             Return list
         End Function

@@ -240,6 +240,7 @@ Partial Module ActivityFactory
 					End If
 
 				Else
+					column = Nothing
 					For Each candidate As CriteriaColumn In DirectCast(GetCriteriaColumns(), CriteriaColumn())
 						If RemoveTokens(candidate.DisplayName.Trim()) = RemoveTokens(DirectCast(keys, Object())(index)) Or RemoveTokens(candidate.FieldDescriptor.Name) = RemoveTokens(DirectCast(keys, Object())(index)) Then
 							column = candidate

@@ -237,6 +237,7 @@ Partial Module ActivityFactory
             For Counter As Integer = 0 To CType(fields, Array).Length - 1
 
                tmpError = PARAM_For & ConvertStringToGuid(CType(fields, Object())(Counter))
+               criteriaColumn = Nothing
 
                If NullToEmpty(ConvertStringToGuid(CType(fields, Object())(Counter))) = "" Then
                   Return Nothing
