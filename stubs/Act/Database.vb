@@ -70,6 +70,14 @@ Namespace Act.Framework.Database
             Me.DataType = dataType
         End Sub
 
+        ''' <summary>A new definition of a record type: it carries a length, mask, default value
+        ''' and decimal precision attribute, none of them set yet.</summary>
+        Public Sub New(ByVal name As String, ByVal recordType As RecordType, ByVal dataType As FieldDataType)
+            Me.New(name, recordType.ToString(), dataType)
+            Me.RecordType = recordType
+            Attributes.AddRange(New Attribute() {New LengthAttribute(0), New MaskAttribute(""), New DefaultValueAttribute(Nothing), New DecimalPrecisionAttribute(0, 0)})
+        End Sub
+
         Public ReadOnly Property FullName As String
             Get
                 Return Name
@@ -203,6 +211,24 @@ Namespace Act.Framework.Database
             Me.Name = name
             Me.RecordType = recordType
         End Sub
+    End Class
+
+    ''' <summary>The phone and address templates; saving one needs the lock.</summary>
+    Public Class TemplateManager
+        Public ReadOnly Property PhoneTemplates As New List(Of PhoneTemplate)
+        Public ReadOnly Property AddressTemplates As New List(Of AddressTemplate)
+
+        Public Sub Update(ByVal template As PhoneTemplate)
+            If Not Database.IsLocked Then Throw New InvalidOperationException("The database must be locked to change a template.")
+            If Not PhoneTemplates.Contains(template) Then PhoneTemplates.Add(template)
+        End Sub
+
+        Public Sub Update(ByVal template As AddressTemplate)
+            If Not Database.IsLocked Then Throw New InvalidOperationException("The database must be locked to change a template.")
+            If Not AddressTemplates.Contains(template) Then AddressTemplates.Add(template)
+        End Sub
+
+        Friend Database As DatabaseManager
     End Class
 
     ''' <summary>The field definitions of each record type.</summary>

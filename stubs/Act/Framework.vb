@@ -18,6 +18,7 @@ Namespace Act.Framework
         Public ReadOnly Property Fields As New Act.Framework.Database.FieldManager
         Public ReadOnly Property Database As New Act.Framework.Database.DatabaseManager
         Public ReadOnly Property PickLists As New Act.Framework.PickLists.PickListManager
+        Public ReadOnly Property Templates As New Act.Framework.Database.TemplateManager
         Public ReadOnly Property MetaData As New Act.Framework.MetaData.MetaDataManager
         Public ReadOnly Property Products As New Act.Framework.Opportunities.ProductManager
         Public Property Features As Object
@@ -40,6 +41,7 @@ Namespace Act.Framework
 
         Public Sub New()
             Fields.Database = Database
+            Templates.Database = Database
             Contacts.Fields = Fields
         End Sub
 

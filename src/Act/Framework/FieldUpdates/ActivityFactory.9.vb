@@ -131,7 +131,7 @@ Namespace Act.Framework.FieldUpdates
                 Catch ex As Exception
                 End Try
                 Try
-                    If length <> "" Then
+                    If CStr(length) <> "" Then
                         If length = 0 Then
                             length = 1
                         End If
@@ -146,8 +146,8 @@ Namespace Act.Framework.FieldUpdates
                 Catch ex As Exception
                 End Try
                 Try
-                    If position = ActivityFactory.ColumnPosition.Currency Or ActivityFactory.ColumnPosition.Decimal Then
-                        If Not (precision = "") And Not (decimals = "") Then
+                    If position = ActivityFactory.ColumnPosition.Currency Or position = ActivityFactory.ColumnPosition.Decimal Then
+                        If Not (CStr(precision) = "") And Not (CStr(decimals) = "") Then
                             ApplyDecimalPrecision(fieldName, context, precision, decimals)
                         End If
                     End If
