@@ -99,6 +99,12 @@ Namespace Act.Framework.Contacts
     Public Class ContactManager
         Friend ReadOnly Stored As New List(Of Contact)
         Friend Fields As Act.Framework.Database.FieldManager
+        ''' <summary>The users and teams that may be given access to limited records.</summary>
+        Public ReadOnly Property Accessors As New List(Of Accessor)
+
+        Public Function GetAccessors() As Accessor()
+            Return Accessors.ToArray()
+        End Function
 
         Public Function GetContactFieldDescriptors() As ContactFieldDescriptor()
             Return Fields.GetFields(Act.Framework.Database.RecordType.Contact).OfType(Of ContactFieldDescriptor)().ToArray()

@@ -23,6 +23,22 @@ Namespace Act.Framework.Contacts
                 Return CStr(Fields("FullName"))
             End Get
         End Property
+        Public Property FirstName As String
+            Get
+                Return CStr(Fields("FirstName"))
+            End Get
+            Set(ByVal value As String)
+                Fields("FirstName") = value
+            End Set
+        End Property
+        Public Property LastName As String
+            Get
+                Return CStr(Fields("LastName"))
+            End Get
+            Set(ByVal value As String)
+                Fields("LastName") = value
+            End Set
+        End Property
         Public Property Company As String
             Get
                 Return CStr(Fields("Company"))

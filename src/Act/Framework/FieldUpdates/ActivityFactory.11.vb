@@ -40,7 +40,7 @@ Partial Module ActivityFactory
 			' Command names are matched exactly and with case against the original o, not against
 			' the alias in vslP.
 			If CStr(o) = "ActionDesc" Then
-				AssignOwner(e, CStr(s))
+				AssignOwner(e, s)
 				Exit Sub
 			ElseIf CStr(o) = "LogActivity" Then
 				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
