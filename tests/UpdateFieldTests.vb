@@ -160,6 +160,8 @@ Public Class UpdateFieldTests
         Dim limited As Act.Framework.Contacts.Contact = _framework.Contacts.Add("Cy Lee")
         limited.AccessType = Act.Framework.Contacts.AccessType.Limited
         limited.Accessors.Add(ann)
+        ' Which manager method reads and stores a record's list, and which record kinds have one, are
+        ' hidden strings: with their blank names no list is read or stored, and the record is not saved.
         ActivityFactory.ApplyRecordAccess(New Object() {" bob "}, limited)
         ActivityFactory.ApplyRecordAccess(New Object() {"Bob"}, limited, addAccess:=True)
         Assert.Equal({ann}, limited.Accessors.ToArray())
@@ -197,6 +199,7 @@ Public Class UpdateFieldTests
             .IPv4Address = "dep", .Field = New Act.Framework.Contacts.ContactFieldDescriptor("Color", Act.Framework.Database.FieldDataType.Text)}}
         Try
             Assert.Equal("Red", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Color"))
+            Assert.Equal("", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "G"}, "Color"))
             Assert.Null(ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Size"))
         Finally
             ActivityFactory.EntryList = Nothing
