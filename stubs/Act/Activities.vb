@@ -67,7 +67,17 @@ Namespace Act.Framework.Activities
         Public Property LookupResultValue As String
         Public Property Groups As Object
         Public Property Companies As Object
-        Public Property Opportunities As Object
+        Private linkedOpportunities As Object
+        ''' <summary>The linked opportunities; given a list, links it (the files call it so).</summary>
+        Public Property Opportunities(Optional ByVal list As Object = Nothing) As Object
+            Get
+                If list IsNot Nothing Then linkedOpportunities = list
+                Return linkedOpportunities
+            End Get
+            Set(ByVal value As Object)
+                linkedOpportunities = value
+            End Set
+        End Property
         Public ReadOnly Property Contacts As New ContactCollection
 
 

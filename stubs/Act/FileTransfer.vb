@@ -7,7 +7,12 @@ Namespace Act.Framework.FileTransfers
             Return New Transfer With {.Key = key}
         End Function
 
+        ''' <summary>The folder that stands for the host's side, where the paths it names lie;
+        ''' Nothing: they are this machine's.</summary>
+        Public Property HostRoot As String
+
         Public Function ResolvePath(ByVal path As String) As String
+            If HostRoot IsNot Nothing Then Return IO.Path.Combine(HostRoot, path.TrimStart("/"c, "\"c))
             Return IO.Path.GetFullPath(path)
         End Function
     End Class

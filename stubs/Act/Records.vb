@@ -166,6 +166,14 @@ Namespace Act.Framework.Histories
             Opportunities.Clear()
             Opportunities.AddRange(items.Cast(Of Act.Framework.Opportunities.Opportunity)())
         End Sub
+
+        ''' <summary>Saves the history; it is then among each of its contacts' histories.</summary>
+        Public Overrides Sub Update()
+            MyBase.Update()
+            For Each contact As Act.Framework.Contacts.Contact In Contacts
+                If Not contact.Histories.Contains(Me) Then contact.Histories.Add(Me)
+            Next
+        End Sub
     End Class
 
     Public Class HistoryList

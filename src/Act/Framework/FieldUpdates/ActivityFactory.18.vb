@@ -96,6 +96,8 @@ Namespace Act.Framework.FieldUpdates
         Friend Sub Attach(ByVal framework As Global.Act.Framework.ActFramework, ByVal fileTransfer As Object)
             ActFramework = framework
             _scriptHelper = fileTransfer
+            ' The user list cached by the scheduling calls (.vb, .3) is the former session's.
+            _cachedGrantors = Nothing
         End Sub
 
         ' Kept between calls: once a way of adding products fails, it is skipped (see .4). Set

@@ -165,11 +165,11 @@ Partial Module ActivityFactory
     Next
    End If
 
-   ' When there are no contacts, the contact found by the current user's ID is used. In release
-   ' builds a failed lookup is ignored.
+   ' When there are no contacts, the current user's own contact is used. In release builds a
+   ' failed lookup is ignored.
    If actTemplate.Contacts.Count = 0 Then
     Try
-     actTemplate.Contacts.Add(GetFramework().Contacts.GetContactsByID(Nothing, New Guid() {GetFramework().CurrentUser.ID})(0))
+     actTemplate.Contacts.Add(GetFramework().Contacts.GetContactsByID(Nothing, New Guid() {GetFramework().CurrentUser.ContactID})(0))
     Catch ex As Exception
 #If DEBUG Then
      Throw
