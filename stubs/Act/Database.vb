@@ -7,6 +7,8 @@ Namespace Act.Framework.Database
         Company
         Opportunity
         Activity
+        Note
+        History
     End Enum
 
     Public Enum FieldDataType
@@ -75,6 +77,24 @@ Namespace Act.Framework.Database
                 Return Name
             End Get
         End Property
+
+        ''' <summary>The data type, under the other names that callers read.</summary>
+        Public ReadOnly Property FieldType As FieldDataType
+            Get
+                Return DataType
+            End Get
+        End Property
+
+        Public ReadOnly Property FieldDataType As FieldDataType
+            Get
+                Return DataType
+            End Get
+        End Property
+
+        ''' <summary>Writes a value into the record's field.</summary>
+        Public Sub LoadValueToControl(ByVal component As Object, ByVal value As Object)
+            SetValue(component, value)
+        End Sub
 
         Public ReadOnly Property TitleCode As String
             Get

@@ -99,6 +99,12 @@ Namespace Act.Framework.Opportunities
         Public Sub AddProduct(ByVal product As Product, ByVal amount As Double)
             Products.Add(New OpportunityProduct With {.Name = product.Name, .ItemNumber = product.ItemNumber, .Price = product.Price, .Cost = product.Cost, .Quantity = CDec(amount), .Total = product.Price * CDec(amount)})
         End Sub
+        Public Sub AddProduct(ByVal name As String, ByVal description As String, ByVal quantity As Decimal, ByVal basePrice As Decimal, ByVal activePrice As Decimal, ByVal totalPrice As Decimal)
+            Products.Add(New OpportunityProduct With {.Name = name, .Quantity = quantity, .Price = activePrice, .Total = totalPrice})
+        End Sub
+        Public Sub Save()
+            Update()
+        End Sub
         Public Sub AddProducts(ByVal items As IEnumerable, ByVal tag As Object)
             Products.AddRange(items.Cast(Of OpportunityProduct)())
         End Sub
@@ -158,8 +164,20 @@ Namespace Act.Framework.Opportunities
             added.ProductTotal = revenue
             added.Owner = user
             added.Fields("Description") = description
+            added.Fields("Currency") = currency
+            added.Fields("OpportunityNumber") = number
+            added.Fields("ReferredBy") = referredBy
+            added.Fields("CustomText") = customText
+            added.Fields("CustomLongText") = customLongText
+            added.Fields("CustomContact") = customContact
+            added.Fields("CustomLookup") = customLookup
+            added.Fields("CustomValue") = customValue
+            added.Fields("CustomSource") = customSource
+            added.Fields("Gauge") = gauge
             If products IsNot Nothing Then
-                For Each info As OpportunityProductInfo In CType(products, IEnumerable)
+                For Each item As Object In CType(products, IEnumerable)
+                    If item Is Nothing Then Continue For
+                    Dim info As OpportunityProductInfo = CType(item, OpportunityProductInfo)
                     added.Products.Add(New OpportunityProduct With {.Name = info.Name, .Quantity = info.Quantity, .Price = info.ActivePrice, .Total = info.TotalPrice})
                 Next
             End If

@@ -63,7 +63,7 @@ Partial Module ActivityFactory
                     For iPCount = 0 To cProcesses.Length - 1
                         If cProcesses(iPCount).Name.ToUpper = DirectCast(stageName, String).ToUpper Then
                             For iSCount = 0 To cProcesses(iPCount).Stages.Length - 1
-                                If cProcesses(iPCount).Stages(iSCount).Name.ToUpper = DirectCast(statusName, String) Then
+                                If cProcesses(iPCount).Stages(iSCount).Name.ToUpper = DirectCast(statusName, String).ToUpper Then
 
                                     cStage = cProcesses(iPCount).Stages(iSCount)
 

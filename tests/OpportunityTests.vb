@@ -1,0 +1,250 @@
+Public Class OpportunityTests
+
+    Private Shared Function AddProcess(ByVal framework As ActFramework, ByVal name As String, ByVal ParamArray stages As String()) As Act.Framework.Opportunities.Process
+        Dim process As New Act.Framework.Opportunities.Process With {.Name = name}
+        For Each stage As String In stages
+            process.AddStage(stage)
+        Next
+        framework.Opportunities.Processes.Add(process)
+        Return process
+    End Function
+
+    ' The import with everything but the name, the stage names and the dates left out.
+    Private Shared Function Import(ByVal process As String, ByVal stage As String, ByVal expectedClose As Date, Optional ByVal name As Object = "Deal", Optional ByVal probability As Object = "", Optional ByVal openDate As Date = Nothing, Optional ByVal products As Object() = Nothing, Optional ByVal quantities As Object() = Nothing, Optional ByVal customText As Object = Nothing, Optional ByVal customValue As Object = Nothing, Optional ByVal currency As Object = Nothing) As Act.Framework.Opportunities.Opportunity
+        Return ActivityFactory.CreateOpportunity(Nothing, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", Nothing, customText, Nothing, Nothing, Nothing, Nothing, customValue, Nothing, Nothing, currency, Nothing, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub CreateOpportunityImportSavesTheOpportunityAtTheNamedStage()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        AddProcess(framework, "Service", "Qualify")
+        Dim sales As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Lead", "Qualify")
+        Dim bob As Act.Framework.Contacts.Contact = framework.Contacts.Add("Bob Smith")
+        Dim contacts As Act.Framework.Contacts.ContactList = framework.Contacts.GetContactsByID(Nothing, {bob.ID})
+        Dim opened As New Date(2026, 2, 1), closing As New Date(2026, 4, 30)
+
+        Dim opp = ActivityFactory.CreateOpportunity(contacts, Nothing, Nothing, "Roof repair", 25, "", opened, closing, Nothing, True, "Sales", "Qualify", 1500.0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "ann", "Label", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+        Assert.Equal(New Object() {opp}, framework.Opportunities.GetOpportunities(Nothing).ToArray())
+        Assert.Equal("Roof repair", opp.Name)
+        Assert.Same(sales.Stages(1), opp.Stage)
+        Assert.Equal(opened, opp.OpenDate)
+        Assert.Equal(closing, opp.EndDate)
+        Assert.Equal(25, opp.Probability)
+        Assert.Equal(1500D, opp.ProductTotal)
+        Assert.True(opp.IsPrivate)
+        Assert.Same(contacts, opp.Contacts)
+        Assert.Same(framework.CurrentUser, opp.Owner)
+        Assert.Equal("Label", opp.Fields("Description"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityImportFindsTheStageByNameOrTakesTheFirst()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim first As Act.Framework.Opportunities.Process = AddProcess(framework, "Service", "Lead", "Won")
+        Dim second As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Qualify", "Won")
+        Dim closing As New Date(2026, 4, 30)
+
+        ' A stage name alone: any process; the last match wins when the process is not named.
+        Assert.Same(second.Stages(1), Import(Nothing, "won", closing).Stage)
+        ' A blank process name: the first match.
+        Assert.Same(first.Stages(1), Import("", "won", closing).Stage)
+        ' A process named but the stage not in it, or nothing named: the first stage of the first.
+        Assert.Same(first.Stages(0), Import("Sales", "Lead", closing).Stage)
+        Assert.Same(first.Stages(0), Import(Nothing, Nothing, closing).Stage)
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityImportGivesNothingWithoutAProcess()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Assert.Null(Import("Sales", "Lead", New Date(2026, 4, 30)))
+        Assert.Empty(framework.Opportunities.GetOpportunities(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityImportRepairsDatesAndReadsTheStatusAndNameFromBlankTexts()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        AddProcess(framework, "Sales", "Lead")
+
+        ' Dates before 1970 are missing: the open date becomes today, the expected close 30 days on.
+        Dim early As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(1969, 12, 31), probability:="Closed - Won", openDate:=New Date(1960, 1, 1))
+        Assert.Equal(Date.Today, early.OpenDate)
+        Assert.Equal(Date.Today.AddDays(30), early.EndDate)
+        ' The actual close date was unset: Add takes Date.MaxValue, the later write the cleared value.
+        Assert.Equal(Date.MinValue, early.ActualCloseDate)
+        ' The status texts are hidden (blank), so the first test matches any text: Open.
+        Assert.Equal(Act.Framework.Opportunities.OpportunityStatus.Open, early.Status)
+
+        ' A close date in 1970 survives the repair but is sent as Date.MaxValue, and stays so.
+        Assert.Equal(Date.MaxValue, Import("Sales", "Lead", New Date(1970, 6, 1)).EndDate)
+
+        ' A name over 65 characters is split at the hidden (blank) separator: at its first
+        ' character, so the name is empty and the description takes the rest.
+        Dim longName As String = "R" & New String("o"c, 70)
+        Dim split As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), name:=longName)
+        Assert.Equal("", split.Name)
+        Assert.Equal(longName.Substring(1) & "<br>", split.Fields("Description"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityImportConvertsCustomValuesByTheirBlankFields()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        AddProcess(framework, "Sales", "Lead")
+        framework.Fields.Add(Act.Framework.Database.RecordType.Opportunity, New Act.Framework.MutableEntities.MutableEntityFieldDescriptor("Currency", "Opportunity", Act.Framework.Database.FieldDataType.Character) With {.Length = 3})
+
+        Dim opp As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), customText:="Blue", customValue:="12.5", currency:="Euro")
+
+        ' The fields' names are hidden (blank): no field has them, so no length cuts a value (not
+        ' even the 3 of Currency) and conversion without a descriptor gives Nothing.
+        Assert.Equal("Euro", opp.Fields("Currency"))
+        Assert.Null(opp.Fields("CustomText"))
+        Assert.Null(opp.Fields("CustomValue"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityImportAddsTheProducts()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        AddProcess(framework, "Sales", "Lead")
+
+        Dim opp As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), products:={"Widget", ""}, quantities:={"2", "two"})
+
+        ' A blank name takes the hidden (blank) default and the index; a bad quantity is 0.
+        Assert.Equal({"Widget", "1"}, opp.Products.Select(Function(p) p.Name).ToArray())
+        Assert.Equal({2D, 0D}, opp.Products.Select(Function(p) p.Quantity).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityByIndexSavesTheOpportunity()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim sales As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Lead", "Qualify")
+        Dim bob As Act.Framework.Contacts.Contact = framework.Contacts.Add("Bob Smith")
+        Dim kit As New Act.Framework.Opportunities.Product With {.Name = "Kit", .Price = 10D}
+        Dim closing As New Date(2026, 4, 30)
+
+        Dim opp = ActivityFactory.CreateOpportunity(Nothing, bob, 0, closing, True, 0, 1, 40.0, {kit}, {3.0}, "ann")
+
+        Assert.Equal(New Object() {opp}, framework.Opportunities.GetOpportunities(Nothing).ToArray())
+        Assert.Same(sales.Stages(1), opp.Stage)
+        Assert.Equal(closing, opp.EndDate)
+        Assert.True(opp.IsPrivate)
+        Assert.Same(bob, opp.Contacts)
+        Assert.Same(framework.CurrentUser, opp.Owner)
+        Assert.Equal(40, opp.Probability)
+        Assert.Equal(30D, opp.Products.Single().Total)
+    End Sub
+
+    <Fact>
+    Public Sub CreateOpportunityByIndexThrowsOutOfRangeAndKeepsProductsThatHaveAnAmount()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        AddProcess(framework, "Sales", "Lead")
+        Dim kits = {New Act.Framework.Opportunities.Product With {.Name = "Kit"}, New Act.Framework.Opportunities.Product With {.Name = "Box"}}
+
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 0, 1, 0.0))
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 1, 0, 0.0))
+        Assert.Empty(framework.Opportunities.GetOpportunities(Nothing))
+
+        ' One amount for two products: the second fails, and so does the rebuild of both.
+        Dim opp = ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 0, 0, 0.0, kits, {1.0})
+        Assert.Equal({"Kit"}, opp.Products.Select(Function(p) p.Name).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FindMatchingOpportunitiesGivesThoseWhoseFieldsEqualTheValues()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim stage As Act.Framework.Opportunities.Stage = AddProcess(framework, "Sales", "Lead").Stages(0)
+        Dim opps As New List(Of Act.Framework.Opportunities.Opportunity)
+        For Each pair In {({"West", "New"}), ({"West", "Old"}), ({"East", "New"})}
+            Dim opp = framework.Opportunities.Add("Deal", Act.Framework.Opportunities.OpportunityStatus.Open, stage, Date.Today, False)
+            opp.Fields("Region") = pair(0)
+            opp.Fields("Kind") = pair(1)
+            opps.Add(opp)
+        Next
+
+        Assert.Equal({opps(0)}, ActivityFactory.FindMatchingOpportunities(New Object() {"Region", "Kind"}, New Object() {"West", "New"}))
+        Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities(Nothing, New Object() {"West"}))
+        Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities(New Object() {"Region"}, Nothing))
+        Assert.Empty(ActivityFactory.FindMatchingOpportunities(New Object() {"Region"}, New Object() {"North"}))
+    End Sub
+
+    Private Shared Function CompanyWithFields(ByVal framework As ActFramework, ByVal ParamArray names As String()) As Act.Framework.Companies.Company
+        For Each name As String In names
+            framework.Fields.Add(Act.Framework.Database.RecordType.Company, New Act.Framework.Companies.CompanyFieldDescriptor(name, Act.Framework.Database.FieldDataType.Character))
+        Next
+        Return framework.Companies.Add("Acme")
+    End Function
+
+    ' Runs the action; a timer closes each message box that it opens and keeps the boxes' texts.
+    Private Shared Function TextsOfMessageBoxes(ByVal action As Action) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                For Each box As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                    Dim field = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    If field IsNot Nothing Then
+                        texts.Add(CStr(field.GetValue(box)))
+                        box.Close()
+                    End If
+                Next
+            End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Dispose()
+        End Try
+        Return texts
+    End Function
+
+    ' UpdateField loads a value only after reading descriptor properties whose names are hidden
+    ' (blank): each write of a value fails and shows a message that starts with the value.
+    <Fact>
+    Public Sub FillCompanyFieldsWritesTheEmptyFields()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim acme As Act.Framework.Companies.Company = CompanyWithFields(framework, "User", "Industry", "Origin", "Tier", "Size")
+        acme.Fields("Origin") = "Referral"
+        acme.Fields("Size") = "Small"
+        ' The field the hidden (blank) name reads holds a date other than the match value.
+        acme.Fields("") = "2025-06-30"
+        Dim fields As New CompanyFieldSet With {.MatchValue = "2026-01-01", .UserName = "Ann Lee", .Industry = "Retail", .Origin = "Web", .CustomFieldNames = {"Tier", "Size"}, .CustomFieldValues = {"Gold", "Large"}}
+        Dim result As Act.Framework.Companies.Company = Nothing
+
+        Dim texts As List(Of String) = TextsOfMessageBoxes(Sub() result = ActivityFactory.FillCompanyFields(acme, fields))
+
+        Assert.Same(acme, result)
+        Assert.Equal(3, texts.Count)
+        Assert.StartsWith("Ann Lee", texts(0))
+        Assert.StartsWith("Retail", texts(1))
+        Assert.StartsWith("Gold", texts(2))
+        Assert.Equal("Referral", acme.Fields("Origin"))
+        Assert.Equal("Small", acme.Fields("Size"))
+    End Sub
+
+    <Fact>
+    Public Sub FillCompanyFieldsOverwritesOnTheMatchDateAndFailsWithoutOne()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim acme As Act.Framework.Companies.Company = CompanyWithFields(framework, "Origin")
+        acme.Fields("Origin") = "Referral"
+
+        ' The default match value is hidden (blank): CDate of it fails before any write.
+        Assert.Throws(Of InvalidCastException)(Sub() ActivityFactory.FillCompanyFields(acme, New CompanyFieldSet With {.Origin = "Web"}))
+
+        ' The record's date equals the match value: the filled field is written too.
+        acme.Fields("") = "2026-01-01"
+        Dim texts As List(Of String) = TextsOfMessageBoxes(Sub() ActivityFactory.FillCompanyFields(acme, New CompanyFieldSet With {.MatchValue = "2026-01-01", .Origin = "Web"}))
+        Assert.StartsWith("Web", texts.Single())
+    End Sub
+
+    <Fact>
+    Public Sub FindCompanyGivesTheFirstMatchOrNothing()
+        Dim framework As ActFramework = ActivityTests.StartSession()
+        CompanyWithFields(framework, "Industry")
+        Dim retail As Act.Framework.Companies.Company = framework.Companies.Add("Shop")
+        retail.Fields("Industry") = "Retail"
+        framework.Companies.Add("Store").Fields("Industry") = "Retail"
+
+        Assert.Same(retail, ActivityFactory.FindCompany("Industry", "Retail"))
+        Assert.Null(ActivityFactory.FindCompany("Industry", "Mining"))
+    End Sub
+
+End Class
