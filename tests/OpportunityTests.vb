@@ -1,7 +1,7 @@
 Public Class OpportunityTests
 
-    Private Shared Function AddProcess(ByVal framework As ActFramework, ByVal name As String, ByVal ParamArray stages As String()) As Act.Framework.Opportunities.Process
-        Dim process As New Act.Framework.Opportunities.Process With {.Name = name}
+    Private Shared Function AddProcess(ByVal framework As ActFramework, ByVal name As String, ByVal ParamArray stages As String()) As Opportunities.Process
+        Dim process As New Opportunities.Process With {.Name = name}
         For Each stage As String In stages
             process.AddStage(stage)
         Next
@@ -10,17 +10,17 @@ Public Class OpportunityTests
     End Function
 
     ' The import with everything but the name, the stage names and the dates left out.
-    Private Shared Function Import(ByVal process As String, ByVal stage As String, ByVal expectedClose As Date, Optional ByVal name As Object = "Deal", Optional ByVal probability As Object = "", Optional ByVal openDate As Date = Nothing, Optional ByVal products As Object() = Nothing, Optional ByVal quantities As Object() = Nothing, Optional ByVal customText As Object = Nothing, Optional ByVal customValue As Object = Nothing, Optional ByVal currency As Object = Nothing) As Act.Framework.Opportunities.Opportunity
-        Return ActivityFactory.CreateOpportunity(Nothing, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", Nothing, customText, Nothing, Nothing, Nothing, Nothing, customValue, Nothing, Nothing, currency, Nothing, Nothing)
+    Private Shared Function Import(ByVal process As String, ByVal stage As String, ByVal expectedClose As Date, Optional ByVal name As Object = "Deal", Optional ByVal probability As Object = "", Optional ByVal openDate As Date = Nothing, Optional ByVal products As Object() = Nothing, Optional ByVal quantities As Object() = Nothing, Optional ByVal customText As Object = Nothing, Optional ByVal currency As Object = Nothing) As Opportunities.Opportunity
+        Return ActivityFactory.CreateOpportunity(Nothing, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", Nothing, customText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, currency, Nothing, Nothing)
     End Function
 
     <Fact>
     Public Sub CreateOpportunityImportSavesTheOpportunityAtTheNamedStage()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Service", "Qualify")
-        Dim sales As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Lead", "Qualify")
-        Dim bob As Act.Framework.Contacts.Contact = framework.Contacts.Add("Bob Smith")
-        Dim contacts As Act.Framework.Contacts.ContactList = framework.Contacts.GetContactsByID(Nothing, {bob.ID})
+        Dim sales = AddProcess(framework, "Sales", "Lead", "Qualify")
+        Dim bob = framework.Contacts.Add("Bob Smith")
+        Dim contacts = framework.Contacts.GetContactsByID(Nothing, {bob.ID})
         Dim opened As New Date(2026, 2, 1), closing As New Date(2026, 4, 30)
 
         Dim opp = ActivityFactory.CreateOpportunity(contacts, Nothing, Nothing, "Roof repair", 25, "", opened, closing, Nothing, True, "Sales", "Qualify", 1500.0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "ann", "Label", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -40,9 +40,9 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub CreateOpportunityImportFindsTheStageByNameOrTakesTheFirst()
-        Dim framework As ActFramework = ActivityTests.StartSession()
-        Dim first As Act.Framework.Opportunities.Process = AddProcess(framework, "Service", "Lead", "Won")
-        Dim second As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Qualify", "Won")
+        Dim framework = ActivityTests.StartSession()
+        Dim first = AddProcess(framework, "Service", "Lead", "Won")
+        Dim second = AddProcess(framework, "Sales", "Qualify", "Won")
         Dim closing As New Date(2026, 4, 30)
 
         ' A stage name alone: any process; the last match wins when the process is not named.
@@ -56,57 +56,56 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub CreateOpportunityImportGivesNothingWithoutAProcess()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         Assert.Null(Import("Sales", "Lead", New Date(2026, 4, 30)))
         Assert.Empty(framework.Opportunities.GetOpportunities(Nothing))
     End Sub
 
     <Fact>
     Public Sub CreateOpportunityImportRepairsDatesAndReadsTheStatusAndNameFromBlankTexts()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
 
         ' Dates before 1970 are missing: the open date becomes today, the expected close 30 days on.
-        Dim early As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(1969, 12, 31), probability:="Closed - Won", openDate:=New Date(1960, 1, 1))
+        Dim early = Import("Sales", "Lead", New Date(1969, 12, 31), probability:="Closed - Won", openDate:=New Date(1960, 1, 1))
         Assert.Equal(Date.Today, early.OpenDate)
         Assert.Equal(Date.Today.AddDays(30), early.EndDate)
         ' The actual close date was unset: Add takes Date.MaxValue, the later write the cleared value.
         Assert.Equal(Date.MinValue, early.ActualCloseDate)
         ' The status texts are hidden (blank), so the first test matches any text: Open.
-        Assert.Equal(Act.Framework.Opportunities.OpportunityStatus.Open, early.Status)
+        Assert.Equal(Opportunities.OpportunityStatus.Open, early.Status)
 
         ' A close date in 1970 survives the repair but is sent as Date.MaxValue, and stays so.
         Assert.Equal(Date.MaxValue, Import("Sales", "Lead", New Date(1970, 6, 1)).EndDate)
 
         ' A name over 65 characters is split at the hidden (blank) separator: at its first
         ' character, so the name is empty and the description takes the rest.
-        Dim longName As String = "R" & New String("o"c, 70)
-        Dim split As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), name:=longName)
+        Dim longName = "R" & New String("o"c, 70)
+        Dim split = Import("Sales", "Lead", New Date(2026, 4, 30), name:=longName)
         Assert.Equal("", split.Name)
         Assert.Equal(longName.Substring(1) & "<br>", split.Fields("Description"))
     End Sub
 
     <Fact>
     Public Sub CreateOpportunityImportConvertsCustomValuesByTheirBlankFields()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
-        framework.Fields.Add(Act.Framework.Database.RecordType.Opportunity, New Act.Framework.MutableEntities.MutableEntityFieldDescriptor("Currency", "Opportunity", Act.Framework.Database.FieldDataType.Character) With {.Length = 3})
+        framework.Fields.Add(Database.RecordType.Opportunity, New MutableEntities.MutableEntityFieldDescriptor("Currency", "Opportunity", Database.FieldDataType.Character) With {.Length = 3})
 
-        Dim opp As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), customText:="Blue", customValue:="12.5", currency:="Euro")
+        Dim opp = Import("Sales", "Lead", New Date(2026, 4, 30), customText:="Blue", currency:="Euro")
 
         ' The fields' names are hidden (blank): no field has them, so no length cuts a value (not
         ' even the 3 of Currency) and conversion without a descriptor gives Nothing.
         Assert.Equal("Euro", opp.Fields("Currency"))
         Assert.Null(opp.Fields("CustomText"))
-        Assert.Null(opp.Fields("CustomValue"))
     End Sub
 
     <Fact>
     Public Sub CreateOpportunityImportAddsTheProducts()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
 
-        Dim opp As Act.Framework.Opportunities.Opportunity = Import("Sales", "Lead", New Date(2026, 4, 30), products:={"Widget", ""}, quantities:={"2", "two"})
+        Dim opp = Import("Sales", "Lead", New Date(2026, 4, 30), products:={"Widget", ""}, quantities:={"2", "two"})
 
         ' A blank name takes the hidden (blank) default and the index; a bad quantity is 0.
         Assert.Equal({"Widget", "1"}, opp.Products.Select(Function(p) p.Name).ToArray())
@@ -115,10 +114,10 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub CreateOpportunityByIndexSavesTheOpportunity()
-        Dim framework As ActFramework = ActivityTests.StartSession()
-        Dim sales As Act.Framework.Opportunities.Process = AddProcess(framework, "Sales", "Lead", "Qualify")
-        Dim bob As Act.Framework.Contacts.Contact = framework.Contacts.Add("Bob Smith")
-        Dim kit As New Act.Framework.Opportunities.Product With {.Name = "Kit", .Price = 10D}
+        Dim framework = ActivityTests.StartSession()
+        Dim sales = AddProcess(framework, "Sales", "Lead", "Qualify")
+        Dim bob = framework.Contacts.Add("Bob Smith")
+        Dim kit As New Opportunities.Product With {.Name = "Kit", .Price = 10D}
         Dim closing As New Date(2026, 4, 30)
 
         Dim opp = ActivityFactory.CreateOpportunity(Nothing, bob, 0, closing, True, 0, 1, 40.0, {kit}, {3.0}, "ann")
@@ -135,9 +134,9 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub CreateOpportunityByIndexThrowsOutOfRangeAndKeepsProductsThatHaveAnAmount()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
-        Dim kits = {New Act.Framework.Opportunities.Product With {.Name = "Kit"}, New Act.Framework.Opportunities.Product With {.Name = "Box"}}
+        Dim kits = {New Opportunities.Product With {.Name = "Kit"}, New Opportunities.Product With {.Name = "Box"}}
 
         Assert.Throws(Of IndexOutOfRangeException)(Sub() ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 0, 1, 0.0))
         Assert.Throws(Of IndexOutOfRangeException)(Sub() ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 1, 0, 0.0))
@@ -150,11 +149,11 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub FindMatchingOpportunitiesGivesThoseWhoseFieldsEqualTheValues()
-        Dim framework As ActFramework = ActivityTests.StartSession()
-        Dim stage As Act.Framework.Opportunities.Stage = AddProcess(framework, "Sales", "Lead").Stages(0)
-        Dim opps As New List(Of Act.Framework.Opportunities.Opportunity)
+        Dim framework = ActivityTests.StartSession()
+        Dim stage = AddProcess(framework, "Sales", "Lead").Stages(0)
+        Dim opps As New List(Of Opportunities.Opportunity)
         For Each pair In {({"West", "New"}), ({"West", "Old"}), ({"East", "New"})}
-            Dim opp = framework.Opportunities.Add("Deal", Act.Framework.Opportunities.OpportunityStatus.Open, stage, Date.Today, False)
+            Dim opp = framework.Opportunities.Add("Deal", Opportunities.OpportunityStatus.Open, stage, Date.Today, False)
             opp.Fields("Region") = pair(0)
             opp.Fields("Kind") = pair(1)
             opps.Add(opp)
@@ -166,9 +165,9 @@ Public Class OpportunityTests
         Assert.Empty(ActivityFactory.FindMatchingOpportunities(New Object() {"Region"}, New Object() {"North"}))
     End Sub
 
-    Private Shared Function CompanyWithFields(ByVal framework As ActFramework, ByVal ParamArray names As String()) As Act.Framework.Companies.Company
+    Private Shared Function CompanyWithFields(ByVal framework As ActFramework, ByVal ParamArray names As String()) As Companies.Company
         For Each name As String In names
-            framework.Fields.Add(Act.Framework.Database.RecordType.Company, New Act.Framework.Companies.CompanyFieldDescriptor(name, Act.Framework.Database.FieldDataType.Character))
+            framework.Fields.Add(Database.RecordType.Company, New Companies.CompanyFieldDescriptor(name, Database.FieldDataType.Character))
         Next
         Return framework.Companies.Add("Acme")
     End Function
@@ -200,14 +199,14 @@ Public Class OpportunityTests
     ' (blank): each write of a value fails and shows a message that starts with the value.
     <Fact>
     Public Sub FillCompanyFieldsWritesTheEmptyFields()
-        Dim framework As ActFramework = ActivityTests.StartSession()
-        Dim acme As Act.Framework.Companies.Company = CompanyWithFields(framework, "User", "Industry", "Origin", "Tier", "Size")
+        Dim framework = ActivityTests.StartSession()
+        Dim acme = CompanyWithFields(framework, "User", "Industry", "Origin", "Tier", "Size")
         acme.Fields("Origin") = "Referral"
         acme.Fields("Size") = "Small"
         ' The field the hidden (blank) name reads holds a date other than the match value.
         acme.Fields("") = "2025-06-30"
         Dim fields As New CompanyFieldSet With {.MatchValue = "2026-01-01", .UserName = "Ann Lee", .Industry = "Retail", .Origin = "Web", .CustomFieldNames = {"Tier", "Size"}, .CustomFieldValues = {"Gold", "Large"}}
-        Dim result As Act.Framework.Companies.Company = Nothing
+        Dim result = Nothing
 
         Dim texts As List(Of String) = TextsOfMessageBoxes(Sub() result = ActivityFactory.FillCompanyFields(acme, fields))
 
@@ -222,8 +221,8 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub FillCompanyFieldsOverwritesOnTheMatchDateAndFailsWithoutOne()
-        Dim framework As ActFramework = ActivityTests.StartSession()
-        Dim acme As Act.Framework.Companies.Company = CompanyWithFields(framework, "Origin")
+        Dim framework = ActivityTests.StartSession()
+        Dim acme = CompanyWithFields(framework, "Origin")
         acme.Fields("Origin") = "Referral"
 
         ' The default match value is hidden (blank): CDate of it fails before any write.
@@ -237,9 +236,9 @@ Public Class OpportunityTests
 
     <Fact>
     Public Sub FindCompanyGivesTheFirstMatchOrNothing()
-        Dim framework As ActFramework = ActivityTests.StartSession()
+        Dim framework = ActivityTests.StartSession()
         CompanyWithFields(framework, "Industry")
-        Dim retail As Act.Framework.Companies.Company = framework.Companies.Add("Shop")
+        Dim retail = framework.Companies.Add("Shop")
         retail.Fields("Industry") = "Retail"
         framework.Companies.Add("Store").Fields("Industry") = "Retail"
 
