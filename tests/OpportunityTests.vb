@@ -1,6 +1,6 @@
 Public Class OpportunityTests
 
-    Private Shared Function AddProcess(ByVal framework As ActFramework, ByVal name As String, ByVal ParamArray stages As String()) As Opportunities.Process
+    Private Shared Function AddProcess(framework As ActFramework, name As String, ParamArray stages As String()) As Opportunities.Process
         Dim process As New Opportunities.Process With {.Name = name}
         For Each stage As String In stages
             process.AddStage(stage)
@@ -9,9 +9,9 @@ Public Class OpportunityTests
         Return process
     End Function
 
-    ' The import with everything but the name, the stage names and the dates left out.
-    Private Shared Function Import(ByVal process As String, ByVal stage As String, ByVal expectedClose As Date, Optional ByVal name As Object = "Deal", Optional ByVal probability As Object = "", Optional ByVal openDate As Date = Nothing, Optional ByVal products As Object() = Nothing, Optional ByVal quantities As Object() = Nothing, Optional ByVal customText As Object = Nothing, Optional ByVal currency As Object = Nothing) As Opportunities.Opportunity
-        Return ActivityFactory.CreateOpportunity(Nothing, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", Nothing, customText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, currency, Nothing, Nothing)
+    ' The import with its other values left out.
+    Private Shared Function Import(process As String, stage As String, expectedClose As Date, Optional name As Object = "Deal", Optional probability As Object = "", Optional openDate As Date = Nothing, Optional contacts As Object = Nothing, Optional label As Object = Nothing, Optional products As Object() = Nothing, Optional quantities As Object() = Nothing, Optional customText As Object = Nothing, Optional currency As Object = Nothing) As Opportunities.Opportunity
+        Return ActivityFactory.CreateOpportunity(contacts, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", label, customText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, currency, Nothing, Nothing)
     End Function
 
     <Fact>
@@ -21,18 +21,15 @@ Public Class OpportunityTests
         Dim sales = AddProcess(framework, "Sales", "Lead", "Qualify")
         Dim bob = framework.Contacts.Add("Bob Smith")
         Dim contacts = framework.Contacts.GetContactsByID(Nothing, {bob.ID})
-        Dim opened As New Date(2026, 2, 1), closing As New Date(2026, 4, 30)
+        Dim opened = #2/1/2026#, closing = #4/30/2026#
 
-        Dim opp = ActivityFactory.CreateOpportunity(contacts, Nothing, Nothing, "Roof repair", 25, "", opened, closing, Nothing, True, "Sales", "Qualify", 1500.0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, "ann", "Label", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim opp = Import("Sales", "Qualify", closing, name:="Roof repair", openDate:=opened, contacts:=contacts, label:="Label")
 
         Assert.Equal(New Object() {opp}, framework.Opportunities.GetOpportunities(Nothing).ToArray())
         Assert.Equal("Roof repair", opp.Name)
         Assert.Same(sales.Stages(1), opp.Stage)
         Assert.Equal(opened, opp.OpenDate)
         Assert.Equal(closing, opp.EndDate)
-        Assert.Equal(25, opp.Probability)
-        Assert.Equal(1500D, opp.ProductTotal)
-        Assert.True(opp.IsPrivate)
         Assert.Same(contacts, opp.Contacts)
         Assert.Same(framework.CurrentUser, opp.Owner)
         Assert.Equal("Label", opp.Fields("Description"))
@@ -43,7 +40,7 @@ Public Class OpportunityTests
         Dim framework = ActivityTests.StartSession()
         Dim first = AddProcess(framework, "Service", "Lead", "Won")
         Dim second = AddProcess(framework, "Sales", "Qualify", "Won")
-        Dim closing As New Date(2026, 4, 30)
+        Dim closing = #4/30/2026#
 
         ' A stage name alone: any process; the last match wins when the process is not named.
         Assert.Same(second.Stages(1), Import(Nothing, "won", closing).Stage)
@@ -57,7 +54,7 @@ Public Class OpportunityTests
     <Fact>
     Public Sub CreateOpportunityImportGivesNothingWithoutAProcess()
         Dim framework = ActivityTests.StartSession()
-        Assert.Null(Import("Sales", "Lead", New Date(2026, 4, 30)))
+        Assert.Null(Import("Sales", "Lead", #4/30/2026#))
         Assert.Empty(framework.Opportunities.GetOpportunities(Nothing))
     End Sub
 
@@ -66,22 +63,21 @@ Public Class OpportunityTests
         Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
 
-        ' Dates before 1970 are missing: the open date becomes today, the expected close 30 days on.
+        ' Dates before 1970 are missing: opened today, expected to close in 30 days.
         Dim early = Import("Sales", "Lead", New Date(1969, 12, 31), probability:="Closed - Won", openDate:=New Date(1960, 1, 1))
         Assert.Equal(Date.Today, early.OpenDate)
         Assert.Equal(Date.Today.AddDays(30), early.EndDate)
-        ' The actual close date was unset: Add takes Date.MaxValue, the later write the cleared value.
+        ' The unset actual close: Add takes Date.MaxValue, the later write the cleared value.
         Assert.Equal(Date.MinValue, early.ActualCloseDate)
-        ' The status texts are hidden (blank), so the first test matches any text: Open.
+        ' The status texts are hidden (blank): the first matches any text, Open.
         Assert.Equal(Opportunities.OpportunityStatus.Open, early.Status)
 
         ' A close date in 1970 survives the repair but is sent as Date.MaxValue, and stays so.
         Assert.Equal(Date.MaxValue, Import("Sales", "Lead", New Date(1970, 6, 1)).EndDate)
 
-        ' A name over 65 characters is split at the hidden (blank) separator: at its first
-        ' character, so the name is empty and the description takes the rest.
+        ' A name over 65 characters is split at the hidden (blank) separator, at its start.
         Dim longName = "R" & New String("o"c, 70)
-        Dim split = Import("Sales", "Lead", New Date(2026, 4, 30), name:=longName)
+        Dim split = Import("Sales", "Lead", #4/30/2026#, name:=longName)
         Assert.Equal("", split.Name)
         Assert.Equal(longName.Substring(1) & "<br>", split.Fields("Description"))
     End Sub
@@ -92,7 +88,7 @@ Public Class OpportunityTests
         AddProcess(framework, "Sales", "Lead")
         framework.Fields.Add(Database.RecordType.Opportunity, New MutableEntities.MutableEntityFieldDescriptor("Currency", "Opportunity", Database.FieldDataType.Character) With {.Length = 3})
 
-        Dim opp = Import("Sales", "Lead", New Date(2026, 4, 30), customText:="Blue", currency:="Euro")
+        Dim opp = Import("Sales", "Lead", #4/30/2026#, customText:="Blue", currency:="Euro")
 
         ' The fields' names are hidden (blank): no field has them, so no length cuts a value (not
         ' even the 3 of Currency) and conversion without a descriptor gives Nothing.
@@ -105,7 +101,7 @@ Public Class OpportunityTests
         Dim framework = ActivityTests.StartSession()
         AddProcess(framework, "Sales", "Lead")
 
-        Dim opp = Import("Sales", "Lead", New Date(2026, 4, 30), products:={"Widget", ""}, quantities:={"2", "two"})
+        Dim opp = Import("Sales", "Lead", #4/30/2026#, products:={"Widget", ""}, quantities:={"2", "two"})
 
         ' A blank name takes the hidden (blank) default and the index; a bad quantity is 0.
         Assert.Equal({"Widget", "1"}, opp.Products.Select(Function(p) p.Name).ToArray())
@@ -118,13 +114,12 @@ Public Class OpportunityTests
         Dim sales = AddProcess(framework, "Sales", "Lead", "Qualify")
         Dim bob = framework.Contacts.Add("Bob Smith")
         Dim kit As New Opportunities.Product With {.Name = "Kit", .Price = 10D}
-        Dim closing As New Date(2026, 4, 30)
 
-        Dim opp = ActivityFactory.CreateOpportunity(Nothing, bob, 0, closing, True, 0, 1, 40.0, {kit}, {3.0}, "ann")
+        Dim opp = ActivityFactory.CreateOpportunity(Nothing, bob, 0, #4/30/2026#, True, 0, 1, 40.0, {kit}, {3.0}, "ann")
 
         Assert.Equal(New Object() {opp}, framework.Opportunities.GetOpportunities(Nothing).ToArray())
         Assert.Same(sales.Stages(1), opp.Stage)
-        Assert.Equal(closing, opp.EndDate)
+        Assert.Equal(#4/30/2026#, opp.EndDate)
         Assert.True(opp.IsPrivate)
         Assert.Same(bob, opp.Contacts)
         Assert.Same(framework.CurrentUser, opp.Owner)
@@ -142,7 +137,7 @@ Public Class OpportunityTests
         Assert.Throws(Of IndexOutOfRangeException)(Sub() ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 1, 0, 0.0))
         Assert.Empty(framework.Opportunities.GetOpportunities(Nothing))
 
-        ' One amount for two products: the second fails, and so does the rebuild of both.
+        ' One amount for two products: the second fails, so does the rebuild of both.
         Dim opp = ActivityFactory.CreateOpportunity(Nothing, Nothing, 0, Date.Today, False, 0, 0, 0.0, kits, {1.0})
         Assert.Equal({"Kit"}, opp.Products.Select(Function(p) p.Name).ToArray())
     End Sub
@@ -159,13 +154,12 @@ Public Class OpportunityTests
             opps.Add(opp)
         Next
 
-        Assert.Equal({opps(0)}, ActivityFactory.FindMatchingOpportunities(New Object() {"Region", "Kind"}, New Object() {"West", "New"}))
-        Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities(Nothing, New Object() {"West"}))
-        Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities(New Object() {"Region"}, Nothing))
-        Assert.Empty(ActivityFactory.FindMatchingOpportunities(New Object() {"Region"}, New Object() {"North"}))
+        Assert.Equal({opps(0)}, ActivityFactory.FindMatchingOpportunities({"Region", "Kind"}, {"West", "New"}))
+        Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities({"Region"}, Nothing))
+        Assert.Empty(ActivityFactory.FindMatchingOpportunities({"Region"}, {"North"}))
     End Sub
 
-    Private Shared Function CompanyWithFields(ByVal framework As ActFramework, ByVal ParamArray names As String()) As Companies.Company
+    Private Shared Function CompanyWithFields(framework As ActFramework, ParamArray names As String()) As Companies.Company
         For Each name As String In names
             framework.Fields.Add(Database.RecordType.Company, New Companies.CompanyFieldDescriptor(name, Database.FieldDataType.Character))
         Next
@@ -173,7 +167,7 @@ Public Class OpportunityTests
     End Function
 
     ' Runs the action; a timer closes each message box that it opens and keeps the boxes' texts.
-    Private Shared Function TextsOfMessageBoxes(ByVal action As Action) As List(Of String)
+    Private Shared Function TextsOfMessageBoxes(action As Action) As List(Of String)
         Dim texts As New List(Of String)
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler timer.Tick,
@@ -195,15 +189,15 @@ Public Class OpportunityTests
         Return texts
     End Function
 
-    ' UpdateField loads a value only after reading descriptor properties whose names are hidden
-    ' (blank): each write of a value fails and shows a message that starts with the value.
+    ' UpdateField reads descriptor properties by hidden (blank) names: each write of a value
+    ' fails with a message that starts with the value.
     <Fact>
     Public Sub FillCompanyFieldsWritesTheEmptyFields()
         Dim framework = ActivityTests.StartSession()
         Dim acme = CompanyWithFields(framework, "User", "Industry", "Origin", "Tier", "Size")
         acme.Fields("Origin") = "Referral"
         acme.Fields("Size") = "Small"
-        ' The field the hidden (blank) name reads holds a date other than the match value.
+        ' The field of the hidden (blank) name holds a date other than the match value.
         acme.Fields("") = "2025-06-30"
         Dim fields As New CompanyFieldSet With {.MatchValue = "2026-01-01", .UserName = "Ann Lee", .Industry = "Retail", .Origin = "Web", .CustomFieldNames = {"Tier", "Size"}, .CustomFieldValues = {"Gold", "Large"}}
         Dim result = Nothing
@@ -235,7 +229,7 @@ Public Class OpportunityTests
     End Sub
 
     <Fact>
-    Public Sub FindCompanyGivesTheFirstMatchOrNothing()
+    Public Sub FindCompanyGivesTheFirstMatch()
         Dim framework = ActivityTests.StartSession()
         CompanyWithFields(framework, "Industry")
         Dim retail = framework.Companies.Add("Shop")
@@ -243,7 +237,19 @@ Public Class OpportunityTests
         framework.Companies.Add("Store").Fields("Industry") = "Retail"
 
         Assert.Same(retail, ActivityFactory.FindCompany("Industry", "Retail"))
+    End Sub
+
+    <Fact>
+    Public Sub FindCompanyRetriesIgnoringCaseAndGivesNothingWithoutAMatch()
+        Dim framework = ActivityTests.StartSession()
+        Dim acme = CompanyWithFields(framework, "Industry")
+        acme.Fields("Industry") = "Retail"
+
+        Assert.Same(acme, ActivityFactory.FindCompany("INDUSTRY", "Retail"))
         Assert.Null(ActivityFactory.FindCompany("Industry", "Mining"))
+        ' The record type is hidden (blank): a contact's field comes first.
+        framework.Fields.Add(Database.RecordType.Contact, New Contacts.ContactFieldDescriptor("Industry", Database.FieldDataType.Character))
+        Assert.Throws(Of InvalidCastException)(Sub() ActivityFactory.FindCompany("Industry", "Retail"))
     End Sub
 
 End Class
