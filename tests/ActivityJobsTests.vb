@@ -40,25 +40,6 @@ Public Class ActivityJobsTests
         Return Fw.Activities.GetActivities(New ActivitySortCriteria(New ActivityFieldDescriptor(ActivityField.StartTime), 0), Nothing, Start.AddDays(-1), Start.AddDays(1)).ToArray()
     End Function
 
-    ' Runs the action; a timer closes its message box and keeps the box's text.
-    Private Shared Function TextOfMessageBox(action As Action) As String
-        Dim text As String = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-            For Each box As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                Dim field = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                If field IsNot Nothing Then text = CStr(field.GetValue(box)) : box.Close()
-            Next
-        End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-        Return text
-    End Function
-
     <Fact>
     Public Sub RecordHistoryWithAttachmentSavesTheFileOnANewHistory()
         Fw.Histories.HistoryTypes.Add(New Histories.HistoryType With {.Name = "Call"})

@@ -167,28 +167,6 @@ Public Class OpportunityTests
     End Function
 
     ' Runs the action; a timer closes each message box that it opens and keeps the boxes' texts.
-    Private Shared Function TextsOfMessageBoxes(action As Action) As List(Of String)
-        Dim texts As New List(Of String)
-        Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                For Each box As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                    Dim field = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                    If field IsNot Nothing Then
-                        texts.Add(CStr(field.GetValue(box)))
-                        box.Close()
-                    End If
-                Next
-            End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-        Return texts
-    End Function
-
     ' UpdateField reads descriptor properties by hidden (blank) names: each write of a value
     ' fails with a message that starts with the value.
     <Fact>

@@ -2,29 +2,6 @@ Public Class SystemTests
 
     Private Declare Function unshare Lib "libc" (ByVal flags As Integer) As Integer
 
-    ' Runs the action; a timer closes the message box that it opens and keeps the box's text.
-    Private Shared Function TextOfMessageBox(ByVal action As Action) As String
-        Dim text As String = Nothing
-        Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                For Each box As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                    Dim field = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                    If field IsNot Nothing Then
-                        text = CStr(field.GetValue(box))
-                        box.Close()
-                    End If
-                Next
-            End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-        Return text
-    End Function
-
     Private Shared Function Headers(ByVal view As ListView) As String()
         Return view.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text).ToArray()
     End Function

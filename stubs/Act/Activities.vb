@@ -32,7 +32,6 @@ Namespace Act.Framework.Activities
 
     Public Class ActivityPriority
         Public Property Name As String
-        Public Property Level As StandardActivityPriority
     End Class
 
     Public Class ActivityRecurSpec
@@ -160,14 +159,6 @@ Namespace Act.Framework.Activities
                 Companies = value
             End Set
         End Property
-        Public Property AssociatedOpportunityList As Object
-            Get
-                Return Opportunities
-            End Get
-            Set(ByVal value As Object)
-                Opportunities = value
-            End Set
-        End Property
 
         Public Sub Save()
             Update()
@@ -265,7 +256,7 @@ Namespace Act.Framework.Activities
             Else
                 level = CType(priority, StandardActivityPriority)
             End If
-            Return New ActivityPriority With {.Name = level.ToString(), .Level = level}
+            Return New ActivityPriority With {.Name = level.ToString()}
         End Function
 
         Public Function GetActivityType(ByVal type As StandardActivityType) As ActivityType

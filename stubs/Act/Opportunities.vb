@@ -56,7 +56,6 @@ Namespace Act.Framework.Opportunities
         Public Property Price As Decimal
         Public Property Cost As Decimal
         Public Property Budget As Decimal
-        Public Property Discount As Decimal
         Public Property Total As Decimal
     End Class
 
@@ -133,15 +132,10 @@ Namespace Act.Framework.Opportunities
     End Class
 
     Public Class OpportunityList
-        Inherits DataList(Of IData)
+        Inherits RecordList(Of Opportunity)
         Public Sub New(ByVal items As IEnumerable)
-            MyBase.New(items.Cast(Of IData)())
+            MyBase.New(items)
         End Sub
-        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Opportunity
-            Get
-                Return CType(MyBase.Item(index), Opportunity)
-            End Get
-        End Property
     End Class
 
     Public Class OpportunityManager

@@ -56,15 +56,10 @@ Namespace Act.Framework.Contacts
     End Class
 
     Public Class ContactList
-        Inherits DataList(Of IData)
+        Inherits RecordList(Of Contact)
         Public Sub New(ByVal items As IEnumerable)
-            MyBase.New(items.Cast(Of IData)())
+            MyBase.New(items)
         End Sub
-        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Contact
-            Get
-                Return CType(MyBase.Item(index), Contact)
-            End Get
-        End Property
     End Class
 
     Public Class ContactFieldDescriptor
@@ -94,15 +89,10 @@ Namespace Act.Framework.Companies
     End Class
 
     Public Class CompanyList
-        Inherits DataList(Of IData)
+        Inherits RecordList(Of Company)
         Public Sub New(ByVal items As IEnumerable)
-            MyBase.New(items.Cast(Of IData)())
+            MyBase.New(items)
         End Sub
-        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Company
-            Get
-                Return CType(MyBase.Item(index), Company)
-            End Get
-        End Property
     End Class
 
     Public Class CompanyFieldDescriptor
@@ -119,15 +109,10 @@ Namespace Act.Framework.Groups
     End Class
 
     Public Class GroupList
-        Inherits DataList(Of IData)
+        Inherits RecordList(Of Group)
         Public Sub New(ByVal items As IEnumerable)
-            MyBase.New(items.Cast(Of IData)())
+            MyBase.New(items)
         End Sub
-        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As Group
-            Get
-                Return CType(MyBase.Item(index), Group)
-            End Get
-        End Property
     End Class
 
     Public Class GroupFieldDescriptor

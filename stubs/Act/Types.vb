@@ -16,6 +16,19 @@ Namespace Act.Shared.Collections
         End Sub
     End Class
 
+    ''' <summary>Records of one kind, read by index as that kind.</summary>
+    Public Class RecordList(Of T As IData)
+        Inherits DataList(Of IData)
+        Public Sub New(ByVal items As IEnumerable)
+            MyBase.New(items.Cast(Of IData)())
+        End Sub
+        Default Public Shadows ReadOnly Property Item(ByVal index As Integer) As T
+            Get
+                Return CType(MyBase.Item(index), T)
+            End Get
+        End Property
+    End Class
+
     Public Class SortCriteria
         Public ReadOnly Property Field As PropertyDescriptor
         Public ReadOnly Property Direction As ListSortDirection
