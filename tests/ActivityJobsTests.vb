@@ -161,6 +161,10 @@ Public Class ActivityJobsTests
         Dim saved = Stored().Single()
         Assert.Equal(New Object() {Fw.CalendarDelegates.GetValue(carl.ID), bob, "Meeting", "Agenda", "Result", "High", False}, {saved.Grantor, Items(saved.Regarding).Single(), saved.ActivityType.Name, saved.Details, saved.LookupResultValue, saved.Priority.Name, saved.IsTimeless})
         Assert.Equal(Items(links), Items(saved.Companies, saved.Groups, saved.Opportunities))
+
+        ' An unknown priority leaves the template's own.
+        Assert.True(TryCreateActivity(New Contacts.ContactList({bob}), Nothing, Nothing, Start, Start, Nothing, 0, assignedUser:="carl jones", actPriority:="Urgent"))
+        Assert.Null(Stored().Last().Priority)
     End Sub
 
     <Fact>

@@ -45,10 +45,14 @@ Public Class CriteriaTests
 
     <Fact>
     Public Sub FindContactComparesYesNoAndDateFieldsAndSearchesEmptyOrNot()
-        Session()
+        Session().Fields.Add(Database.RecordType.Contact, New Contacts.ContactFieldDescriptor("BinderKey_Born", Database.FieldDataType.DateOnly))
+        People(0).Fields("BinderKey_Born") = New Date(1990, 5, 1)
         Assert.Equal({"Bob"}, Names(ActivityFactory.FindContact("Active", True), "FullName"))
         Assert.Equal({"Ann Lee", "Cy", "Dee", "Eve"}, Names(ActivityFactory.FindContact("Active", "False"), "FullName"))
         Assert.Equal({"Bob"}, Names(ActivityFactory.FindContact("Birthday", New Date(1990, 5, 1)), "FullName"))
+        ' An empty date is neither before nor after a date.
+        Assert.Equal({"Bob"}, Names(ActivityFactory.FindContact("Birthday", New Date(2019, 1, 1), Lookups.OperatorEnum.LessThan), "FullName"))
+        Assert.Equal({"Bob"}, Names(ActivityFactory.FindContacts(New Object() {"BinderKey_Born"}, New Object() {New Date(2019, 1, 1)}, B(0), B(4), B(0), B(0)), "FullName"))
         Assert.Equal({"Ann Lee", "Cy", "Dee", "Eve"}, Names(ActivityFactory.FindContact("Birthday", Nothing, CType(100, Lookups.OperatorEnum)), "FullName"))
         Assert.Equal({"Bob"}, Names(ActivityFactory.FindContact("Birthday", Nothing, CType(101, Lookups.OperatorEnum)), "FullName"))
     End Sub

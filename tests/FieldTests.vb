@@ -107,6 +107,18 @@ Public Class FieldTests
         Assert.Equal("#,##0.00", ActivityFactory.GetMaskValue("Budget", company))
         Assert.Equal(10, ActivityFactory.GetDecimalPrecision("Budget", company))
         Assert.Equal(2, ActivityFactory.GetDecimalScale("Budget", company))
+
+        ' A default given as a number is kept as its text.
+        Assert.True(ActivityFactory.CreateFieldDefinition("Seats", company, ActivityFactory.ColumnPosition.Number, False, False, False, False, Nothing, 4, 10, "", 0, 0))
+        Assert.Equal("10", Attribute(Of DefaultValueAttribute)(Field(framework, RecordType.Company, "Seats")).Value)
+        ' A name is taken per record type: a contact's Budget is a field of its own, a second
+        ' company Budget is refused and the first keeps its settings.
+        Assert.True(ActivityFactory.CreateFieldDefinition("Budget", ActivityFactory.RecordContext.Contact, ActivityFactory.ColumnPosition.Memo, False, False, False, False, Nothing, 5, "", "", 0, 0))
+        Assert.Equal(11, CInt(Field(framework, RecordType.Contact, "Budget").DataType))
+        Assert.ThrowsAny(Of Exception)(Function() ActivityFactory.CreateFieldDefinition("Budget", company, ActivityFactory.ColumnPosition.Memo, False, False, False, False, Nothing, 5, "", "", 0, 0))
+        Assert.Same(budget, Field(framework, RecordType.Company, "Budget"))
+        Assert.Equal({8, 12}, {CInt(budget.DataType), Attribute(Of LengthAttribute)(budget).Length})
+        Assert.True(budget.IsRequired)
     End Sub
 
     <Fact>

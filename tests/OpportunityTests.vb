@@ -10,8 +10,8 @@ Public Class OpportunityTests
     End Function
 
     ' The import with its other values left out.
-    Private Shared Function Import(process As String, stage As String, expectedClose As Date, Optional name As Object = "Deal", Optional probability As Object = "", Optional openDate As Date = Nothing, Optional contacts As Object = Nothing, Optional label As Object = Nothing, Optional products As Object() = Nothing, Optional quantities As Object() = Nothing, Optional customText As Object = Nothing, Optional currency As Object = Nothing) As Opportunities.Opportunity
-        Return ActivityFactory.CreateOpportunity(contacts, Nothing, Nothing, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", label, customText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, currency, Nothing, Nothing)
+    Private Shared Function Import(process As String, stage As String, expectedClose As Date, Optional name As Object = "Deal", Optional probability As Object = "", Optional openDate As Date = Nothing, Optional contacts As Object = Nothing, Optional label As Object = Nothing, Optional products As Object() = Nothing, Optional quantities As Object() = Nothing, Optional customText As Object = Nothing, Optional currency As Object = Nothing, Optional groups As Object = Nothing, Optional companies As Object = Nothing) As Opportunities.Opportunity
+        Return ActivityFactory.CreateOpportunity(contacts, groups, companies, name, 25, probability, openDate, expectedClose, Nothing, False, process, stage, 1500.0, products, Nothing, Nothing, quantities, Nothing, Nothing, Nothing, "ann", label, customText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, currency, Nothing, Nothing)
     End Function
 
     <Fact>
@@ -22,8 +22,9 @@ Public Class OpportunityTests
         Dim bob = framework.Contacts.Add("Bob Smith")
         Dim contacts = framework.Contacts.GetContactsByID(Nothing, {bob.ID})
         Dim opened = #2/1/2026#, closing = #4/30/2026#
+        Dim team As New Groups.GroupList({framework.Groups.Add("Team")}), acme As New Companies.CompanyList({framework.Companies.Add("Acme")})
 
-        Dim opp = Import("Sales", "Qualify", closing, name:="Roof repair", openDate:=opened, contacts:=contacts, label:="Label")
+        Dim opp = Import("Sales", "Qualify", closing, name:="Roof repair", openDate:=opened, contacts:=contacts, label:="Label", groups:=team, companies:=acme)
 
         Assert.Equal(New Object() {opp}, framework.Opportunities.GetOpportunities(Nothing).ToArray())
         Assert.Equal("Roof repair", opp.Name)
@@ -31,6 +32,7 @@ Public Class OpportunityTests
         Assert.Equal(opened, opp.OpenDate)
         Assert.Equal(closing, opp.EndDate)
         Assert.Same(contacts, opp.Contacts)
+        Assert.Equal(New Object() {team, acme}, {opp.Groups, opp.Companies})
         Assert.Same(framework.CurrentUser, opp.Owner)
         Assert.Equal("Label", opp.Fields("Description"))
     End Sub
@@ -147,14 +149,15 @@ Public Class OpportunityTests
         Dim framework = ActivityTests.StartSession()
         Dim stage = AddProcess(framework, "Sales", "Lead").Stages(0)
         Dim opps As New List(Of Opportunities.Opportunity)
-        For Each pair In {({"West", "New"}), ({"West", "Old"}), ({"East", "New"})}
-            Dim opp = framework.Opportunities.Add("Deal", Opportunities.OpportunityStatus.Open, stage, Date.Today, False)
+        For Each pair In {({"West", "New", "Deal A"}), ({"West", "Old", "Deal B"}), ({"East", "New", "Deal C"})}
+            Dim opp = framework.Opportunities.Add(pair(2), Opportunities.OpportunityStatus.Open, stage, Date.Today, False)
             opp.Fields("Region") = pair(0)
             opp.Fields("Kind") = pair(1)
             opps.Add(opp)
         Next
 
         Assert.Equal({opps(0)}, ActivityFactory.FindMatchingOpportunities({"Region", "Kind"}, {"West", "New"}))
+        Assert.Equal({opps(1)}, ActivityFactory.FindMatchingOpportunities({"Name"}, {"Deal B"}))
         Assert.Equal(opps.ToArray(), ActivityFactory.FindMatchingOpportunities({"Region"}, Nothing))
         Assert.Empty(ActivityFactory.FindMatchingOpportunities({"Region"}, {"North"}))
     End Sub

@@ -195,10 +195,23 @@ Public Class UpdateFieldTests
         Sql("INSERT INTO BNItem (iCodeSpace, iTableName, lName, lCodeName) VALUES ('cs', 'ColorNames', 'dbo.ColorText.Label', 'dbo.ColorText.Code')")
         Sql("CREATE TABLE ColorText (Code nvarchar(10), Label nvarchar(50))")
         Sql("INSERT INTO ColorText (Code, Label) VALUES ('R', 'Red')")
-        ActivityFactory.EntryList = New EntryCatalog.CatalogEntry() {New EntryCatalog.CatalogEntry("Color", Nothing) With {
-            .IPv4Address = "dep", .Field = New Act.Framework.Contacts.ContactFieldDescriptor("Color", Act.Framework.Database.FieldDataType.Text)}}
+        ' With a type (lType), the linked table is matched on its column value and the type column.
+        Sql("INSERT INTO BNTable (lCodeName, lName, lCodeSpace, lBNTableName, Deployment) VALUES ('Tints', 'TintNames', 'ts', 'system.string Translations', 'typed')")
+        Sql("INSERT INTO BNItem (iCodeSpace, iTableName, lName, lType, iCodeName) VALUES ('ts', 'TintNames', 'dbo.Colours.name', 'paint', 'dbo.Colours.kind')")
+        Sql("CREATE TABLE Colours (value nvarchar(10), name nvarchar(50), kind nvarchar(10))")
+        Sql("INSERT INTO Colours (value, name, kind) VALUES ('R', 'Red', 'paint')")
+        ' Without a BNItem row, the code table itself is matched on its column value.
+        Sql("INSERT INTO BNTable (lCodeName, lName, lCodeSpace, lBNTableName, Deployment) VALUES ('Shapes', 'name', 'ss', 'system.string Translations', 'plain')")
+        Sql("CREATE TABLE Shapes (value nvarchar(10), name nvarchar(50))")
+        Sql("INSERT INTO Shapes (value, name) VALUES ('T', 'Triangle')")
+        Dim text As New Act.Framework.Contacts.ContactFieldDescriptor("Color", Act.Framework.Database.FieldDataType.Text)
+        ActivityFactory.EntryList = New EntryCatalog.CatalogEntry() {New EntryCatalog.CatalogEntry("Color", Nothing) With {.IPv4Address = "dep", .Field = text},
+            New EntryCatalog.CatalogEntry("Tint", Nothing) With {.IPv4Address = "typed", .Field = text},
+            New EntryCatalog.CatalogEntry("Shape", Nothing) With {.IPv4Address = "plain", .Field = text}}
         Try
             Assert.Equal("Red", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Color"))
+            Assert.Equal("Red", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Tint"))
+            Assert.Equal("Triangle", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "T"}, "Shape"))
             Assert.Equal("", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "G"}, "Color"))
             Assert.Null(ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Size"))
         Finally

@@ -252,7 +252,7 @@ Namespace Act.Framework.Activities
         Public Function GetActivityPriority(ByVal priority As Object) As ActivityPriority
             Dim level As StandardActivityPriority
             If TypeOf priority Is String Then
-                If Not [Enum].TryParse(CStr(priority), True, level) Then level = StandardActivityPriority.Low
+                If Not [Enum].TryParse(CStr(priority), True, level) Then Return Nothing
             Else
                 level = CType(priority, StandardActivityPriority)
             End If

@@ -264,10 +264,13 @@ Namespace Act.Framework.Database
             Descriptors.Add(field)
         End Sub
 
-        ''' <summary>Saves a changed definition; only allowed while the database is locked.</summary>
+        ''' <summary>Saves a changed definition, or a new one whose name its record type does not
+        ''' have yet; only allowed while the database is locked.</summary>
         Public Sub Update(ByVal field As FieldDescriptor)
             If Not Database.IsLocked Then Throw New InvalidOperationException("The database must be locked to change a field.")
-            If Not Descriptors.Contains(field) Then Descriptors.Add(field)
+            If Descriptors.Any(Function(f) f Is field) Then Return
+            If GetFields(field.RecordType)(field.Name) IsNot Nothing Then Throw New InvalidOperationException("A field named " & field.Name & " already exists.")
+            Descriptors.Add(field)
         End Sub
 
         Friend Database As DatabaseManager

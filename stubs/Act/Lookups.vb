@@ -77,7 +77,9 @@ Namespace Act.Framework.Lookups
                 End Select
             End If
             Dim order As Integer
-            If TypeOf field Is Date OrElse TypeOf wanted Is Date Then
+            Dim dateKinds As Act.Framework.Database.FieldDataType() = {Act.Framework.Database.FieldDataType.DateOnly, Act.Framework.Database.FieldDataType.TimeOnly,
+                Act.Framework.Database.FieldDataType.DateAndTime, Act.Framework.Database.FieldDataType.AnnualEvent}
+            If dateKinds.Contains(Column.FieldDescriptor.DataType) OrElse TypeOf field Is Date OrElse TypeOf wanted Is Date Then
                 If text = "" OrElse Not IsDate(wanted) Then Return [Operator] = OperatorEnum.NotEqualTo
                 order = Date.Compare(CDate(field), CDate(wanted))
             ElseIf TypeOf wanted Is Boolean Then

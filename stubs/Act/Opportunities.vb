@@ -71,6 +71,13 @@ Namespace Act.Framework.Opportunities
     Public Class Opportunity
         Inherits MutableEntity
         Public Property Name As String
+            Get
+                Return CStr(Fields("Name"))
+            End Get
+            Set(ByVal value As String)
+                Fields("Name") = value
+            End Set
+        End Property
         Public Property Status As OpportunityStatus
         Public Property Stage As Stage
         Public Property OpenDate As Date
@@ -79,6 +86,8 @@ Namespace Act.Framework.Opportunities
         Public Property Probability As Integer
         Public Property ProductTotal As Decimal
         Public Property Contacts As Object
+        Public Property Groups As Object
+        Public Property Companies As Object
         Public ReadOnly Property Products As New List(Of OpportunityProduct)
 
         ''' <summary>Sets the stage, given as a value or with the user who sets it; gives the stage.</summary>
@@ -122,6 +131,9 @@ Namespace Act.Framework.Opportunities
         Public Function Find(Of T)(ByVal name As String) As Object
             Return Items.FirstOrDefault(Function(p) p.Name = name)
         End Function
+        Public Function CreateNew() As Product
+            Return New Product
+        End Function
     End Class
 
     ''' <summary>Makes new product lines of an opportunity.</summary>
@@ -152,6 +164,8 @@ Namespace Act.Framework.Opportunities
         Public Function Add(ByVal name As String, ByVal description As String, ByVal isPrivate As Boolean, ByVal contacts As Object, ByVal stage As Stage, ByVal openDate As Date, ByVal closeDate As Date, ByVal probability As Integer, ByVal actualCloseDate As Date, ByVal revenue As Decimal, ByVal currency As Object, ByVal status As OpportunityStatus, ByVal user As Object, ByVal number As Object, ByVal referredBy As Object, ByVal customText As Object, ByVal customLongText As Object, ByVal customContact As Object, ByVal customLookup As Object, ByVal descriptionValue As Object, ByVal customValue As Object, ByVal customSource As Object, ByVal gauge As Object, ByVal products As Object, ByVal groups As Object, ByVal companies As Object, ByVal created As Date) As Opportunity
             Dim added As Opportunity = Add(name, status, stage, closeDate, isPrivate)
             added.Contacts = contacts
+            added.Groups = groups
+            added.Companies = companies
             added.OpenDate = openDate
             added.Probability = probability
             added.ActualCloseDate = actualCloseDate

@@ -78,28 +78,28 @@ Partial Module ActivityFactory
 
 			Select Case typeName
 				Case "system.string"
-					matchField = "value='"
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.int16"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.int32"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.datetime"
-					matchField = "value=#"
+					matchField = "value"
 					matchValue = fieldValue.SortValue.ToString()
 				Case "system.boolean"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.double"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.int64"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case "system.decimal", "system.single"
-					matchField = "value="
+					matchField = "value"
 					matchValue = fieldValue.Value.ToString()
 				Case Else
 					matchField = typeName & "Value"

@@ -123,7 +123,7 @@ Namespace Act.Framework.FieldUpdates
         Friend Const PARAM_ValidateFields As String = ""
         Friend Const PARAM_For As String = ""
         Friend Const PARAM_UnableToFindFieldAddToLookup As String = ""
-        Friend Const PARAM_Dot As String = ""
+        Friend Const PARAM_Dot As String = "."
         Friend Const PARAM_ForField As String = ""
         Friend Const PARAM_Rpar As String = ""
         Friend Const PARAM_AndOperandsItem As String = ""
@@ -618,7 +618,7 @@ Namespace Act.Framework.FieldUpdates
         End Function
 
         Friend Function Concat4(ByVal a As Object, ByVal b As Object, ByVal c As Object, ByVal d As Object) As String
-            Return String.Concat(a, b, c, d)
+            Return String.Concat(New Object() {a, b, c, d})
         End Function
 
         Friend Function ConcatAll(ByVal parts As String()) As String

@@ -971,7 +971,7 @@ Partial Module ActivityFactory
                             ' is set only if the save succeeds.
                             If Not bOkay3 And Not bSkip2 Then
                                 Try
-                                    Dim con As Object = CallByName(subGetAct.Products.Find(Of Act.Framework.Opportunities.OpportunityProduct)(CryptoHelper.DecryptResourceString(8410)), CryptoHelper.DecryptResourceString(8450), CallType.Get)
+                                    Dim con As Object = CallByName(CObj(subGetAct.Products).CreateNew, CryptoHelper.DecryptResourceString(8450), CallType.Get)
                                     CallByName(con, CryptoHelper.DecryptResourceString(7218), CallType.Let, 0)
                                     con.Name = sReturn
                                     CallByName(con, CryptoHelper.DecryptResourceString(7184), CallType.Let, decBasePriceValue)

@@ -126,7 +126,7 @@ Namespace Act.Framework.FieldUpdates
                 End Try
                 Try
                     If CStr(defaultValue) <> "" Then
-                        ApplyDefaultValue(fieldName, context, defaultValue)
+                        ApplyDefaultValue(fieldName, context, CStr(defaultValue))
                     End If
                 Catch ex As Exception
                 End Try
