@@ -129,6 +129,12 @@ Public Class ReportHelpersTests
         Dim wrapped As Exception = Assert.Throws(Of Exception)(Function() DataAccess.ReportHelpers.FillDataTableWithRetry(Connection(), "SELECT * FROM NoSuchTable"))
         Assert.Equal("Timeout. Command never executed: SELECT * FROM NoSuchTable", wrapped.Message)
         Assert.Contains("no such table: NoSuchTable", wrapped.InnerException.Message)
+        ' ExecuteNonQueryWithRetry gives up after ten tries in the same way.
+        Dim c As SqlConnection = Connection()
+        c.Open()
+        Dim attempt As Task(Of Integer) = Task.Run(Function() DataAccess.ReportHelpers.ExecuteNonQueryWithRetry("UPDATE NoSuchTable SET x = 1", c))
+        Assert.Throws(Of AggregateException)(Sub() attempt.Wait(60000))
+        Assert.Equal("Timeout. Command never executed: UPDATE NoSuchTable SET x = 1", attempt.Exception.InnerException.Message)
         Assert.Contains("no such table: Listview_Express", Assert.Throws(Of SqlException)(Function() DataAccess.ReportHelpers.QueryColumnValuesStrict(Connection())).Message)
         Assert.Contains("no such table: Listview_Express", Assert.Throws(Of SqlException)(Function() DataAccess.ReportHelpers.ReadColumnRows(Connection())).Message)
     End Sub
@@ -152,12 +158,17 @@ Public Class ReportHelpersTests
         table.Columns.Add("_Description")
         table.Columns.Add("_HstTypUId")
         table.Columns.Add("Note")
-        table.Columns.Add("Same")
+        table.Columns.Add("SameNote")
         Dim oldRow As DataRow = table.Rows.Add("Call", "K1", "x", "s")
         Dim newRow As DataRow = table.NewRow()
         newRow.ItemArray = {"Meeting", "K1", DBNull.Value, "s"}
         Assert.Equal("UPDATE [HistoryTypes] SET [_Description]='Meeting', [Note]=NULL WHERE [_HstTypUId]='K1'",
             DataAccess.ReportHelpers.BuildChangeSummary("HistoryTypes", oldRow, newRow, _server.DataSource, _db, "sa", "pw"))
+        ' Excluded names are whole column names.
+        Assert.Equal("UPDATE [HistoryTypes] SET [Note]=NULL WHERE [_HstTypUId]='K1'",
+            DataAccess.ReportHelpers.BuildChangeSummary("HistoryTypes", oldRow, newRow, _server.DataSource, _db, "sa", "pw", "_Description, SameNote"))
+        ' A table with no key column gives an error, not a statement without its WHERE.
+        Assert.Throws(Of ArgumentException)(Function() DataAccess.ReportHelpers.BuildChangeSummary("NoSuchTable", oldRow, newRow, _server.DataSource, _db, "sa", "pw"))
         newRow.ItemArray = oldRow.ItemArray
         Assert.Equal("-- No changes in [HistoryTypes]", DataAccess.ReportHelpers.BuildChangeSummary("HistoryTypes", oldRow, newRow, _server.DataSource, _db, "sa", "pw"))
     End Sub

@@ -82,7 +82,7 @@ Namespace DataAccess
                     sql = "INSERT INTO [" & CStr(tableName) & "] ("
 
                     For i As Integer = 0 To CType(newRow, DataRow).Table.Columns.Count - 1
-                        If Not CType(newRow, DataRow).Table.Columns(i).AutoIncrement And Not Except.Contains(CType(newRow, DataRow).Table.Columns(i).ColumnName) Then
+                        If Not CType(newRow, DataRow).Table.Columns(i).AutoIncrement And Not System.Text.RegularExpressions.Regex.IsMatch(Except, "(?<!\w)" & System.Text.RegularExpressions.Regex.Escape(CType(newRow, DataRow).Table.Columns(i).ColumnName) & "(?!\w)") Then
                             If columnNames.Count > 0 Then
                                 columnsSQL.Append(", ")
                                 valuesSQL.Append(", ")
@@ -136,7 +136,7 @@ Namespace DataAccess
                             changed = False
                         End If
 
-                        If changed And Not Except.Contains(CType(newRow, DataRow).Table.Columns(i).ColumnName) Then
+                        If changed And Not System.Text.RegularExpressions.Regex.IsMatch(Except, "(?<!\w)" & System.Text.RegularExpressions.Regex.Escape(CType(newRow, DataRow).Table.Columns(i).ColumnName) & "(?!\w)") Then
                             If changedColumns.Count > 0 Then
                                 setSQL.Append(", ")
                             End If
@@ -157,12 +157,12 @@ Namespace DataAccess
                     End If
                 End If
             Catch ex As Exception
-
+                Throw
+            Finally
+                If cnUpdate IsNot Nothing Then
+                    If cnUpdate.State = ConnectionState.Open Then cnUpdate.Close()
+                End If
             End Try
-
-            If cnUpdate IsNot Nothing Then
-                If cnUpdate.State = ConnectionState.Open Then cnUpdate.Close()
-            End If
             Return sql
         End Function
 

@@ -36,13 +36,14 @@ Namespace DataAccess
             loopCount = 0
             wox = Nothing
             Do Until success
-                ' The check is for exactly 10, so the event-log entry is written once, after the
-                ' tenth failure, and retrying then goes on with no limit. wox is always set by
-                ' then, because loopCount only grows inside the Catch.
+                ' After the tenth failure the event-log entry is written and the last error is
+                ' thrown, wrapped in one that names the command. wox is always set by then,
+                ' because loopCount only grows inside the Catch.
                 If loopCount = 10 Then
                     EventLog.WriteEntry(My.Application.Info.AssemblyName, _
                         "Timeout. Command never executed: " & CStr(sqlText) & vbTab & wox.Message & vbTab & wox.StackTrace, _
                         System.Diagnostics.EventLogEntryType.Error)
+                    Throw New System.Exception("Timeout. Command never executed: " & CStr(sqlText), wox)
                 End If
                 Try
                     ' Each attempt builds a new command on the same connection. The connection is
@@ -73,7 +74,7 @@ Namespace DataAccess
             Dim retVal As Integer
 
             ' This method owns the connection and closes and disposes it after the command
-            ' succeeds.
+            ' succeeds or fails.
             adoConn = CreateConnection(hostName, "RoleIdentifier", CStr(databaseName), CStr(userName), CStr(password), 90, 500, "")
             If adoConn.State <> ConnectionState.Open Then
                 adoConn.Open()
@@ -108,6 +109,7 @@ Namespace DataAccess
                             adoConn.Open()
                         End If
                     ElseIf Not wox.Message.Contains("Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding.") Then
+                        adoConn.Dispose()
                         Throw wox
                     End If
                 End Try
@@ -224,6 +226,7 @@ Namespace DataAccess
                                 Dim handled As Boolean = False
                                 If wox.InnerException IsNot Nothing AndAlso wox.InnerException.Message.Contains(GetString(427730)) Then
                                     handled = True
+                                    success = True
                                     myDataTable = New DataTable
                                     myDataTable.TableName = GetString(427772)
                                 End If
@@ -267,7 +270,7 @@ Namespace DataAccess
             Dim myDataTable As DataTable
             Dim retVal As DataTable
 
-            ' This method owns the connection and closes it once the table is filled.
+            ' This method owns the connection and closes it once the table is filled or the query fails.
             adoConn = CreateConnection(hostName, "RoleIdentifier", CStr(databaseName), CStr(userName), CStr(password), 90, 500, "")
             If adoConn.State <> ConnectionState.Open Then
                 adoConn.Open()
@@ -316,6 +319,7 @@ Namespace DataAccess
                                 adoConn.Open()
                             End If
                         ElseIf Not wox.Message.Contains("Timeout expired.  The timeout period elapsed prior to completion of the operation or the server is not responding.") Then
+                            adoConn.Dispose()
                             Throw wox
                         End If
                     End Try
