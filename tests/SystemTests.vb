@@ -57,6 +57,13 @@ Public Class SystemTests
 
             Assert.Equal(page, General.FetchPageText(server.Url))
         End Using
+        ' An empty page leaves no connection open.
+        Using empty As New PageServer(New Byte() {})
+            Assert.Empty(General.DownloadBytes(empty.Url))
+            Assert.Empty(General.DownloadBytesCancellable(empty.Url, 0, False))
+            Dim point As Net.ServicePoint = Net.ServicePointManager.FindServicePoint(New Uri(empty.Url))
+            Assert.True(Threading.SpinWait.SpinUntil(Function() point.CurrentConnections = 0, 5000))
+        End Using
     End Sub
 
     <Fact>

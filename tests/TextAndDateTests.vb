@@ -40,7 +40,10 @@ Public Class TextAndDateTests
     Public Sub ParseLooseDateTimeReadsEpochAndCompactDigits()
         Assert.Equal(New DateTime(2001, 9, 9, 1, 46, 40, DateTimeKind.Utc).ToLocalTime(), General.ParseLooseDateTime("1000000000"))
         Assert.Equal(New DateTime(1970, 1, 1).AddMilliseconds(100000000000000.0).ToLocalTime(), General.ParseLooseDateTime("100000000000000"))
+        Assert.Equal(New DateTime(1970, 1, 1).AddMilliseconds(1600000000000.0).ToLocalTime(), General.ParseLooseDateTime("1600000000000"))
+        ' A calendar date is read as it stands, with no time-zone shift.
         Assert.Equal(New DateTime(2020, 5, 17), General.ParseLooseDateTime("20200517"))
+        Assert.Equal(DateTimeKind.Unspecified, General.ParseLooseDateTime("20200517").Kind)
         Assert.Equal(New DateTime(2020, 1, 2), General.ParseLooseDateTime("01022020"))
         Assert.Equal(New DateTime(2020, 5, 17), General.ParseLooseDateTime("17052020"))
         Assert.Equal(New DateTime(2020, 5, 17, 8, 30, 0), General.ParseLooseDateTime("202005170830"))

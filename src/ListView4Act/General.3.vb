@@ -47,7 +47,7 @@ Partial Public Module General
                             ' local time.
                             Return d.ToLocalTime()
 
-                        ElseIf Len(es) > 14 And Len(es) < 18 And Not es.Contains("/") And Not es.Contains(":") Then
+                        ElseIf Len(es) > 12 And Len(es) < 18 And Not es.Contains("/") And Not es.Contains(":") Then
                             ' milliseconds since the epoch
                             Dim d As DateTime = CDate("1970-01-01 00:00:00")
                             d = d.AddMilliseconds(CDbl(id))
@@ -63,7 +63,7 @@ Partial Public Module General
                             ' continues with the text forms.
                             If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
                                 Dim d As DateTime = CDate(anno & "/" & mese & "/" & giorno)
-                                Return d.ToLocalTime()
+                                Return d
                             End If
 
                             ' Order decides ambiguous strings: yyyymmdd is tried first, then
@@ -74,7 +74,7 @@ Partial Public Module General
                             giorno = CInt(Mid(es, 3, 2))
                             If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
                                 Dim d As DateTime = CDate(anno & "/" & mese & "/" & giorno)
-                                Return d.ToLocalTime()
+                                Return d
                             End If
 
                             anno = CInt(Mid(es, 5, 4))
@@ -82,7 +82,7 @@ Partial Public Module General
                             giorno = CInt(Mid(es, 1, 2))
                             If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
                                 Dim d As DateTime = CDate(anno & "/" & mese & "/" & giorno)
-                                Return d.ToLocalTime()
+                                Return d
                             End If
 
                         ElseIf Len(es) = 12 Then
@@ -186,7 +186,7 @@ Partial Public Module General
                     Dim mese As Integer = CInt(Mid(es, 5, 2))
                     Dim giorno As Integer = CInt(Mid(es, 7, 2))
                     If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
-                        If UCase(Mid(es, 13, 2)) = "PM" Or Mid(es, 13, 2) = "AM" Then
+                        If UCase(Mid(es, 13, 2)) = "PM" Or UCase(Mid(es, 13, 2)) = "AM" Then
                             Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & " " & Mid(es, 13, 2))
                         End If
                         Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & ":" & Mid(es, 13, 2))
@@ -196,7 +196,7 @@ Partial Public Module General
                     mese = CInt(Mid(es, 1, 2))
                     giorno = CInt(Mid(es, 3, 2))
                     If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
-                        If UCase(Mid(es, 13, 2)) = "PM" Or Mid(es, 13, 2) = "AM" Then
+                        If UCase(Mid(es, 13, 2)) = "PM" Or UCase(Mid(es, 13, 2)) = "AM" Then
                             Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & " " & Mid(es, 13, 2))
                         End If
                         Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & ":" & Mid(es, 13, 2))
@@ -206,7 +206,7 @@ Partial Public Module General
                     mese = CInt(Mid(es, 3, 2))
                     giorno = CInt(Mid(es, 1, 2))
                     If anno > 1900 And anno < 2100 And mese > 0 And mese < 13 And giorno > 0 And giorno < 32 Then
-                        If UCase(Mid(es, 13, 2)) = "PM" Or Mid(es, 13, 2) = "AM" Then
+                        If UCase(Mid(es, 13, 2)) = "PM" Or UCase(Mid(es, 13, 2)) = "AM" Then
                             Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & " " & Mid(es, 13, 2))
                         End If
                         Return CDate(anno & "/" & mese & "/" & giorno & " " & Mid(es, 9, 2) & ":" & Mid(es, 11, 2) & ":" & Mid(es, 13, 2))

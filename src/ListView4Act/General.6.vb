@@ -81,6 +81,9 @@ Namespace ListView4Act
                     Case Else
 
                 End Select
+            Finally
+                If s IsNot Nothing Then s.Close()
+                If res IsNot Nothing Then res.Close()
             End Try
             Return l.ToArray
         End Function
@@ -153,6 +156,9 @@ Namespace ListView4Act
                     Case Else
 
                 End Select
+            Finally
+                If sm IsNot Nothing Then sm.Close()
+                If res IsNot Nothing Then res.Close()
             End Try
             Return l.ToArray
         End Function
@@ -208,6 +214,9 @@ Namespace ListView4Act
                     Case Else
                         Return ex.GetType.ToString
                 End Select
+            Finally
+                If s IsNot Nothing Then s.Close()
+                If res IsNot Nothing Then res.Close()
             End Try
             Return ""
         End Function

@@ -38,6 +38,7 @@ Partial Public Module General
             If objSubKey IsNot Nothing Then
                 ' GetValue returns an Object that is converted to Integer here; Nothing becomes 0.
                 strt = objSubKey.GetValue(KeyName)
+                objSubKey.Close()
             End If
         Catch ex As Exception
         End Try
@@ -70,6 +71,7 @@ Partial Public Module General
             objSubKey = objSubKey.OpenSubKey(Section)
             If objSubKey IsNot Nothing Then
                 strt = objSubKey.GetValue(KeyName)
+                objSubKey.Close()
             End If
             ' A missing section or value gives an empty array, but an exception earlier in the Try
             ' returns Nothing, so callers must handle both.
