@@ -180,7 +180,7 @@ Public Class ActivityJobsTests
 
         Dim listed = CreateActivity(New Contacts.ContactList({bob}), Nothing, Nothing, Start, Start, Nothing, 1, assignedUser:="carl;Dave Brown;" & eve.ID.ToString() & ";ann lee;nobody")
         Dim unknown = CreateActivity(New Contacts.ContactList({}), Nothing, Nothing, Start, Start, Nothing, 0, assignedUser:="Zed, Dave Brown")
-        Dim alone = CreateActivity(Nothing, Nothing, Nothing, Start, Start, Nothing, 0, assignedUser:="Carl Jones")
+        Dim alone = CreateActivity(Nothing, Nothing, Nothing, Start, Start, Nothing, 0, assignedUser:="Carl Jones", isPublic:=True)
 
         Assert.Same(Fw.CalendarDelegates.GetValue(carl.ID), listed.Grantor)
         Assert.Equal(New Object() {bob, dave, eve, OwnContact(ann)}.OrderBy(Function(c) c.ID), Items(listed.Regarding).OrderBy(Function(c) c.ID))
@@ -188,6 +188,7 @@ Public Class ActivityJobsTests
         Assert.Same(Fw.CalendarDelegates.GetValue(ann.ID), unknown.Grantor)
         Assert.Equal(New Object() {dave}, Items(unknown.Regarding))
         Assert.Equal(New Object() {OwnContact(carl)}, Items(alone.Regarding))
+        Assert.Equal({True, False}, {listed.IsPrivate, alone.IsPrivate})
     End Sub
 
     <Fact>

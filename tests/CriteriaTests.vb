@@ -75,6 +75,8 @@ Public Class CriteriaTests
         Dim keys As Object() = {"DatabaseCustomisation_Level", "NoSuchField"}
         Assert.Equal({"Bob", "Cy", "Eve"}, Names(ActivityFactory.FindContacts(keys, New Object() {"Gold", "x"}, B(0, 0), B(0, 0), B(0, 0), B(0, 0)), "FullName"))
         Assert.Equal({"Eve", "Cy", "Bob"}, Names(ActivityFactory.FindContacts(keys, New Object() {"Gold", "x"}, B(0, 0), B(0, 0), B(0, 0), B(0, 0), Sorted()), "FullName"))
+        ' A value that reads "Unknown" is searched for like any other.
+        Assert.Empty(Names(ActivityFactory.FindContacts(New Object() {"BinderKey_Region"}, New Object() {"Unknown"}, B(0), B(0), B(0), B(0)), "FullName"))
     End Sub
 
     <Fact>
@@ -137,6 +139,7 @@ Public Class CriteriaTests
         Assert.Equal({0, 1}, criteria.Select(Function(c) c.CloseParens).ToArray())
         Assert.Null(ActivityFactory.BuildCriteria(New Object() {"BinderKey_Region", "NoSuchField"}, New Object() {"South", "x"}, B(0, 0), B(0, 0), B(0, 0), B(0, 0))(1).Column)
         Assert.Null(ActivityFactory.BuildCriteria(New Object() {"BinderKey_Region", " "}, New Object() {"South", "Gold"}, B(0, 0), B(0, 0), B(0, 0), B(0, 0)))
+        Assert.Equal("Unknown", ActivityFactory.BuildCriteria(New Object() {"BinderKey_Region"}, New Object() {"Unknown"}, B(0), B(0), B(0), B(0))(0).Value)
     End Sub
 
     <Fact>

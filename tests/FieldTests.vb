@@ -116,6 +116,7 @@ Public Class FieldTests
         Assert.True(ActivityFactory.CreateFieldDefinition("Budget", ActivityFactory.RecordContext.Contact, ActivityFactory.ColumnPosition.Memo, False, False, False, False, Nothing, 5, "", "", 0, 0))
         Assert.Equal(11, CInt(Field(framework, RecordType.Contact, "Budget").DataType))
         Assert.ThrowsAny(Of Exception)(Function() ActivityFactory.CreateFieldDefinition("Budget", company, ActivityFactory.ColumnPosition.Memo, False, False, False, False, Nothing, 5, "", "", 0, 0))
+        Assert.False(framework.Database.IsLocked)
         Assert.Same(budget, Field(framework, RecordType.Company, "Budget"))
         Assert.Equal({8, 12}, {CInt(budget.DataType), Attribute(Of LengthAttribute)(budget).Length})
         Assert.True(budget.IsRequired)

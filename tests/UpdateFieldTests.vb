@@ -63,6 +63,10 @@ Public Class UpdateFieldTests
         bob.Fields("Note") = "old"
         ActivityFactory.UpdateField(bob, "Notes", DBNull.Value)
         Assert.Equal(CObj(""), bob.Fields("Note"))
+        ' With pvwIgnoreNull a null value leaves the field as it is.
+        bob.Fields("Note") = "kept"
+        ActivityFactory.UpdateField(bob, "Notes", DBNull.Value, pvwIgnoreNull:=True)
+        Assert.Equal(CObj("kept"), bob.Fields("Note"))
     End Sub
 
     <Fact>
@@ -95,6 +99,7 @@ Public Class UpdateFieldTests
         Assert.Null(Convert(Act.Framework.Database.FieldDataType.DateAndTime, "1900-01-01 14:30"))
         Assert.Null(Convert(Act.Framework.Database.FieldDataType.DateOnly, "2201-05-01"))
         Assert.Null(Convert(Act.Framework.Database.FieldDataType.TimeOnly, "later"))
+        Assert.Null(Convert(Act.Framework.Database.FieldDataType.DateAndTime, Nothing))
         Assert.Equal(New Date(1900, 1, 1), Convert(Act.Framework.Database.FieldDataType.AnnualEvent, "1900-01-01"))
         Assert.Null(Convert(Act.Framework.Database.FieldDataType.Currency, "abc"))
         Assert.Equal(CObj(3D), Convert(Act.Framework.Database.FieldDataType.Decimal, 3))
@@ -174,13 +179,17 @@ Public Class UpdateFieldTests
         Dim records As New Dictionary(Of String, Act.Framework.MutableEntities.MutableEntity) From {
             {"_ContactUID", _framework.Contacts.Add("Bob Smith")}, {"_GroupUID", _framework.Groups.Add("Team")},
             {"_CompanyUID", _framework.Companies.Add("Acme")}, {"_OpportunityUID", NewOpportunity()}}
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         For Each kind In records
-            ActivityFactory.UpdateField(kind.Value, "LogActivity", New Date(2026, 3, 2, 9, 30, 45))
+            ' The date reaches the server as the same date under a day-first culture.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+            ActivityFactory.UpdateField(kind.Value, "LogActivity", New Date(2026, 3, 13, 9, 30, 45))
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             ActivityFactory.UpdateField(kind.Value, "LogActivityWithResult", "Bob's call")
             ActivityFactory.UpdateField(kind.Value, "LogActivityWithResult", "Unknown")
             Dim rows As String = "FROM _History WHERE upper(" & kind.Key & ") = @p0"
             Assert.Equal(2L, CLng(Sql("SELECT count(*) " & rows, kind.Value.ID.ToString().ToUpper())))
-            Assert.Equal(New Date(2026, 3, 2, 9, 30, 0), CDate(Sql("SELECT _Date " & rows & " AND _HstTypUId IS NULL", kind.Value.ID.ToString().ToUpper())))
+            Assert.Equal(New Date(2026, 3, 13, 9, 30, 0), CDate(Sql("SELECT _Date " & rows & " AND _HstTypUId IS NULL", kind.Value.ID.ToString().ToUpper())))
             Assert.Equal(call_.ToString().ToUpper(), CStr(Sql("SELECT upper(_HstTypUId) " & rows & " AND _Date IS NULL", kind.Value.ID.ToString().ToUpper())))
         Next
     End Sub
@@ -194,7 +203,7 @@ Public Class UpdateFieldTests
         Sql("INSERT INTO BNTable (lCodeName, lName, lCodeSpace, lBNTableName, Deployment) VALUES ('Colors', 'ColorNames', 'cs', 'system.string Translations', 'dep')")
         Sql("INSERT INTO BNItem (iCodeSpace, iTableName, lName, lCodeName) VALUES ('cs', 'ColorNames', 'dbo.ColorText.Label', 'dbo.ColorText.Code')")
         Sql("CREATE TABLE ColorText (Code nvarchar(10), Label nvarchar(50))")
-        Sql("INSERT INTO ColorText (Code, Label) VALUES ('R', 'Red')")
+        Sql("INSERT INTO ColorText (Code, Label) VALUES ('R', 'Red'), ('B', '')")
         ' With a type (lType), the linked table is matched on its column value and the type column.
         Sql("INSERT INTO BNTable (lCodeName, lName, lCodeSpace, lBNTableName, Deployment) VALUES ('Tints', 'TintNames', 'ts', 'system.string Translations', 'typed')")
         Sql("INSERT INTO BNItem (iCodeSpace, iTableName, lName, lType, iCodeName) VALUES ('ts', 'TintNames', 'dbo.Colours.name', 'paint', 'dbo.Colours.kind')")
@@ -207,12 +216,15 @@ Public Class UpdateFieldTests
         Dim text As New Act.Framework.Contacts.ContactFieldDescriptor("Color", Act.Framework.Database.FieldDataType.Text)
         ActivityFactory.EntryList = New EntryCatalog.CatalogEntry() {New EntryCatalog.CatalogEntry("Color", Nothing) With {.IPv4Address = "dep", .Field = text},
             New EntryCatalog.CatalogEntry("Tint", Nothing) With {.IPv4Address = "typed", .Field = text},
-            New EntryCatalog.CatalogEntry("Shape", Nothing) With {.IPv4Address = "plain", .Field = text}}
+            New EntryCatalog.CatalogEntry("Shape", Nothing) With {.IPv4Address = "plain", .Field = text},
+            New EntryCatalog.CatalogEntry("List(Of Color)", Nothing) With {.IPv4Address = "dep", .Field = New Act.Framework.Contacts.ContactFieldDescriptor("Due", CType(12, Act.Framework.Database.FieldDataType))}}
         Try
             Assert.Equal("Red", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Color"))
             Assert.Equal("Red", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Tint"))
             Assert.Equal("Triangle", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "T"}, "Shape"))
             Assert.Equal("", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "G"}, "Color"))
+            ' An empty text in a list gives the placeholder date, which types 10 to 13 show as blank.
+            Assert.Equal("", ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "B"}, "List(Of Color)"))
             Assert.Null(ActivityFactory.FormatFieldValue(New Wrapped(Of String) With {.Value = "R"}, "Size"))
         Finally
             ActivityFactory.EntryList = Nothing

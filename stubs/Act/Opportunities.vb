@@ -50,7 +50,6 @@ Namespace Act.Framework.Opportunities
     ''' <summary>A product line of an opportunity.</summary>
     Public Class OpportunityProduct
         Public Property Name As String
-        Public Property User As String
         Public Property ItemNumber As String
         Public Property Quantity As Decimal
         Public Property Price As Decimal

@@ -17,10 +17,10 @@ Namespace Act.Framework.FieldUpdates
             ' Any exception from the suffix check is swallowed, so the value goes on unchanged.
             Try
                 ' For a 20-character value this compares positions 15 to 20 and keeps positions 1
-                ' to 15 before trimming, taking positions as 1-based, as the start of 1 below
+                ' to 14 before trimming, taking positions as 1-based, as the start of 1 below
                 ' implies.
                 If CompareText(MidText(value, TextLength(value) - 5, 6), GetString(13734), False) = 0 Then
-                    value = TrimText(MidText(value, 1, TextLength(value) - 5))
+                    value = TrimText(MidText(value, 1, TextLength(value) - 6))
                 End If
             Catch ex As Exception
             End Try
@@ -369,6 +369,8 @@ Namespace Act.Framework.FieldUpdates
                 ' Keeps the original exception as the inner one and adds the stage number to the
                 ' message.
                 Throw New Exception(CStr(Concat4(GetString(18546), ToText(stage), GetString(18578), GetMessage(ex))), ex)
+            Finally
+                CloseConnection(connection)
             End Try
         End Sub
 

@@ -44,61 +44,67 @@ Partial Module ActivityFactory
 				Exit Sub
 			ElseIf CStr(o) = "LogActivity" Then
 				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
-				vrCN.Open()
-				' EstablishContext must run on the new connection before any SQL is sent on it.
-				EstablishContext(vrCN, ServicesUtil.CurrentUserToken)
-				Dim vsEntity As String = e.GetType.ToString
-				If vsEntity = GetType(Act.Framework.Contacts.Contact).ToString Then
-					' s must be a DateTime. Only the short date and short time text of the current
-					' culture is written, so seconds are dropped. Entity types other than these
-					' four insert nothing.
-					Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _ContactUID) select newid(), '" & CType(s, System.DateTime).ToShortDateString & " " & CType(s, System.DateTime).ToShortTimeString & "', '" & e.UId.ToString & "'", vrCN)
-					vrCM.ExecuteNonQuery()
-					vrCM.Dispose()
-				ElseIf vsEntity = GetType(Act.Framework.Groups.Group).ToString Then
-					Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _GroupUID) select newid(), '" & CType(s, System.DateTime).ToShortDateString & " " & CType(s, System.DateTime).ToShortTimeString & "', '" & e.UId.ToString & "'", vrCN)
-					vrCM.ExecuteNonQuery()
-					vrCM.Dispose()
-				ElseIf vsEntity = GetType(Act.Framework.Companies.Company).ToString Then
-					Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _CompanyUID) select newid(), '" & CType(s, System.DateTime).ToShortDateString & " " & CType(s, System.DateTime).ToShortTimeString & "', '" & e.UId.ToString & "'", vrCN)
-					vrCM.ExecuteNonQuery()
-					vrCM.Dispose()
-				ElseIf vsEntity = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-					Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _OpportunityUID) select newid(), '" & CType(s, System.DateTime).ToShortDateString & " " & CType(s, System.DateTime).ToShortTimeString & "', '" & e.UId.ToString & "'", vrCN)
-					vrCM.ExecuteNonQuery()
-					vrCM.Dispose()
-				End If
-				vrCN.Close()
-				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithResult" Then
-				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
-				vrCN.Open()
-				EstablishContext(vrCN, ServicesUtil.CurrentUserToken)
-				' Quotes are doubled so that descriptions containing apostrophes still match. With
-				' no matching type nothing is inserted; with several matches the first row is
-				' used.
-				Dim vrDT As System.Data.DataTable = ReportHelpers.FillDataTableWithRetry(vrCN, "select _HstTypUId from HistoryTypes where _Description = '" & CStr(s).Replace("'", "''") & "'")
-				If vrDT.Rows.Count > 0 Then
+				Try
+					vrCN.Open()
+					' EstablishContext must run on the new connection before any SQL is sent on it.
+					EstablishContext(vrCN, ServicesUtil.CurrentUserToken)
 					Dim vsEntity As String = e.GetType.ToString
 					If vsEntity = GetType(Act.Framework.Contacts.Contact).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _ContactUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+						' s must be a DateTime. It is written as ISO 8601 text to the minute, which the
+						' server reads the same in any language, so seconds are dropped. Entity types
+						' other than these four insert nothing.
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _ContactUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Groups.Group).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _GroupUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _GroupUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Companies.Company).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _CompanyUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _CompanyUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _OpportunityUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _OpportunityUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					End If
-				End If
-				vrCN.Close()
+				Finally
+					vrCN.Close()
+				End Try
+				Exit Sub
+			ElseIf CStr(o) = "LogActivityWithResult" Then
+				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
+				Try
+					vrCN.Open()
+					EstablishContext(vrCN, ServicesUtil.CurrentUserToken)
+					' Quotes are doubled so that descriptions containing apostrophes still match. With
+					' no matching type nothing is inserted; with several matches the first row is
+					' used.
+					Dim vrDT As System.Data.DataTable = ReportHelpers.FillDataTableWithRetry(vrCN, "select _HstTypUId from HistoryTypes where _Description = '" & CStr(s).Replace("'", "''") & "'")
+					If vrDT.Rows.Count > 0 Then
+						Dim vsEntity As String = e.GetType.ToString
+						If vsEntity = GetType(Act.Framework.Contacts.Contact).ToString Then
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _ContactUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							vrCM.ExecuteNonQuery()
+							vrCM.Dispose()
+						ElseIf vsEntity = GetType(Act.Framework.Groups.Group).ToString Then
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _GroupUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							vrCM.ExecuteNonQuery()
+							vrCM.Dispose()
+						ElseIf vsEntity = GetType(Act.Framework.Companies.Company).ToString Then
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _CompanyUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							vrCM.ExecuteNonQuery()
+							vrCM.Dispose()
+						ElseIf vsEntity = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _OpportunityUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							vrCM.ExecuteNonQuery()
+							vrCM.Dispose()
+						End If
+					End If
+				Finally
+					vrCN.Close()
+				End Try
 				Exit Sub
 			ElseIf CStr(o) = "LogActivityWithContact" Then
 				Dim vrC As Act.Framework.Contacts.Contact = CType(e, Act.Framework.Contacts.Contact)
@@ -312,7 +318,9 @@ Partial Module ActivityFactory
 			End If
 			pvsLog = "Pass if"
 			
-			' DBNull values are written as an empty string.
+			' With pvwIgnoreNull a null value leaves the field as it is; otherwise DBNull values are
+			' written as an empty string.
+			If pvwIgnoreNull And (s Is Nothing OrElse TypeOf s Is DBNull) Then Exit Sub
 			If TypeOf s Is DBNull Then s = ""
 			
 			pvsLog = "aP :" & vslP & " :"

@@ -200,9 +200,11 @@ Partial Friend Module ActivityFactory
                                     Catch ex3 As Exception
                                     End Try
                                 End If
+                                ' With noThrow the first error goes on to the caller.
+                                If Not boolSet And noThrow Then Throw ex
                                 Try
                                     ' A failure while showing this message is swallowed and is not
-                                    ' rethrown, even when noThrow is True.
+                                    ' rethrown.
                                     If Not boolSet And ShowErrorMessages() Then
                                         MsgBox(GetText(21986) & CallByName(o, GetText(3202), CallType.Get).ToString() & GetText(22050) & ctlValue & GetText(20718) & GetText(4608) & ex.Message)
                                     End If

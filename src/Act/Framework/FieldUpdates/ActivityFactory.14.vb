@@ -28,6 +28,7 @@ Partial Friend Module ActivityFactory
 				If TypeOf (o) Is String And o = String.Empty Then Return Nothing
 			ElseIf e.DataType = Framework.Database.FieldDataType.DateOnly Or e.DataType = Framework.Database.FieldDataType.TimeOnly _
 			 Or e.DataType = Framework.Database.FieldDataType.DateAndTime Then
+				If o Is Nothing Then Return Nothing
 				Try
 					Dim d As DateTime = CDate(o)
 				Catch ex As Exception

@@ -161,6 +161,7 @@ Partial Module ActivityFactory
 
 					If found Is DBNull.Value Then found = Nothing
 				Catch ex As Exception
+					connection.Dispose()
 					found = Nothing
 					Try
 						found = lookupSource.GetLookupField(fieldValue)
@@ -184,7 +185,7 @@ Partial Module ActivityFactory
 					If lookupValue IsNot Nothing Then
 						Select Case CType(entry.Field.FieldDataType, Act.Framework.Database.FieldDataType)
 							Case 10 To 13
-								If lookupValue.ToString = "1/1/1800" Then
+								If lookupValue.ToString = "1/1/1800" Or lookupValue.Equals(CDate("1/1/1800")) Then
 									Return ""
 								Else
 									Return lookupValue.ToString

@@ -74,6 +74,8 @@ Namespace Act.Framework.FieldUpdates
                     Try
                         merged.AddRange(CType(CallByName(GetContactManager(GetFramework()), DecodeString(26338), CallType.Method, record), IEnumerable(Of Accessor)))
                     Catch ex2 As Exception
+                        ' Without the current list nothing is stored, so no access is lost.
+                        Return
                     End Try
                 End Try
                 ' Only entries missing from the record's current list are appended. If none are
@@ -91,7 +93,8 @@ Namespace Act.Framework.FieldUpdates
                         changed = True
                     End If
                 Next
-                If changed Then
+                ' After a removal the current list is not taken back, so the removal stays.
+                If changed And Not removeAccess Then
                     accessors = merged
                 End If
             End If

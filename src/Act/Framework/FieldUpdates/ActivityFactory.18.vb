@@ -105,12 +105,11 @@ Namespace Act.Framework.FieldUpdates
         Friend bOkay2, bOkay3, bOkay4 As Boolean
         Friend useLoadValueToControl As Boolean
 
-        ' CriteriaTools' texts. The contact table marker, the excluded prefix and the special
-        ' string are the values ActivityFactory.6.vb shows in the same places; the others are
-        ' hidden texts and stay blank, except the search text of a String.Replace, which can't be.
+        ' CriteriaTools' texts. The contact table marker and the excluded prefix are the values
+        ' ActivityFactory.6.vb shows in the same places; the others are hidden texts and stay
+        ' blank, except the search text of a String.Replace, which can't be.
         Friend Const PARAM_ContactTable As String = "$#@!"
         Friend Const PARAM_ExcludedPrefix As String = "Van_"
-        Friend Const PARAM_SpecialString As String = "Unknown"
         Friend Const PARAM_ReplaceToken As String = " "
         Friend Const PARAM_CompanyTable As String = ""
         Friend Const PARAM_ContactTableName As String = ""

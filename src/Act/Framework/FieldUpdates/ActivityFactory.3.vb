@@ -238,7 +238,7 @@ Partial Module ActivityFactory
             End If
 
             tempAct.ActivityText = actDetails
-            tempAct.RolloverAsTodo = isPublic
+            tempAct.IsPrivate = Not isPublic
 
             If Not reg_grps Is Nothing Then
                 tempAct.Groups = reg_grps

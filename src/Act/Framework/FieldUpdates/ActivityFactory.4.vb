@@ -163,8 +163,7 @@ Partial Module ActivityFactory
                 sStatus = Act.Framework.Opportunities.OpportunityStatus.Open
             End Try
 
-            ' An unknown user name falls back to the current user. If GetUser throws instead, user
-            ' stays Nothing.
+            ' An unknown user name, or a GetUser that throws, falls back to the current user.
             user = Nothing
             Try
                 user = subGetAct.Users.GetUser(DirectCast(sUserName, String))
@@ -172,6 +171,7 @@ Partial Module ActivityFactory
                     user = subGetAct.CurrentUser
                 End If
             Catch ex As Exception
+                user = subGetAct.CurrentUser
             End Try
 
             ' With no stage matched, the first stage of the first active process is used. An empty
@@ -222,11 +222,11 @@ Partial Module ActivityFactory
                         productDescription = Mid(DirectCast(sName, String), InStr(DirectCast(sName, String), CryptoHelper.DecryptResourceString(6740)) + 1, Len(DirectCast(sName, String))) & "<br>"
                         sName = Mid(DirectCast(sName, String), 1, InStr(DirectCast(sName, String), CryptoHelper.DecryptResourceString(6740)) - 1)
                     ElseIf IsInStr(DirectCast(sName, String), "<zx") Then
-                        productDescription = Mid(DirectCast(sName, String), InStr(DirectCast(sName, String), CryptoHelper.DecryptResourceString(6740)) + 1, Len(DirectCast(sName, String))) & "<br>"
-                        sName = Mid(DirectCast(sName, String), 1, InStr(DirectCast(sName, String), CryptoHelper.DecryptResourceString(6740)) - 1)
+                        productDescription = Mid(DirectCast(sName, String), InStr(DirectCast(sName, String), "<zx") + 1, Len(DirectCast(sName, String))) & "<br>"
+                        sName = Mid(DirectCast(sName, String), 1, InStr(DirectCast(sName, String), "<zx") - 1)
                     Else
+                        productDescription = Mid(DirectCast(sName, String), 66)
                         sName = Mid(DirectCast(sName, String), 1, 65)
-                        productDescription = DirectCast(sName, String)
                     End If
 
                 Catch ex As Exception
@@ -754,37 +754,37 @@ Partial Module ActivityFactory
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7576), CallType.Let, ConvertValue(oCustomTextField, sCustomLongText))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7576), CallType.Let, ConvertValue(oCustomLongTextField, sCustomLongText))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7590), CallType.Let, ConvertValue(oCustomTextField, sCustomContact))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7590), CallType.Let, ConvertValue(oCustomContactField, sCustomContact))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7604), CallType.Let, ConvertValue(oCustomTextField, sCustomLookup))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7604), CallType.Let, ConvertValue(oCustomLookupField, sCustomLookup))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7618), CallType.Let, ConvertValue(oCustomTextField, sDescription))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7618), CallType.Let, ConvertValue(oDescriptionField, sDescription))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7632), CallType.Let, ConvertValue(oCustomTextField, sCustomValue))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7632), CallType.Let, ConvertValue(oCustomValueField, sCustomValue))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7646), CallType.Let, ConvertValue(oCustomTextField, sCustomSource))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7646), CallType.Let, ConvertValue(oCustomSourceField, sCustomSource))
                         Catch
                         End Try
 
                         Try
-                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7660), CallType.Let, ConvertValue(oCustomTextField, sGuage))
+                            CallByName(newOpp, CryptoHelper.DecryptResourceString(7660), CallType.Let, ConvertValue(oGuageField, sGuage))
                         Catch
                         End Try
 

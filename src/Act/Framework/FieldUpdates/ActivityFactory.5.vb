@@ -73,7 +73,7 @@ Partial Friend Module ActivityFactory
 				Dim productItem As Object
 				For productIndex As Integer = 0 To products.Length - 1
 					productItem = productFactory.NewItem
-					productItem.User = products(productIndex).Name
+					productItem.Name = products(productIndex).Name
 					productItem.Price = products(productIndex).Price
 					productItem.Budget = amounts(productIndex)
 					productItem.ItemNumber = products(productIndex).ItemNumber

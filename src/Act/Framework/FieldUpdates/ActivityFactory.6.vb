@@ -233,9 +233,9 @@ Partial Module ActivityFactory
 
 							End Select
 						Else
-							' "Unknown" marks a key with no descriptor. Its slot in results stays
+							' Nothing marks a key with no descriptor. Its slot in results stays
 							' Nothing.
-							value = "Unknown"
+							value = Nothing
 						End If
 					End If
 
@@ -250,7 +250,7 @@ Partial Module ActivityFactory
 					value = Convert.ToString(DirectCast(values, Object())(index))
 				End If
 
-				If Convert.ToString(value) <> "Unknown" Then
+				If value IsNot Nothing Then
 					results(index) = New Criteria(CType(DirectCast(logicalOperators, Byte())(index), LogicalOperator), DirectCast(openBrackets, Byte())(index), DirectCast(closeBrackets, Byte())(index), column, CType(DirectCast(operators, Byte())(index), OperatorEnum), value)
 				End If
 			Next

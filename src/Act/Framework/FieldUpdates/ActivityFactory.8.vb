@@ -183,9 +183,11 @@ Partial Module ActivityFactory
 
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
 
-        CurrentFramework.Fields.Update(field)
-
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Fields.Update(field)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
 
         Return la.Length
 
@@ -226,9 +228,11 @@ Partial Module ActivityFactory
 
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
 
-        CurrentFramework.Fields.Update(field)
-
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Fields.Update(field)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
 
         Return DirectCast(s, String)
 
@@ -319,17 +323,23 @@ Partial Module ActivityFactory
 
         End Try
 
-        CurrentFramework.Fields.Update(field)
-
         Try
 
-            If trans Then
+            CurrentFramework.Fields.Update(field)
 
-                CurrentFramework.Database.UnlockDatabase()
+        Finally
 
-            End If
+            Try
 
-        Catch z As Exception
+                If trans Then
+
+                    CurrentFramework.Database.UnlockDatabase()
+
+                End If
+
+            Catch z As Exception
+
+            End Try
 
         End Try
 
@@ -444,9 +454,11 @@ Partial Module ActivityFactory
 
         CurrentFramework.Database.LockDatabase(CType(6, DatabaseLockReason))
 
-        CurrentFramework.Fields.Update(field)
-
-        CurrentFramework.Database.UnlockDatabase()
+        Try
+            CurrentFramework.Fields.Update(field)
+        Finally
+            CurrentFramework.Database.UnlockDatabase()
+        End Try
 
         Return DirectCast(s, String)
 

@@ -89,6 +89,7 @@ Namespace Act.Framework.FieldUpdates
                     SaveField(GetFieldManager(GetFramework()), f)
                 Catch ex As Exception
                     If TextContains(GetExceptionMessage(ex), DecodeString(13222)) Then
+                        UnlockDatabase(GetDatabase(GetFramework()))
                         RefreshFields(context)
                         Throw New Exception(CStr(DecodeString(13292)))
                     End If
@@ -98,9 +99,15 @@ Namespace Act.Framework.FieldUpdates
 
                 If cleanName <> CStr(fieldName) Then
                     Dim cn As New SqlConnection(CStr(GetConnectionString()))
-                    OpenConnection(cn)
-                    ChangeDatabase(cn, GetDatabaseName(GetFramework()))
-                    ExecuteCommand(New SqlCommand(CStr(DecodeString(13320)) & CStr(ReplaceText(fieldName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13412)) & CStr(ReplaceText(cleanName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13462)) & CStr(AsText(GetEnumName(GetType(ActivityFactory.RecordContext), context))) & CStr(DecodeString(13724)), cn))
+                    Try
+                        OpenConnection(cn)
+                        ChangeDatabase(cn, GetDatabaseName(GetFramework()))
+                        ExecuteCommand(New SqlCommand(CStr(DecodeString(13320)) & CStr(ReplaceText(fieldName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13412)) & CStr(ReplaceText(cleanName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13462)) & CStr(AsText(GetEnumName(GetType(ActivityFactory.RecordContext), context))) & CStr(DecodeString(13724)), cn))
+                    Catch ex As Exception
+                        CloseConnection(cn)
+                        UnlockDatabase(GetDatabase(GetFramework()))
+                        Throw
+                    End Try
                     CloseConnection(cn)
                 End If
 
@@ -155,15 +162,18 @@ Namespace Act.Framework.FieldUpdates
                 End Try
             Else
                 LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
-                Select Case position
-                    Case ActivityFactory.ColumnPosition.Phone
-                        Dim phone As New PhoneTemplate(CStr(fieldName), rt)
-                        SaveTemplate(GetTemplateManager(GetFramework()), phone)
-                    Case ActivityFactory.ColumnPosition.Address
-                        Dim mp As New AddressTemplate(CStr(fieldName), rt)
-                        SaveTemplate(GetTemplateManager(GetFramework()), mp)
-                End Select
-                UnlockDatabase(GetDatabase(GetFramework()))
+                Try
+                    Select Case position
+                        Case ActivityFactory.ColumnPosition.Phone
+                            Dim phone As New PhoneTemplate(CStr(fieldName), rt)
+                            SaveTemplate(GetTemplateManager(GetFramework()), phone)
+                        Case ActivityFactory.ColumnPosition.Address
+                            Dim mp As New AddressTemplate(CStr(fieldName), rt)
+                            SaveTemplate(GetTemplateManager(GetFramework()), mp)
+                    End Select
+                Finally
+                    UnlockDatabase(GetDatabase(GetFramework()))
+                End Try
             End If
 
             opResult = True
@@ -220,8 +230,11 @@ Namespace Act.Framework.FieldUpdates
             Dim mp As AddressTemplate = Nothing
             mp = New AddressTemplate(CStr(templateName), rt)
             LockDatabase(GetDatabase(GetFramework()), CType(6, DatabaseLockReason))
-            SaveTemplate(GetTemplateManager(GetFramework()), mp)
-            UnlockDatabase(GetDatabase(GetFramework()))
+            Try
+                SaveTemplate(GetTemplateManager(GetFramework()), mp)
+            Finally
+                UnlockDatabase(GetDatabase(GetFramework()))
+            End Try
             Return CStr(templateName)
         End Function
 

@@ -82,9 +82,9 @@ Partial Module ActivityFactory
 
             End Try
 
-            If tmpLen > -1 Then
+            If tmpLen > -1 And Not TypeOf operandValue Is ValueEnum Then
                ' Mid keeps only the first tmpLen characters, for example a length of 10 turns
-               ' "ABCDEFGHIJKL" into "ABCDEFGHIJ".
+               ' "ABCDEFGHIJKL" into "ABCDEFGHIJ". The empty marker is passed as it is.
                criteriaArray(Searchf) = New Criteria(CType(CType(logicalOperators, Byte())(Searchf), LogicalOperator), CType(openParens, Byte())(Searchf), CType(closeParens, Byte())(Searchf), criteriaColumn, CType(CType(operators, Byte())(Searchf), OperatorEnum), Mid(ConvertStringToGuid(operandValue), 1, tmpLen))
             Else
                criteriaArray(Searchf) = New Criteria(CType(CType(logicalOperators, Byte())(Searchf), LogicalOperator), CType(openParens, Byte())(Searchf), CType(closeParens, Byte())(Searchf), criteriaColumn, CType(CType(operators, Byte())(Searchf), OperatorEnum), operandValue)
@@ -319,9 +319,9 @@ Partial Module ActivityFactory
                            operandValue = ConvertStringToGuid(CType(operands, Object())(Counter))
                         End If
                      Else
-                        ' This marker makes the check below drop the criterion, because the field
+                        ' Nothing makes the check below drop the criterion, because the field
                         ' has no descriptor.
-                        operandValue = PARAM_SpecialString
+                        operandValue = Nothing
                      End If
                   End If
 
@@ -344,7 +344,7 @@ Partial Module ActivityFactory
 
                ' Dropped criteria stay Nothing in criteriaArray, and the array is still passed to
                ' the lookup.
-               If criteriaColumn IsNot Nothing AndAlso ConvertStringToGuid(operandValue) <> PARAM_SpecialString Then
+               If criteriaColumn IsNot Nothing AndAlso operandValue IsNot Nothing Then
                   criteriaArray(Counter) = New Criteria(CType(CType(logicalOperators, Byte())(Counter), LogicalOperator),
                                                         CType(openParens, Byte())(Counter),
                                                         CType(closeParens, Byte())(Counter), criteriaColumn,
