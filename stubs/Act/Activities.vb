@@ -60,7 +60,6 @@ Namespace Act.Framework.Activities
         Public Property Grantor As Act.Framework.CalendarDelegates.CalendarDelegateGrantor
         Public Property Scheduler As Act.Framework.Users.User
         Public Property EnteredBy As Object
-        Public Property RolloverAsTodo As Boolean
         Public Property IsScheduled As Boolean
         Public Property ScheduleID As Integer
         Public Property LookupResultValue As String
