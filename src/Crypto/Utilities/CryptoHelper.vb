@@ -35,8 +35,4 @@ Friend Module HiddenStrings
         Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
     End Function
 
-    Friend Function MbiaiKPMkAQH9H66s5E(ByVal id As Integer) As String
-        Return Crypto.Utilities.CryptoHelper.DecryptResourceString(id)
-    End Function
-
 End Module

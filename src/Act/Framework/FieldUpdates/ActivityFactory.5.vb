@@ -2,7 +2,6 @@ Imports Act.Framework.Companies
 Imports Act.Framework.Lookups
 Imports Act.Framework.Opportunities
 Imports Act.Framework.Users
-Imports VR2QcwYQTqd7Abk44n
 
 Namespace Act.Framework.FieldUpdates
 Partial Friend Module ActivityFactory

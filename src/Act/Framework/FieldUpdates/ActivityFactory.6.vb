@@ -31,15 +31,15 @@ Partial Module ActivityFactory
 
 		For index = 0 To DirectCast(keys, Array).Length - 1
 
-			message = String.Format(MbiaiKPMkAQH9H66s5E(9870), DirectCast(keys, Object())(index))
+			message = String.Format(DecodeString(9870), DirectCast(keys, Object())(index))
 
-			fieldName = RetrieveFieldName(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
-			tableName = RetrieveTableName(DirectCast(keys, Object())(index), MbiaiKPMkAQH9H66s5E(1648), False, False, False)
+			fieldName = RetrieveFieldName(DirectCast(keys, Object())(index), DecodeString(1648), False, False, False)
+			tableName = RetrieveTableName(DirectCast(keys, Object())(index), DecodeString(1648), False, False, False)
 
-			message = MbiaiKPMkAQH9H66s5E(9984) & tableName & "." & fieldName
+			message = DecodeString(9984) & tableName & "." & fieldName
 			column = DirectCast(ActFramework.Lookups.GetCriteriaColumn(tableName, fieldName, True), CriteriaColumn)
 
-			message = MbiaiKPMkAQH9H66s5E(10036) & CStr(index) & MbiaiKPMkAQH9H66s5E(6194)
+			message = DecodeString(10036) & CStr(index) & DecodeString(6194)
 
 			' An empty value keeps operator 100. Any other operator becomes 101, and the value is
 			' ValueEnum 100.
@@ -136,7 +136,7 @@ Partial Module ActivityFactory
 		Dim index As Integer
 		Dim value As Object
 
-		message = MbiaiKPMkAQH9H66s5E(11300)
+		message = DecodeString(11300)
 
 		column = Nothing
 
@@ -149,7 +149,7 @@ Partial Module ActivityFactory
 			' message is reassigned before each step so that the error box names the step that was
 			' running when an exception was thrown.
 			For index = 0 To DirectCast(keys, Array).Length - 1
-				message = String.Format(MbiaiKPMkAQH9H66s5E(9870), Convert.ToString(DirectCast(keys, Object())(index)))
+				message = String.Format(DecodeString(9870), Convert.ToString(DirectCast(keys, Object())(index)))
 
 				' One blank key discards the whole set, including entries already built, and the
 				' caller gets Nothing.
@@ -157,7 +157,7 @@ Partial Module ActivityFactory
 					Return Nothing
 				End If
 
-				If Not Convert.ToString(DirectCast(keys, Object())(index)).Contains(MbiaiKPMkAQH9H66s5E(11802)) And Mid(Convert.ToString(DirectCast(keys, Object())(index)), 1, 4) <> "Van_" Then
+				If Not Convert.ToString(DirectCast(keys, Object())(index)).Contains(DecodeString(11802)) And Mid(Convert.ToString(DirectCast(keys, Object())(index)), 1, 4) <> "Van_" Then
 					Dim descriptor As ContactFieldDescriptor
 					descriptor = DirectCast(GetFieldDescriptor(Convert.ToString(DirectCast(keys, Object())(index)), "$#@!", False, True), ContactFieldDescriptor)
 
@@ -172,11 +172,11 @@ Partial Module ActivityFactory
 						fieldName = Convert.ToString(RetrieveFieldName(DirectCast(keys, Object())(index), "$#@!", True, False, False))
 						tableName = Convert.ToString(RetrieveTableName(DirectCast(keys, Object())(index), "$#@!", True, False, False))
 
-						message = MbiaiKPMkAQH9H66s5E(9984) & tableName & "." & fieldName
+						message = DecodeString(9984) & tableName & "." & fieldName
 						column = DirectCast(ActFramework.Lookups.GetCriteriaColumn(tableName, fieldName, True), CriteriaColumn)
 					End If
 
-					message = MbiaiKPMkAQH9H66s5E(10036) & CStr(index) & MbiaiKPMkAQH9H66s5E(6194)
+					message = DecodeString(10036) & CStr(index) & DecodeString(6194)
 					' Operators 100 and 101 ignore the supplied value and always use ValueEnum
 					' 100.
 					If DirectCast(operators, Byte())(index) = 100 Or DirectCast(operators, Byte())(index) = 101 Then
@@ -267,11 +267,11 @@ Partial Module ActivityFactory
 			' Builds one line per row from the raw input arrays for the error box.
 			For index = 0 To results.Length - 1
 
-				details = details & MbiaiKPMkAQH9H66s5E(10180) & CStr(index) & MbiaiKPMkAQH9H66s5E(10202) & DirectCast(logicalOperators, LogicalOperator())(index).ToString() & MbiaiKPMkAQH9H66s5E(10240) & CStr(DirectCast(openBrackets, Byte())(index)) & MbiaiKPMkAQH9H66s5E(10250) & CStr(DirectCast(closeBrackets, Byte())(index)) & MbiaiKPMkAQH9H66s5E(10262) & DirectCast(DirectCast(keys, Object())(index), String) & MbiaiKPMkAQH9H66s5E(5512) & DirectCast(operators, OperatorEnum())(index).ToString() & MbiaiKPMkAQH9H66s5E(5512) & DirectCast(values, Object())(index) & MbiaiKPMkAQH9H66s5E(6194) & MbiaiKPMkAQH9H66s5E(4608)
+				details = details & DecodeString(10180) & CStr(index) & DecodeString(10202) & DirectCast(logicalOperators, LogicalOperator())(index).ToString() & DecodeString(10240) & CStr(DirectCast(openBrackets, Byte())(index)) & DecodeString(10250) & CStr(DirectCast(closeBrackets, Byte())(index)) & DecodeString(10262) & DirectCast(DirectCast(keys, Object())(index), String) & DecodeString(5512) & DirectCast(operators, OperatorEnum())(index).ToString() & DecodeString(5512) & DirectCast(values, Object())(index) & DecodeString(6194) & DecodeString(4608)
 			Next
 
 			Try
-				MsgBox(MbiaiKPMkAQH9H66s5E(11742) & ex.Message & MbiaiKPMkAQH9H66s5E(1428) & message & MbiaiKPMkAQH9H66s5E(4608) & details & MbiaiKPMkAQH9H66s5E(10272) & CStr(results.Length) & MbiaiKPMkAQH9H66s5E(11858) & ex.StackTrace, MsgBoxStyle.OkOnly, Nothing)
+				MsgBox(DecodeString(11742) & ex.Message & DecodeString(1428) & message & DecodeString(4608) & details & DecodeString(10272) & CStr(results.Length) & DecodeString(11858) & ex.StackTrace, MsgBoxStyle.OkOnly, Nothing)
 			Catch exMessage As Exception
 				' The original exception is rethrown only if the message box itself fails.
 				' Otherwise the method returns Nothing.
