@@ -71,7 +71,7 @@ Namespace DataAccess
                 cnUpdate = CreateConnection(oSecurity, "ACT", DirectCast(oDatabase, String), DirectCast(oUser, String), DirectCast(oPassword, String), 90, 500, "")
                 If cnUpdate.State <> ConnectionState.Open Then cnUpdate.Open()
 
-                Dim keyColumn As String = DbCmd(cnUpdate, tableName)
+                Dim keyColumn As String = GetPrimaryKeyColumn(cnUpdate, tableName)
                 If oldRow Is Nothing Then oldRow = CType(newRow, DataRow).Table.NewRow
 
                 If CType(oldRow, DataRow).RowState = DataRowState.Detached And CType(newRow, DataRow).RowState = DataRowState.Detached Then

@@ -17,7 +17,7 @@ Namespace DataAccess
         ''' <summary>
         ''' The primary key column of the table, or "" when it has none.
         ''' </summary>
-        Friend Function DbCmd(ByVal connection As System.Data.SqlClient.SqlConnection, ByVal tableName As Object) As String
+        Friend Function GetPrimaryKeyColumn(ByVal connection As System.Data.SqlClient.SqlConnection, ByVal tableName As Object) As String
             Using command As New System.Data.SqlClient.SqlCommand("SELECT k.COLUMN_NAME FROM INFORMATION_SCHEMA.TABLE_CONSTRAINTS t JOIN INFORMATION_SCHEMA.KEY_COLUMN_USAGE k ON k.CONSTRAINT_NAME = t.CONSTRAINT_NAME AND k.TABLE_NAME = t.TABLE_NAME WHERE t.CONSTRAINT_TYPE = 'PRIMARY KEY' AND t.TABLE_NAME = @table", connection)
                 command.Parameters.AddWithValue("@table", CStr(tableName))
                 Return ListView4Act.General.ToSafeString(command.ExecuteScalar())
