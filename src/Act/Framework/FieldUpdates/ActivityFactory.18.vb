@@ -333,24 +333,24 @@ Namespace Act.Framework.FieldUpdates
 
         ' SetRequired, SetPrimary, SetGenerateHistory and SetDropDownList follow ApplyLengthAttribute
         ' (.8): the field of the context's record type gets the setting, and is saved under a lock.
-        Friend Sub SetRequired(ByVal e As Object, ByVal o As RecordContext, ByVal s As Boolean)
-            ApplyFieldSetting(e, o, "IsRequired", s)
+        Friend Sub SetRequired(ByVal fieldName As Object, ByVal context As RecordContext, ByVal value As Boolean)
+            ApplyFieldSetting(fieldName, context, "IsRequired", value)
         End Sub
 
-        Friend Sub SetPrimary(ByVal e As Object, ByVal o As RecordContext, ByVal s As Boolean)
-            ApplyFieldSetting(e, o, "IsPrimary", s)
+        Friend Sub SetPrimary(ByVal fieldName As Object, ByVal context As RecordContext, ByVal value As Boolean)
+            ApplyFieldSetting(fieldName, context, "IsPrimary", value)
         End Sub
 
-        Friend Sub SetGenerateHistory(ByVal e As Object, ByVal o As RecordContext, ByVal s As Boolean)
-            ApplyFieldSetting(e, o, "GenerateHistory", s)
+        Friend Sub SetGenerateHistory(ByVal fieldName As Object, ByVal context As RecordContext, ByVal value As Boolean)
+            ApplyFieldSetting(fieldName, context, "GenerateHistory", value)
         End Sub
 
-        Friend Sub SetDropDownList(ByVal e As Object, ByVal o As RecordContext, ByVal s As Object)
-            ApplyFieldSetting(e, o, "IsDropDownList", s IsNot Nothing)
+        Friend Sub SetDropDownList(ByVal fieldName As Object, ByVal context As RecordContext, ByVal list As Object)
+            ApplyFieldSetting(fieldName, context, "IsDropDownList", list IsNot Nothing)
         End Sub
 
-        Private Sub ApplyFieldSetting(ByVal e As Object, ByVal o As RecordContext, ByVal setting As String, ByVal value As Object)
-            Dim field As Object = CurrentFramework.Fields.GetFields(GetRecordType(o))(e)
+        Private Sub ApplyFieldSetting(ByVal fieldName As Object, ByVal context As RecordContext, ByVal setting As String, ByVal value As Object)
+            Dim field As Object = CurrentFramework.Fields.GetFields(GetRecordType(context))(fieldName)
             CallByName(field, setting, CallType.Let, value)
             LockDatabase(GetDatabase(CurrentFramework), 6)
             SaveField(GetFieldManager(CurrentFramework), field)

@@ -7,28 +7,28 @@ Partial Module ActivityFactory
 
 
     ''' <summary>
-    ''' Returns the name of the pick list bound to field e of the record type for o. It returns an
-    ''' empty string when the field has none or the lookup fails. If several pick list attributes
-    ''' exist, the last one read wins.
+    ''' Returns the name of the pick list bound to the field of the context's record type. It
+    ''' returns an empty string when the field has none or the lookup fails. If several pick list
+    ''' attributes exist, the last one read wins.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function GetPickListValue(ByVal e As Object, ByVal o As RecordContext) As String
+    Public Function GetPickListValue(ByVal fieldName As Object, ByVal context As RecordContext) As String
 
         Dim rt As RecordType = Nothing
 
         Dim field As FieldDescriptor = Nothing
 
-        Dim k As String = Nothing
+        Dim pickListName As String = Nothing
 
         Dim i As Integer
 
         i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
-        k = ""
+        pickListName = ""
 
         Try
 
@@ -44,77 +44,13 @@ Partial Module ActivityFactory
 
                         pla = CType(field.Attributes(i), PickListAttribute)
 
-                        k = CurrentFramework.PickLists.GetPickList(pla.PickListID).Name
-
-                    Catch z As Exception
-
-                        ' A failed lookup clears only this attribute's result, and the loop goes
-                        ' on to later attributes.
-                        k = ""
-
-                    End Try
-
-                End If
-
-            Next
-
-        Catch z As Exception
-
-            k = ""
-
-        End Try
-
-        Return k
-
-    End Function
-
-    ''' <summary>
-    ''' Returns the item names of the field's pick list. It returns Nothing, not an empty array,
-    ''' when there is no pick list or it cannot be read. A list with no items gives a zero-length
-    ''' array, since New String(-1) {} has no elements.
-    ''' </summary>
-    <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function GetPickListItems(ByVal e As Object, ByVal o As RecordContext) As String()
-
-        Dim f As Integer
-
-        Dim rt As RecordType
-
-        Dim field As FieldDescriptor
-
-        Dim z As String()
-
-        Dim l As PickListItemCollection
-
-        f = 0
-
-        rt = GetRecordType(o)
-
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
-
-        z = Nothing
-
-        l = Nothing
-
-        Try
-
-            Dim pla As PickListAttribute
-
-            For f = 0 To field.Attributes.Count - 1
-
-                If field.Attributes(f).GetType().ToString = "Act.Framework.Database.PickListAttribute" Then
-
-                    Try
-
-                        pla = CType(field.Attributes(f), PickListAttribute)
-
-                        l = CurrentFramework.PickLists.GetPickList(pla.PickListID).GetList()
+                        pickListName = CurrentFramework.PickLists.GetPickList(pla.PickListID).Name
 
                     Catch ex As Exception
 
-                        ' A later failing attribute discards a list already read from an earlier
-                        ' one.
-                        l = Nothing
+                        ' A failed lookup clears only this attribute's result, and the loop goes
+                        ' on to later attributes.
+                        pickListName = ""
 
                     End Try
 
@@ -124,34 +60,99 @@ Partial Module ActivityFactory
 
         Catch ex As Exception
 
-            l = Nothing
+            pickListName = ""
 
         End Try
 
-        If l Is Nothing Then
-
-            Return z
-
-        End If
-
-        z = New String(l.Count - 1) {}
-
-        For f = 0 To l.Count - 1
-
-            z(f) = CStr(l.Item(f).Name)
-
-        Next
-
-        Return z
+        Return pickListName
 
     End Function
 
     ''' <summary>
-    ''' Replaces any existing length attribute with one of length s and saves the field. No
-    ''' attribute is added when the field has none, but the field is still saved and s is returned.
+    ''' Returns the item names of the field's pick list. It returns Nothing, not an empty array,
+    ''' when there is no pick list or it cannot be read. A list with no items gives a zero-length
+    ''' array, since New String(-1) {} has no elements.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function ApplyLengthAttribute(ByVal e As Object, ByVal o As RecordContext, ByVal s As Integer) As Integer
+    Public Function GetPickListItems(ByVal fieldName As Object, ByVal context As RecordContext) As String()
+
+        Dim i As Integer
+
+        Dim rt As RecordType
+
+        Dim field As FieldDescriptor
+
+        Dim names As String()
+
+        Dim items As PickListItemCollection
+
+        i = 0
+
+        rt = GetRecordType(context)
+
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
+
+        names = Nothing
+
+        items = Nothing
+
+        Try
+
+            Dim pla As PickListAttribute
+
+            For i = 0 To field.Attributes.Count - 1
+
+                If field.Attributes(i).GetType().ToString = "Act.Framework.Database.PickListAttribute" Then
+
+                    Try
+
+                        pla = CType(field.Attributes(i), PickListAttribute)
+
+                        items = CurrentFramework.PickLists.GetPickList(pla.PickListID).GetList()
+
+                    Catch ex As Exception
+
+                        ' A later failing attribute discards a list already read from an earlier
+                        ' one.
+                        items = Nothing
+
+                    End Try
+
+                End If
+
+            Next
+
+        Catch ex As Exception
+
+            items = Nothing
+
+        End Try
+
+        If items Is Nothing Then
+
+            Return names
+
+        End If
+
+        names = New String(items.Count - 1) {}
+
+        For i = 0 To items.Count - 1
+
+            names(i) = CStr(items.Item(i).Name)
+
+        Next
+
+        Return names
+
+    End Function
+
+    ''' <summary>
+    ''' Replaces any existing length attribute with one of the given length and saves the field.
+    ''' No attribute is added when the field has none, but the field is still saved and the length
+    ''' is returned.
+    ''' </summary>
+    <MethodImpl(MethodImplOptions.NoInlining)> _
+    Public Function ApplyLengthAttribute(ByVal fieldName As Object, ByVal context As RecordContext, ByVal length As Integer) As Integer
 
         Dim i As Integer
 
@@ -163,11 +164,11 @@ Partial Module ActivityFactory
 
         i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
-        la = New LengthAttribute(s)
+        la = New LengthAttribute(length)
 
         For i = 0 To field.Attributes.Count - 1
 
@@ -194,11 +195,11 @@ Partial Module ActivityFactory
     End Function
 
     ''' <summary>
-    ''' s must be a String or Nothing, or DirectCast throws, at the latest on return. Only an
+    ''' mask must be a String or Nothing, or DirectCast throws, at the latest on return. Only an
     ''' existing mask attribute is replaced.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function ApplyMaskAttribute(ByVal e As Object, ByVal o As RecordContext, ByVal s As Object) As String
+    Public Function ApplyMaskAttribute(ByVal fieldName As Object, ByVal context As RecordContext, ByVal mask As Object) As String
 
         Dim i As Integer
 
@@ -210,15 +211,15 @@ Partial Module ActivityFactory
 
         i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
         For i = 0 To field.Attributes.Count - 1
 
             If field.Attributes(i).GetType().ToString = "Act.Framework.Database.MaskAttribute" Then
 
-                maski = New MaskAttribute(DirectCast(s, String))
+                maski = New MaskAttribute(DirectCast(mask, String))
 
                 field.Attributes(i) = maski
 
@@ -234,7 +235,7 @@ Partial Module ActivityFactory
             CurrentFramework.Database.UnlockDatabase()
         End Try
 
-        Return DirectCast(s, String)
+        Return DirectCast(mask, String)
 
     End Function
 
@@ -242,44 +243,44 @@ Partial Module ActivityFactory
     ''' Returns the last mask found, or an empty string when the field has none.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function GetMaskValue(ByVal e As Object, ByVal o As RecordContext) As String
+    Public Function GetMaskValue(ByVal fieldName As Object, ByVal context As RecordContext) As String
 
-        Dim s As Integer
+        Dim i As Integer
 
         Dim rt As RecordType
 
         Dim field As FieldDescriptor
 
-        Dim ustr As String
+        Dim mask As String
 
-        s = 0
+        i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
-        ustr = ""
+        mask = ""
 
-        For s = 0 To field.Attributes.Count - 1
+        For i = 0 To field.Attributes.Count - 1
 
-            If field.Attributes(s).GetType().ToString = "Act.Framework.Database.MaskAttribute" Then
+            If field.Attributes(i).GetType().ToString = "Act.Framework.Database.MaskAttribute" Then
 
-                ustr = DirectCast(field.Attributes(s), MaskAttribute).Mask
+                mask = DirectCast(field.Attributes(i), MaskAttribute).Mask
 
             End If
 
         Next
 
-        Return ustr
+        Return mask
 
     End Function
 
     ''' <summary>
-    ''' Sets precision s and scale on an existing decimal precision attribute, for example 10 and 2
-    ''' for values like 12345678.90, and returns s.
+    ''' Sets precision and scale on an existing decimal precision attribute, for example 10 and 2
+    ''' for values like 12345678.90, and returns the precision.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function ApplyDecimalPrecision(ByVal e As Object, ByVal o As RecordContext, ByVal s As Integer, ByVal scale As Integer) As Integer
+    Public Function ApplyDecimalPrecision(ByVal fieldName As Object, ByVal context As RecordContext, ByVal precision As Integer, ByVal scale As Integer) As Integer
 
         Dim i As Integer
 
@@ -293,15 +294,15 @@ Partial Module ActivityFactory
 
         i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
         For i = 0 To field.Attributes.Count - 1
 
             If field.Attributes(i).GetType().ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
 
-                ldp = New DecimalPrecisionAttribute(s, scale)
+                ldp = New DecimalPrecisionAttribute(precision, scale)
 
                 field.Attributes(i) = ldp
 
@@ -319,7 +320,7 @@ Partial Module ActivityFactory
 
             trans = True
 
-        Catch z As Exception
+        Catch ex As Exception
 
         End Try
 
@@ -337,13 +338,13 @@ Partial Module ActivityFactory
 
                 End If
 
-            Catch z As Exception
+            Catch ex As Exception
 
             End Try
 
         End Try
 
-        Return s
+        Return precision
 
     End Function
 
@@ -351,35 +352,35 @@ Partial Module ActivityFactory
     ''' Returns 0 when the field has no decimal precision attribute.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function GetDecimalPrecision(ByVal e As Object, ByVal o As RecordContext) As Integer
+    Public Function GetDecimalPrecision(ByVal fieldName As Object, ByVal context As RecordContext) As Integer
 
-        Dim s As Integer
+        Dim i As Integer
 
         Dim rt As RecordType
 
         Dim field As FieldDescriptor
 
-        Dim mi As Integer
+        Dim precision As Integer
 
-        s = 0
+        i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
-        mi = 0
+        precision = 0
 
-        For s = 0 To field.Attributes.Count - 1
+        For i = 0 To field.Attributes.Count - 1
 
-            If field.Attributes(s).GetType().ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
+            If field.Attributes(i).GetType().ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
 
-                mi = DirectCast(field.Attributes(s), DecimalPrecisionAttribute).Precision
+                precision = DirectCast(field.Attributes(i), DecimalPrecisionAttribute).Precision
 
             End If
 
         Next
 
-        Return mi
+        Return precision
 
     End Function
 
@@ -387,44 +388,44 @@ Partial Module ActivityFactory
     ''' Returns 0 when the field has no decimal precision attribute.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function GetDecimalScale(ByVal e As Object, ByVal o As RecordContext) As Integer
+    Public Function GetDecimalScale(ByVal fieldName As Object, ByVal context As RecordContext) As Integer
 
-        Dim s As Integer
+        Dim i As Integer
 
         Dim rt As RecordType
 
         Dim field As FieldDescriptor
 
-        Dim mi As Integer
+        Dim scale As Integer
 
-        s = 0
+        i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
-        mi = 0
+        scale = 0
 
-        For s = 0 To field.Attributes.Count - 1
+        For i = 0 To field.Attributes.Count - 1
 
-            If field.Attributes(s).GetType().ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
+            If field.Attributes(i).GetType().ToString = "Act.Framework.Database.DecimalPrecisionAttribute" Then
 
-                mi = DirectCast(field.Attributes(s), DecimalPrecisionAttribute).Scale
+                scale = DirectCast(field.Attributes(i), DecimalPrecisionAttribute).Scale
 
             End If
 
         Next
 
-        Return mi
+        Return scale
 
     End Function
 
     ''' <summary>
-    ''' Same rules as ApplyMaskAttribute: s must be a String or Nothing, and only an existing
+    ''' Same rules as ApplyMaskAttribute: defaultValue must be a String or Nothing, and only an existing
     ''' default value attribute is replaced.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)> _
-    Public Function ApplyDefaultValue(ByVal e As Object, ByVal o As RecordContext, ByVal s As Object) As String
+    Public Function ApplyDefaultValue(ByVal fieldName As Object, ByVal context As RecordContext, ByVal defaultValue As Object) As String
 
         Dim i As Integer
 
@@ -436,15 +437,15 @@ Partial Module ActivityFactory
 
         i = 0
 
-        rt = GetRecordType(o)
+        rt = GetRecordType(context)
 
-        field = CType(CurrentFramework.Fields.GetFields(rt)(e), FieldDescriptor)
+        field = CType(CurrentFramework.Fields.GetFields(rt)(fieldName), FieldDescriptor)
 
         For i = 0 To field.Attributes.Count - 1
 
             If field.Attributes(i).GetType().ToString = "Act.Framework.Database.DefaultValueAttribute" Then
 
-                defaulti = New DefaultValueAttribute(DirectCast(s, String))
+                defaulti = New DefaultValueAttribute(DirectCast(defaultValue, String))
 
                 field.Attributes(i) = defaulti
 
@@ -460,7 +461,7 @@ Partial Module ActivityFactory
             CurrentFramework.Database.UnlockDatabase()
         End Try
 
-        Return DirectCast(s, String)
+        Return DirectCast(defaultValue, String)
 
     End Function
 
