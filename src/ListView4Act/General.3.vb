@@ -9,18 +9,18 @@ Partial Public Module General
     ''' Never throws. Empty text, DBNull, Nothing and every unparseable value give
     ''' DateTime.MinValue.
     ''' </summary>
-    Friend Function ParseLooseDateTime(ByVal e As Object) As DateTime
+    Friend Function ParseLooseDateTime(ByVal value As Object) As DateTime
         Try
             ' DBNull, Nothing or empty text
-            If TypeOf e Is DBNull Then Return DateTime.MinValue
-            If e Is Nothing Then Return DateTime.MinValue
-            If Trim(e.ToString()) = "" Then Return DateTime.MinValue
+            If TypeOf value Is DBNull Then Return DateTime.MinValue
+            If value Is Nothing Then Return DateTime.MinValue
+            If Trim(value.ToString()) = "" Then Return DateTime.MinValue
 
             ' Date values are returned unchanged, with no local-time conversion.
-            If TypeOf e Is DateTime Or TypeOf e Is Date Then Return CDate(e)
+            If TypeOf value Is DateTime Or TypeOf value Is Date Then Return CDate(value)
 
             Try
-                Dim es As String = CStr(e)
+                Dim es As String = CStr(value)
                 ' Val reads only the leading numeric part, so "2020-05-17" gives 2020. A value too
                 ' large for Decimal throws and skips straight to the fallback conversion.
                 Dim id As Decimal = CDec(Val(es))
@@ -244,10 +244,10 @@ Partial Public Module General
 
             ' ignore all previous conversions
             Try
-                ' Converts e, not es, because the separator branches overwrite es with stripped
+                ' Converts value, not es, because the separator branches overwrite es with stripped
                 ' digits. CDate follows the current culture, and any failure here yields
                 ' DateTime.MinValue.
-                Return CDate(e)
+                Return CDate(value)
             Catch ex As Exception
                 Return DateTime.MinValue
             End Try

@@ -13,33 +13,33 @@ Namespace ListView4Act
         Private _requestCache As Dictionary(Of String, WebRequest)
 
         ''' <summary>
-        ''' Downloads the URL in e into a byte array. Every failure returns the bytes collected
+        ''' Downloads the URL into a byte array. Every failure returns the bytes collected
         ''' before it, which may be none.
         ''' </summary>
-        Friend Function DownloadBytes(ByVal e As Object) As Byte()
+        Friend Function DownloadBytes(ByVal url As Object) As Byte()
             Dim l As New List(Of Byte)
 
             Dim res As WebResponse = Nothing
-            Dim s As IO.Stream = Nothing
+            Dim stream As IO.Stream = Nothing
 
             Try
                 Dim sHost As String = ""
-                If InStr(e, "?") Then
-                    sHost = CStr(Split(CStr(e) & "?", "?", 2)(0))
+                If InStr(url, "?") Then
+                    sHost = CStr(Split(CStr(url) & "?", "?", 2)(0))
                 Else
-                    sHost = CStr(e)
+                    sHost = CStr(url)
                 End If
                 Try
                     Dim hp As WebRequest = _requestCache(sHost)
                 Catch ex As Exception
                 End Try
-                Dim rqt As HttpWebRequest = CType(WebRequest.Create(e), HttpWebRequest)
+                Dim rqt As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
 
                 ' NoCacheNoStore makes every call go to the server and keeps the response out of
                 ' the local cache.
                 rqt.CachePolicy = New Cache.RequestCachePolicy(Cache.RequestCacheLevel.NoCacheNoStore)
                 rqt.CookieContainer = New CookieContainer
-                rqt.CookieContainer.GetCookies(New Uri(CStr(e)))
+                rqt.CookieContainer.GetCookies(New Uri(CStr(url)))
                 ' The limit is set on the ServicePoint shared by all requests to this host, so it
                 ' also affects other downloads from the same host.
                 rqt.ServicePoint.ConnectionLimit = 10
@@ -47,9 +47,9 @@ Namespace ListView4Act
                 ' handlers can run inside this call.
                 Application.DoEvents()
                 res = rqt.GetResponse
-                s = res.GetResponseStream
+                stream = res.GetResponseStream
 
-                Dim b As Byte = s.ReadByte
+                Dim b As Byte = stream.ReadByte
                 Dim iGot As Integer = -1
                 ' The loop is left through Exit Do, when ReadByte returns -1 at end of stream or a
                 ' read throws. Bytes already added are kept.
@@ -59,7 +59,7 @@ Namespace ListView4Act
                     Catch ex As Exception
                     End Try
                     Try
-                        iGot = s.ReadByte
+                        iGot = stream.ReadByte
                         Select Case iGot
                             Case -1
                                 Exit Do
@@ -70,7 +70,7 @@ Namespace ListView4Act
                         Exit Do
                     End Try
                 Loop
-                s.Close()
+                stream.Close()
                 res.Close()
                 Return l.ToArray
             Catch ex As Exception
@@ -82,18 +82,18 @@ Namespace ListView4Act
 
                 End Select
             Finally
-                If s IsNot Nothing Then s.Close()
+                If stream IsNot Nothing Then stream.Close()
                 If res IsNot Nothing Then res.Close()
             End Try
             Return l.ToArray
         End Function
 
         ''' <summary>
-        ''' Same download as DownloadBytes. o receives the running byte count, and s is checked
-        ''' before each byte is stored. Setting s to True stops the read and returns what was read
-        ''' so far.
+        ''' Same download as DownloadBytes. byteCount receives the running byte count, and cancel is
+        ''' checked before each byte is stored. Setting cancel to True stops the read and returns
+        ''' what was read so far.
         ''' </summary>
-        Friend Function DownloadBytesCancellable(ByVal e As Object, ByRef o As Integer, ByRef s As Boolean) As Byte()
+        Friend Function DownloadBytesCancellable(ByVal url As Object, ByRef byteCount As Integer, ByRef cancel As Boolean) As Byte()
             Dim iCount As Integer = 0
             Dim l As New List(Of Byte)
             Dim res As WebResponse = Nothing
@@ -101,20 +101,20 @@ Namespace ListView4Act
 
             Try
                 Dim sHost As String = ""
-                If InStr(e, "?") Then
-                    sHost = CStr(Split(CStr(e) & "?", "?", 2)(0))
+                If InStr(url, "?") Then
+                    sHost = CStr(Split(CStr(url) & "?", "?", 2)(0))
                 Else
-                    sHost = CStr(e)
+                    sHost = CStr(url)
                 End If
                 Try
                     Dim hp As WebRequest = _requestCache(sHost)
                 Catch ex As Exception
                 End Try
-                Dim rqt As HttpWebRequest = CType(WebRequest.Create(e), HttpWebRequest)
+                Dim rqt As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
 
                 rqt.CachePolicy = New Cache.RequestCachePolicy(Cache.RequestCacheLevel.NoCacheNoStore)
                 rqt.CookieContainer = New CookieContainer
-                rqt.CookieContainer.GetCookies(New Uri(CStr(e)))
+                rqt.CookieContainer.GetCookies(New Uri(CStr(url)))
                 rqt.ServicePoint.ConnectionLimit = 10
                 Application.DoEvents()
                 res = rqt.GetResponse
@@ -122,7 +122,7 @@ Namespace ListView4Act
 
                 Dim b As Byte = sm.ReadByte
                 Dim iGot As Integer = -1
-                Do Until (b = -1) Or (s = True)
+                Do Until (b = -1) Or (cancel = True)
                     Try
                         l.Add(b)
                     Catch ex As Exception
@@ -140,13 +140,13 @@ Namespace ListView4Act
                     End Try
                     ' Updated after every byte so the caller can show progress while the read
                     ' runs.
-                    o = l.Count
+                    byteCount = l.Count
                 Loop
 
                 sm.Close()
                 res.Close()
                 ' The final count equals the length of the returned array.
-                o = l.Count
+                byteCount = l.Count
                 Return l.ToArray
             Catch ex As Exception
                 Select Case ex.GetType.ToString
@@ -168,13 +168,13 @@ Namespace ListView4Act
         ''' exception returns its type name instead of page text, such as
         ''' "System.UriFormatException".
         ''' </summary>
-        Friend Function FetchPageText(ByVal e As Object) As String
+        Friend Function FetchPageText(ByVal url As Object) As String
 
             Dim res As WebResponse = Nothing
-            Dim s As IO.Stream = Nothing
+            Dim stream As IO.Stream = Nothing
 
             Try
-                Dim rqt As HttpWebRequest = CType(WebRequest.Create(e), HttpWebRequest)
+                Dim rqt As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
                 rqt.Method = "GET"
                 rqt.AllowAutoRedirect = True
                 rqt.Headers.Add("Accept-Language", "en-us,en;q=0.9")
@@ -197,10 +197,10 @@ Namespace ListView4Act
                 rqt.CookieContainer.Add(New Cookie("WLID", "<WLID_COOKIE_VALUE>", "/", ".msn.com"))
 
                 res = rqt.GetResponse
-                s = res.GetResponseStream
+                stream = res.GetResponseStream
                 ' StreamReader reads as UTF-8 unless a byte order mark says otherwise. The
                 ' response charset is not used.
-                Dim sr As New StreamReader(CType(s, IO.Stream))
+                Dim sr As New StreamReader(stream)
                 Dim htm As String = sr.ReadToEnd
                 sr.Close()
                 res.Close()
@@ -215,7 +215,7 @@ Namespace ListView4Act
                         Return ex.GetType.ToString
                 End Select
             Finally
-                If s IsNot Nothing Then s.Close()
+                If stream IsNot Nothing Then stream.Close()
                 If res IsNot Nothing Then res.Close()
             End Try
             Return ""

@@ -3,10 +3,10 @@ Imports System.Text.RegularExpressions
 Namespace ListView4Act
 Partial Public Module General
 
-    Friend Function CleanText(ByVal e As Object) As String
+    Friend Function CleanText(ByVal html As Object) As String
         Dim s As String
         Try
-            s = e
+            s = html
             ' Order matters: steps 1 to 3 must run before step 5, which turns every remaining tag
             ' into a space and would otherwise leave the text of c:, head and script blocks
             ' behind. Step 4 runs before step 5 so line breaks survive.
@@ -80,33 +80,33 @@ Partial Public Module General
             s = op
         Catch ex As Exception
             Alert(ex)
-            s = e
+            s = html
         Finally
         End Try
         Return s
 
     End Function
 
-    Friend Function AreCharSequencesEqual(ByVal e As Object, ByVal o As Object) As Boolean
+    Friend Function AreCharSequencesEqual(ByVal first As Object, ByVal second As Object) As Boolean
         Try
-            If CStr(e).Length <> CStr(o).Length Then Return False
-            Dim s As List(Of Char)
-            Dim op As List(Of Char)
+            If CStr(first).Length <> CStr(second).Length Then Return False
+            Dim firstChars As List(Of Char)
+            Dim secondChars As List(Of Char)
             For index As Integer = 1 To 2
                 Select Case index
                     Case 1
-                        s = New List(Of Char)
-                        s.AddRange(CStr(e).ToCharArray)
+                        firstChars = New List(Of Char)
+                        firstChars.AddRange(CStr(first).ToCharArray)
                     Case 2
-                        op = New List(Of Char)
-                        op.AddRange(CStr(o).ToCharArray)
+                        secondChars = New List(Of Char)
+                        secondChars.AddRange(CStr(second).ToCharArray)
                 End Select
             Next
 
-            Dim y As Int32 = s.Count - 1
-            For index As Integer = 0 To y
+            Dim lastIndex As Int32 = firstChars.Count - 1
+            For index As Integer = 0 To lastIndex
                 ' Compares Char values ordinally, so "a" and "A" differ.
-                If Not (s(index) = op(index)) Then Return False
+                If Not (firstChars(index) = secondChars(index)) Then Return False
             Next
             Return True
         Catch
@@ -114,73 +114,73 @@ Partial Public Module General
         End Try
     End Function
 
-    Friend Function IsDefaultValue(ByVal e As Object) As Boolean
-        Dim o As Boolean
-        Dim s As DateTime
-        If e Is Nothing Then
-            o = True
-        ElseIf e.GetType Is GetType(String) Then
+    Friend Function IsDefaultValue(ByVal value As Object) As Boolean
+        Dim result As Boolean
+        Dim dateValue As DateTime
+        If value Is Nothing Then
+            result = True
+        ElseIf value.GetType Is GetType(String) Then
             ' A string of spaces counts as empty.
-            If Len(Trim(CStr(e))) = 0 Then
-                o = True
+            If Len(Trim(CStr(value))) = 0 Then
+                result = True
             Else
-                o = False
+                result = False
             End If
-        ElseIf e.GetType Is GetType(Date) Or e.GetType Is GetType(DateTime) Then
-            If DateTime.Compare(CDate(e), DateTime.MinValue) = 0 Then
-                o = True
+        ElseIf value.GetType Is GetType(Date) Or value.GetType Is GetType(DateTime) Then
+            If DateTime.Compare(CDate(value), DateTime.MinValue) = 0 Then
+                result = True
             Else
-                s = CDate(e)
-                o = (s.Ticks = DateTime.MinValue.Ticks Or _
-                     s.Ticks = DateTime.MinValue.ToUniversalTime.Ticks)
+                dateValue = CDate(value)
+                result = (dateValue.Ticks = DateTime.MinValue.Ticks Or _
+                     dateValue.Ticks = DateTime.MinValue.ToUniversalTime.Ticks)
             End If
-        ElseIf e.GetType Is GetType(Int32) _
-             Or e.GetType Is GetType(Double) _
-             Or e.GetType Is GetType(Decimal) _
-             Or e.GetType Is GetType(Long) Then
+        ElseIf value.GetType Is GetType(Int32) _
+             Or value.GetType Is GetType(Double) _
+             Or value.GetType Is GetType(Decimal) _
+             Or value.GetType Is GetType(Long) Then
             ' Other numeric types, such as Single, Short or Byte, reach the Else and count as not
             ' default.
-            If CDbl(e) = 0 Then
-                o = True
+            If CDbl(value) = 0 Then
+                result = True
             Else
-                o = False
+                result = False
             End If
         Else
-            o = False
+            result = False
         End If
-        Return o
+        Return result
 
     End Function
 
     Friend Function GetLocalIPAddress() As System.Net.IPAddress
-        Dim s As System.Net.NetworkInformation.NetworkInterface()
-        Dim o As System.Net.NetworkInformation.NetworkInterface
-        Dim d As System.Net.IPAddress
-        s = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
-        o = Nothing
+        Dim interfaces As System.Net.NetworkInformation.NetworkInterface()
+        Dim busiest As System.Net.NetworkInformation.NetworkInterface
+        Dim address As System.Net.IPAddress
+        interfaces = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
+        busiest = Nothing
         ' Keeps the interface that is up and has carried the most IPv4 bytes. On a tie, the
         ' earlier interface stays.
-        For ec As Integer = 0 To s.Length - 1
-            If s(ec).OperationalStatus = System.Net.NetworkInformation.OperationalStatus.Up Then
-                If o Is Nothing Then
-                    o = s(ec)
-                ElseIf (o.GetIPv4Statistics.BytesReceived + o.GetIPv4Statistics.BytesSent) < _
-                     (s(ec).GetIPv4Statistics.BytesReceived + _
-                      s(ec).GetIPv4Statistics.BytesSent) Then
-                    o = s(ec)
+        For i As Integer = 0 To interfaces.Length - 1
+            If interfaces(i).OperationalStatus = System.Net.NetworkInformation.OperationalStatus.Up Then
+                If busiest Is Nothing Then
+                    busiest = interfaces(i)
+                ElseIf (busiest.GetIPv4Statistics.BytesReceived + busiest.GetIPv4Statistics.BytesSent) < _
+                     (interfaces(i).GetIPv4Statistics.BytesReceived + _
+                      interfaces(i).GetIPv4Statistics.BytesSent) Then
+                    busiest = interfaces(i)
                 End If
             End If
         Next
 
-        d = Nothing
-        If o IsNot Nothing Then
-            For cl As Integer = 0 To o.GetIPProperties.UnicastAddresses.Count - 1
-                If InStr(o.GetIPProperties.UnicastAddresses(cl).Address.ToString, "0.0.0.0", CompareMethod.Binary) = 0 Then
-                    d = o.GetIPProperties.UnicastAddresses(cl).Address
+        address = Nothing
+        If busiest IsNot Nothing Then
+            For j As Integer = 0 To busiest.GetIPProperties.UnicastAddresses.Count - 1
+                If InStr(busiest.GetIPProperties.UnicastAddresses(j).Address.ToString, "0.0.0.0", CompareMethod.Binary) = 0 Then
+                    address = busiest.GetIPProperties.UnicastAddresses(j).Address
                 End If
             Next
         End If
-        Return d
+        Return address
     End Function
 
 End Module
