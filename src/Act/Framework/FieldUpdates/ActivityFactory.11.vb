@@ -5,17 +5,17 @@ Namespace Act.Framework.FieldUpdates
 
 Partial Module ActivityFactory
 
-  Public Sub UpdateField(ByVal e As Object, ByVal o As Object, ByVal s As Object, Optional ByVal pvwIgnoreNull As Boolean = False, Optional ByVal pvwSuppressException As Boolean = False, Optional ByVal pvwNoExecute As Boolean = False)
+  Public Sub UpdateField(ByVal record As Object, ByVal fieldName As Object, ByVal value As Object, Optional ByVal pvwIgnoreNull As Boolean = False, Optional ByVal pvwSuppressException As Boolean = False, Optional ByVal pvwNoExecute As Boolean = False)
 	
 		Dim pvsLog As String = ""
 		Try
 			pvsLog = "Start : "
 			
-			Dim vslP As String = CStr(o)
-			Dim vslEnt As String = e.GetType.ToString
+			Dim vslP As String = CStr(fieldName)
+			Dim vslEnt As String = record.GetType.ToString
 			' The lookup runs in up to three passes. First it tries the name as given. Then it
 			' retries Notes, Note or History under a fixed name with other flags. Last it tries a
-			' final flag pair. vslP may differ from o after this.
+			' final flag pair. vslP may differ from fieldName after this.
 			Dim vrFD As Object = FieldDescriptorStatic(vslP, vslEnt, False, False)
 			If vrFD Is Nothing Then
 				If vslP.ToUpper = "NOTES" Then
@@ -34,38 +34,38 @@ Partial Module ActivityFactory
 			End If
 			
 			' A blank name exits only after the lookups above have run.
-			If Trim(CStr(o)) = "" Then Exit Sub
-			pvsLog = "o : " & o
+			If Trim(CStr(fieldName)) = "" Then Exit Sub
+			pvsLog = "o : " & fieldName
 			
-			' Command names are matched exactly and with case against the original o, not against
-			' the alias in vslP.
-			If CStr(o) = "ActionDesc" Then
-				AssignOwner(e, s)
+			' Command names are matched exactly and with case against the original fieldName, not
+			' against the alias in vslP.
+			If CStr(fieldName) = "ActionDesc" Then
+				AssignOwner(record, value)
 				Exit Sub
-			ElseIf CStr(o) = "LogActivity" Then
+			ElseIf CStr(fieldName) = "LogActivity" Then
 				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
 				Try
 					vrCN.Open()
 					' EstablishContext must run on the new connection before any SQL is sent on it.
 					EstablishContext(vrCN, ServicesUtil.CurrentUserToken)
-					Dim vsEntity As String = e.GetType.ToString
+					Dim vsEntity As String = record.GetType.ToString
 					If vsEntity = GetType(Act.Framework.Contacts.Contact).ToString Then
-						' s must be a DateTime. It is written as ISO 8601 text to the minute, which the
-						' server reads the same in any language, so seconds are dropped. Entity types
-						' other than these four insert nothing.
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _ContactUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
+						' value must be a DateTime. It is written as ISO 8601 text to the minute, which
+						' the server reads the same in any language, so seconds are dropped. Entity
+						' types other than these four insert nothing.
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _ContactUID) select newid(), '" & CType(value, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & record.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Groups.Group).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _GroupUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _GroupUID) select newid(), '" & CType(value, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & record.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Companies.Company).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _CompanyUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _CompanyUID) select newid(), '" & CType(value, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & record.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					ElseIf vsEntity = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _OpportunityUID) select newid(), '" & CType(s, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & e.UId.ToString & "'", vrCN)
+						Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _Date, _OpportunityUID) select newid(), '" & CType(value, System.DateTime).ToString("yyyy-MM-ddTHH:mm:00", Globalization.CultureInfo.InvariantCulture) & "', '" & record.UId.ToString & "'", vrCN)
 						vrCM.ExecuteNonQuery()
 						vrCM.Dispose()
 					End If
@@ -73,7 +73,7 @@ Partial Module ActivityFactory
 					vrCN.Close()
 				End Try
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithResult" Then
+			ElseIf CStr(fieldName) = "LogActivityWithResult" Then
 				Dim vrCN As New System.Data.SqlClient.SqlConnection(ConfigurationString)
 				Try
 					vrCN.Open()
@@ -81,23 +81,23 @@ Partial Module ActivityFactory
 					' Quotes are doubled so that descriptions containing apostrophes still match. With
 					' no matching type nothing is inserted; with several matches the first row is
 					' used.
-					Dim vrDT As System.Data.DataTable = ReportHelpers.FillDataTableWithRetry(vrCN, "select _HstTypUId from HistoryTypes where _Description = '" & CStr(s).Replace("'", "''") & "'")
+					Dim vrDT As System.Data.DataTable = ReportHelpers.FillDataTableWithRetry(vrCN, "select _HstTypUId from HistoryTypes where _Description = '" & CStr(value).Replace("'", "''") & "'")
 					If vrDT.Rows.Count > 0 Then
-						Dim vsEntity As String = e.GetType.ToString
+						Dim vsEntity As String = record.GetType.ToString
 						If vsEntity = GetType(Act.Framework.Contacts.Contact).ToString Then
-							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _ContactUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _ContactUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & record.UId.ToString & "'", vrCN)
 							vrCM.ExecuteNonQuery()
 							vrCM.Dispose()
 						ElseIf vsEntity = GetType(Act.Framework.Groups.Group).ToString Then
-							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _GroupUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _GroupUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & record.UId.ToString & "'", vrCN)
 							vrCM.ExecuteNonQuery()
 							vrCM.Dispose()
 						ElseIf vsEntity = GetType(Act.Framework.Companies.Company).ToString Then
-							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _CompanyUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _CompanyUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & record.UId.ToString & "'", vrCN)
 							vrCM.ExecuteNonQuery()
 							vrCM.Dispose()
 						ElseIf vsEntity = GetType(Act.Framework.Opportunities.Opportunity).ToString Then
-							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _OpportunityUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & e.UId.ToString & "'", vrCN)
+							Dim vrCM As New System.Data.SqlClient.SqlCommand("insert into _History (_HstUID, _HstTypUId, _OpportunityUID) select newid(), '" & vrDT.Rows(0).Item("_HstTypUId").ToString.ToUpper & "', '" & record.UId.ToString & "'", vrCN)
 							vrCM.ExecuteNonQuery()
 							vrCM.Dispose()
 						End If
@@ -106,12 +106,12 @@ Partial Module ActivityFactory
 					vrCN.Close()
 				End Try
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithContact" Then
-				Dim vrC As Act.Framework.Contacts.Contact = CType(e, Act.Framework.Contacts.Contact)
-				Dim vsFN As String = CStr(e.FirstName)
-				Dim vsLN As String = CStr(e.LastName)
+			ElseIf CStr(fieldName) = "LogActivityWithContact" Then
+				Dim vrC As Act.Framework.Contacts.Contact = CType(record, Act.Framework.Contacts.Contact)
+				Dim vsFN As String = CStr(record.FirstName)
+				Dim vsLN As String = CStr(record.LastName)
 				Dim vsI As String = ""
-				Dim vsC As String = CStr(e.Company)
+				Dim vsC As String = CStr(record.Company)
 				Dim vsICN As String = ""
 				Dim vsR As String = ""
 				If vsFN.Length > 0 Then
@@ -153,23 +153,23 @@ Partial Module ActivityFactory
 				End Try
 				vsI = Trim(vsI)
 				Try
-					' Result is prefix, s, middle, last name, suffix. With s "A", the example
-					' above yields "Dr A Smith Jr". Each Replace pass roughly halves a run of
-					' spaces, and four passes are enough for the runs that empty parts leave.
-					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(CStr(s)) & " " & Trim(vsI) & " " & Trim(vsLN) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
+					' Result is prefix, value, middle, last name, suffix. With value "A", the
+					' example above yields "Dr A Smith Jr". Each Replace pass roughly halves a run
+					' of spaces, and four passes are enough for the runs that empty parts leave.
+					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(CStr(value)) & " " & Trim(vsI) & " " & Trim(vsLN) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
 					vrC.LogEvent(vsT)
 					' A failure in LogEvent or AcclarateHistories is ignored, and the command
 					' still exits without a field update.
-					AcclarateHistories(vrC.Histories, vsT, Trim(CStr(s)), Trim(vsI), Trim(vsLN))
+					AcclarateHistories(vrC.Histories, vsT, Trim(CStr(value)), Trim(vsI), Trim(vsLN))
 				Catch ex As Exception
 				End Try
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithContactAll" Or CStr(o) = "LogActivityWithNote" Then
-				Dim vrC As Act.Framework.Contacts.Contact = CType(e, Act.Framework.Contacts.Contact)
-				Dim vsFN As String = Trim(CStr(e.FirstName))
-				Dim vsLN As String = Trim(CStr(e.LastName))
+			ElseIf CStr(fieldName) = "LogActivityWithContactAll" Or CStr(fieldName) = "LogActivityWithNote" Then
+				Dim vrC As Act.Framework.Contacts.Contact = CType(record, Act.Framework.Contacts.Contact)
+				Dim vsFN As String = Trim(CStr(record.FirstName))
+				Dim vsLN As String = Trim(CStr(record.LastName))
 				Dim vsI As String = ""
-				Dim vsC As String = Trim(CStr(e.Company))
+				Dim vsC As String = Trim(CStr(record.Company))
 				Dim vsICN As String = ""
 				Dim vsR As String = ""
 				If vsFN.Length > 0 Then
@@ -204,20 +204,20 @@ Partial Module ActivityFactory
 				End Try
 				vsI = Trim(vsI)
 				Try
-					' Same split as LogActivityWithContact, with trimmed names, but s takes the
-					' place of the last name.
-					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(vsFN) & " " & Trim(vsI) & " " & Trim(CStr(s)) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
+					' Same split as LogActivityWithContact, with trimmed names, but value takes
+					' the place of the last name.
+					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(vsFN) & " " & Trim(vsI) & " " & Trim(CStr(value)) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
 					vrC.LogEvent(vsT)
-					AcclarateHistories(vrC.Histories, vsT, Trim(vsFN), Trim(vsI), Trim(CStr(s)))
+					AcclarateHistories(vrC.Histories, vsT, Trim(vsFN), Trim(vsI), Trim(CStr(value)))
 				Catch ex As Exception
 				End Try
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithMiscValue" Then
-				Dim vrC As Act.Framework.Contacts.Contact = CType(e, Act.Framework.Contacts.Contact)
-				Dim vsFN As String = Trim(CStr(e.FirstName))
-				Dim vsLN As String = Trim(CStr(e.LastName))
+			ElseIf CStr(fieldName) = "LogActivityWithMiscValue" Then
+				Dim vrC As Act.Framework.Contacts.Contact = CType(record, Act.Framework.Contacts.Contact)
+				Dim vsFN As String = Trim(CStr(record.FirstName))
+				Dim vsLN As String = Trim(CStr(record.LastName))
 				Dim vsI As String = ""
-				Dim vsC As String = Trim(CStr(e.Company))
+				Dim vsC As String = Trim(CStr(record.Company))
 				Dim vsICN As String = ""
 				Dim vsR As String = ""
 				If vsFN.Length > 0 Then
@@ -240,34 +240,34 @@ Partial Module ActivityFactory
 					End Try
 					vsC = vsC.Replace(vsLN, "")
 				End If
-				' s must expose MiscValue and also convert with CStr, because both values go into
-				' the text.
-				vsI = CStr(s.MiscValue)
+				' value must expose MiscValue and also convert with CStr, because both go into the
+				' text.
+				vsI = CStr(value.MiscValue)
 				Try
-					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(vsFN) & " " & Trim(vsI) & " " & Trim(CStr(s)) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
+					Dim vsT As String = Trim(Trim(vsICN) & " " & Trim(vsFN) & " " & Trim(vsI) & " " & Trim(CStr(value)) & " " & Trim(vsR)).Replace("  ", " ").Replace("  ", " ").Replace("  ", " ").Replace("  ", " ")
 					vrC.LogEvent(vsT)
-					AcclarateHistories(vrC.Histories, vsT, Trim(vsFN), Trim(vsI), Trim(CStr(s)))
+					AcclarateHistories(vrC.Histories, vsT, Trim(vsFN), Trim(vsI), Trim(CStr(value)))
 				Catch ex As Exception
 				End Try
 				Exit Sub
-			ElseIf CStr(o) = "LogUser" Then
-				e.Company = CStr(s)
+			ElseIf CStr(fieldName) = "LogUser" Then
+				record.Company = CStr(value)
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithContactA_C" Then
+			ElseIf CStr(fieldName) = "LogActivityWithContactA_C" Then
 				' An empty Company leaves a leading space; the Company_A variant below leaves a
 				' trailing one.
-				e.Company = CStr(e.Company) & " " & CStr(s)
+				record.Company = CStr(record.Company) & " " & CStr(value)
 				Exit Sub
-			ElseIf CStr(o) = "LogActivityWithContactC_A" Then
-				e.Company = CStr(s) & " " & CStr(e.Company)
+			ElseIf CStr(fieldName) = "LogActivityWithContactC_A" Then
+				record.Company = CStr(value) & " " & CStr(record.Company)
 				Exit Sub
-			ElseIf CStr(o) = "LogStageFromOpportunityProperty" And e.GetType.ToString.Contains("Opportunity") Then
+			ElseIf CStr(fieldName) = "LogStageFromOpportunityProperty" And record.GetType.ToString.Contains("Opportunity") Then
 				Dim vrS As Act.Framework.Opportunities.Stage = Nothing
 				Dim vrSL As Object = ServicesUtil.SessionList.OpportunityStages
 				For vnI As Int32 = 0 To CType(vrSL, System.Array).Length - 1
-					If CStr(CType(vrSL, Object())(vnI).Name).ToUpper = CStr(s).ToUpper Then
-						' The first stage of the process whose name matches s, ignoring case, is
-						' used. If nothing matches, vrS stays Nothing and is passed on as is.
+					If CStr(CType(vrSL, Object())(vnI).Name).ToUpper = CStr(value).ToUpper Then
+						' The first stage of the process whose name matches value, ignoring case,
+						' is used. If nothing matches, vrS stays Nothing and is passed on as is.
 						vrS = CType(CType(CType(vrSL, Object())(vnI).Stages, Object())(0), Act.Framework.Opportunities.Stage)
 						Exit For
 					End If
@@ -276,23 +276,23 @@ Partial Module ActivityFactory
 				' call it with the current user. A CTIVersion that is not a valid version string
 				' throws here.
 				If New Version(ServicesUtil.CTIVersion.ToString).Major >= 12 Then
-					e.AddStage = vrS
+					record.AddStage = vrS
 					Exit Sub
 				End If
-				e.AddStage(vrS, ServicesUtil.CurrentUser)
+				record.AddStage(vrS, ServicesUtil.CurrentUser)
 				Exit Sub
-			ElseIf CStr(o) = "LogStageFromEventDynamicProperty" And e.GetType.ToString.Contains("Opportunity") Then
+			ElseIf CStr(fieldName) = "LogStageFromEventDynamicProperty" And record.GetType.ToString.Contains("Opportunity") Then
 				Dim vrS As Act.Framework.Opportunities.Stage = Nothing
 				Dim vsLB As String = ""
 				Try
-					vsLB = CStr(e.TextValue)
+					vsLB = CStr(record.TextValue)
 				Catch ex As Exception
 				End Try
 				' The process name comes from TextValue and falls back to the text of the current
 				' stage's body.
 				If Trim(vsLB).Length = 0 Then
 					Try
-						vsLB = CStr(e.AddStage.Body.Text)
+						vsLB = CStr(record.AddStage.Body.Text)
 					Catch ex As Exception
 					End Try
 				End If
@@ -300,7 +300,7 @@ Partial Module ActivityFactory
 				For vnI As Int32 = 0 To CType(vrSL, System.Array).Length - 1
 					If CStr(CType(vrSL, Object())(vnI).Name).ToUpper = CStr(vsLB).ToUpper Then
 						For vnJ As Int32 = 0 To CType(CType(vrSL, Object())(vnI).Stages, System.Array).Length - 1
-							If CStr(CType(CType(vrSL, Object())(vnI).Stages, Object())(vnJ).Name).ToUpper = CStr(s).ToUpper Then
+							If CStr(CType(CType(vrSL, Object())(vnI).Stages, Object())(vnJ).Name).ToUpper = CStr(value).ToUpper Then
 								vrS = CType(CType(CType(vrSL, Object())(vnI).Stages, Object())(vnJ), Act.Framework.Opportunities.Stage)
 								' Exit For leaves only the stage loop, so a later process with the
 								' same name overwrites the match.
@@ -310,18 +310,18 @@ Partial Module ActivityFactory
 					End If
 				Next
 				If New Version(ServicesUtil.CTIVersion.ToString).Major >= 12 Then
-					e.AddStage = vrS
+					record.AddStage = vrS
 					Exit Sub
 				End If
-				e.AddStage(vrS, ServicesUtil.CurrentUser)
+				record.AddStage(vrS, ServicesUtil.CurrentUser)
 				Exit Sub
 			End If
 			pvsLog = "Pass if"
 			
 			' With pvwIgnoreNull a null value leaves the field as it is; otherwise DBNull values are
 			' written as an empty string.
-			If pvwIgnoreNull And (s Is Nothing OrElse TypeOf s Is DBNull) Then Exit Sub
-			If TypeOf s Is DBNull Then s = ""
+			If pvwIgnoreNull And (value Is Nothing OrElse TypeOf value Is DBNull) Then Exit Sub
+			If TypeOf value Is DBNull Then value = ""
 			
 			pvsLog = "aP :" & vslP & " :"
 			Try
@@ -348,42 +348,42 @@ Partial Module ActivityFactory
 						' reports it.
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Companies.Company"
 					Dim vrFDD As Act.Framework.Companies.CompanyFieldDescriptor = CType(vrFD, Act.Framework.Companies.CompanyFieldDescriptor)
 					If vrFDD Is Nothing Then
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.Companies.CompanyFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Groups.Group"
 					Dim vrFDD As Act.Framework.Groups.GroupFieldDescriptor = CType(vrFD, Act.Framework.Groups.GroupFieldDescriptor)
 					If vrFDD Is Nothing Then
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.Groups.GroupFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Notes.Note"
 					Dim vrFDD As Act.Framework.Notes.NoteFieldDescriptor = CType(vrFD, Act.Framework.Notes.NoteFieldDescriptor)
 					If vrFDD Is Nothing Then
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.Notes.NoteFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Histories.History"
 					Dim vrFDD As Act.Framework.Histories.HistoryFieldDescriptor = CType(vrFD, Act.Framework.Histories.HistoryFieldDescriptor)
 					If vrFDD Is Nothing Then
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.Histories.HistoryFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.MutableEntities.MutableEntity"
 					Dim vrFDD As Act.Framework.MutableEntities.MutableEntityFieldDescriptor = CType(vrFD, Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
 					If vrFDD Is Nothing Then
 						vrFDD = CType(FieldDescriptorStatic(vslP, vslEnt, True, True), Act.Framework.MutableEntities.MutableEntityFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Opportunities.Opportunity", "Act.Framework.Activities.Activity"
 					Dim vrFDD As Object = Nothing
@@ -395,7 +395,7 @@ Partial Module ActivityFactory
 						If vrFDD Is Nothing Then
 							' Three further lookups are tried in turn, each ignoring its own
 							' error. UpdateFieldValue can still receive Nothing.
-							vrFDD = FieldDescriptorStatic(o, vslEnt, True, True)
+							vrFDD = FieldDescriptorStatic(fieldName, vslEnt, True, True)
 						End If
 					Catch ex As Exception
 					End Try
@@ -407,19 +407,19 @@ Partial Module ActivityFactory
 					End Try
 					Try
 						If vrFDD Is Nothing Then
-							vrFDD = FieldDescriptorStatic(o, vslP, True, True)
+							vrFDD = FieldDescriptorStatic(fieldName, vslP, True, True)
 						End If
 					Catch ex As Exception
 					End Try
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 				Case "Act.Framework.Users.User"
 					' Users are updated through a contact field descriptor.
 					Dim vrFDD As Act.Framework.Contacts.ContactFieldDescriptor = CType(vrFD, Act.Framework.Contacts.ContactFieldDescriptor)
 					If vrFDD Is Nothing Then
-						vrFDD = CType(FieldDescriptorStatic(o, vslP, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
+						vrFDD = CType(FieldDescriptorStatic(fieldName, vslP, True, True), Act.Framework.Contacts.ContactFieldDescriptor)
 					End If
-					UpdateFieldValue(e, vrFDD, s, pvwNoExecute)
+					UpdateFieldValue(record, vrFDD, value, pvwNoExecute)
 
 			End Select
 			

@@ -6,12 +6,13 @@ Partial Friend Module ActivityFactory
 #Region " LoadValueToControl "
 
     ''' <summary>
-    ''' Writes s into the control bound to field o on record e, and does nothing when o is Nothing.
-    ''' Converted values go into the local copy ctlValue, so the caller's s is not reassigned here.
+    ''' Writes value into the control bound to field on record, and does nothing when field is
+    ''' Nothing. Converted values go into the local copy ctlValue, so the caller's value is not
+    ''' reassigned here.
     ''' When noThrow is True, failures are rethrown to the caller. When it is False, they are shown
     ''' in a message box, and only if ShowErrorMessages() allows it.
     ''' </summary>
-    Public Sub UpdateFieldValue(ByVal e As Object, ByVal o As Object, ByRef s As Object, Optional ByVal noThrow As Boolean = False)
+    Public Sub UpdateFieldValue(ByVal record As Object, ByVal field As Object, ByRef value As Object, Optional ByVal noThrow As Boolean = False)
         ' Holds the text of the current step. The outermost handler puts it into its message, so
         ' each stage sets it before acting.
         Dim m_eventUid As String
@@ -19,9 +20,9 @@ Partial Friend Module ActivityFactory
         Dim m As Object
         Dim contextKind As RecordContext
 
-        If o IsNot Nothing Then
+        If field IsNot Nothing Then
             m_eventUid = ""
-            ctlValue = s
+            ctlValue = value
 
             Try
                 m_eventUid = GetText(21134)
@@ -40,69 +41,69 @@ Partial Friend Module ActivityFactory
                         ' in turn, so the control ends up holding Nothing. If an earlier load
                         ' throws, the later ones are skipped and the outermost handler reports the
                         ' failure.
-                        Select Case o.FieldType
+                        Select Case field.FieldType
                             Case CType(13, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, GetText(3878))
-                                o.LoadValueToControl(e, "")
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, GetText(3878))
+                                field.LoadValueToControl(record, "")
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(15, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(1, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(8, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(10, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, GetText(3878))
-                                o.LoadValueToControl(e, "")
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, GetText(3878))
+                                field.LoadValueToControl(record, "")
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(12, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, GetText(3878))
-                                o.LoadValueToControl(e, "")
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, GetText(3878))
+                                field.LoadValueToControl(record, "")
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(9, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(16, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(2, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(3, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(5, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(7, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(17, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(14, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(11, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, GetText(3878))
-                                o.LoadValueToControl(e, "")
-                                o.LoadValueToControl(e, Nothing)
+                                field.LoadValueToControl(record, GetText(3878))
+                                field.LoadValueToControl(record, "")
+                                field.LoadValueToControl(record, Nothing)
                             Case CType(4, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(6, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, "")
+                                field.LoadValueToControl(record, "")
                             Case CType(0, FieldDataType)
                                 m_eventUid = GetText(21394)
-                                o.LoadValueToControl(e, False)
+                                field.LoadValueToControl(record, False)
                         End Select
                         m_eventUid = GetText(21456)
 
@@ -115,12 +116,12 @@ Partial Friend Module ActivityFactory
                 Try
                     ' If conversion fails, the error is shown and the unconverted value is still
                     ' written below.
-                    ctlValue = ConvertValue(o, ctlValue)
+                    ctlValue = ConvertValue(field, ctlValue)
                 Catch ex As Exception
                     Try
                         ' The field name is read late-bound. If that read fails too, a shorter
                         ' message carries the second error.
-                        MsgBox(GetText(21508) & CallByName(o, GetText(3202), CallType.Get).ToString() & GetText(21590) & ex.Message)
+                        MsgBox(GetText(21508) & CallByName(field, GetText(3202), CallType.Get).ToString() & GetText(21590) & ex.Message)
                     Catch ex2 As Exception
                         MsgBox(GetText(21600) & ex2.Message)
                     End Try
@@ -128,35 +129,35 @@ Partial Friend Module ActivityFactory
 
                 Try
                     ' Most fields load directly. Only when both property checks match is the write
-                    ' routed through the indexed property on e.
-                    If Not (CStr(CallByName(o, GetText(98), CallType.Get)).Contains(GetText(21680)) And CStr(CallByName(o, GetText(76), CallType.Get)).Contains(GetText(178))) Then
-                        o.LoadValueToControl(e, ctlValue)
+                    ' routed through the indexed property on record.
+                    If Not (CStr(CallByName(field, GetText(98), CallType.Get)).Contains(GetText(21680)) And CStr(CallByName(field, GetText(76), CallType.Get)).Contains(GetText(178))) Then
+                        field.LoadValueToControl(record, ctlValue)
                     Else
                         Try
                             If useLoadValueToControl Then
-                                o.LoadValueToControl(e, ctlValue)
+                                field.LoadValueToControl(record, ctlValue)
                             Else
-                                m = CallByName(CallByName(o, GetText(98), CallType.Get), GetText(21692), CallType.Get)
+                                m = CallByName(CallByName(field, GetText(98), CallType.Get), GetText(21692), CallType.Get)
 
                                 ' The index 0 to 7 follows which text m matches. If it matches
                                 ' none, nothing is written.
                                 Select Case m
                                     Case GetText(21710)
-                                        CallByName(e, GetText(21724), CallType.Let, 0, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 0, ctlValue)
                                     Case GetText(21762)
-                                        CallByName(e, GetText(21724), CallType.Let, 1, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 1, ctlValue)
                                     Case GetText(21776)
-                                        CallByName(e, GetText(21724), CallType.Let, 2, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 2, ctlValue)
                                     Case GetText(21790)
-                                        CallByName(e, GetText(21724), CallType.Let, 3, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 3, ctlValue)
                                     Case GetText(21804)
-                                        CallByName(e, GetText(21724), CallType.Let, 4, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 4, ctlValue)
                                     Case GetText(21818)
-                                        CallByName(e, GetText(21724), CallType.Let, 5, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 5, ctlValue)
                                     Case GetText(21832)
-                                        CallByName(e, GetText(21724), CallType.Let, 6, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 6, ctlValue)
                                     Case GetText(21846)
-                                        CallByName(e, GetText(21724), CallType.Let, 7, ctlValue)
+                                        CallByName(record, GetText(21724), CallType.Let, 7, ctlValue)
                                 End Select
                             End If
                         Catch ex As Exception
@@ -164,7 +165,7 @@ Partial Friend Module ActivityFactory
                             ' write, every later call loads directly. If this retry throws, the
                             ' outer handler gets that exception.
                             useLoadValueToControl = True
-                            o.LoadValueToControl(e, ctlValue)
+                            field.LoadValueToControl(record, ctlValue)
                         End Try
                     End If
                 Catch ex As Exception
@@ -173,9 +174,9 @@ Partial Friend Module ActivityFactory
                         ' mismatch details, or prepare the record context and load again.
                         If Not ex.Message.Contains(GetText(21860)) Then
                             Try
-                                Dim mismatch As New TypeMismatchInfo(CallByName(o, GetText(3202), CallType.Get).ToString(), DirectCast(GetRecordTypeName(GetRecordTypeKey(e.GetType())), String))
+                                Dim mismatch As New TypeMismatchInfo(CallByName(field, GetText(3202), CallType.Get).ToString(), DirectCast(GetRecordTypeName(GetRecordTypeKey(record.GetType())), String))
                                 If NeedsCompletion(mismatch) Then mismatch = CompleteMismatch(mismatch)
-                                o.LoadValueToControl(e, ConvertText(CStr(ctlValue), 1, mismatch.FieldName))
+                                field.LoadValueToControl(record, ConvertText(CStr(ctlValue), 1, mismatch.FieldName))
                             Catch ex2 As Exception
                                 ' The numeric retry is chosen from the first error ex, not ex2.
                                 ' CDbl parses with the current culture. CInt rounds half to even,
@@ -183,19 +184,19 @@ Partial Friend Module ActivityFactory
                                 Dim boolSet As Boolean = False
                                 If ex.Message.Contains(GetText(21894)) Then
                                     Try
-                                        o.LoadValueToControl(e, CInt(CDbl(ctlValue)))
+                                        field.LoadValueToControl(record, CInt(CDbl(ctlValue)))
                                         boolSet = True
                                     Catch ex3 As Exception
                                     End Try
                                 ElseIf ex.Message.Contains(GetText(21922)) Then
                                     Try
-                                        o.LoadValueToControl(e, CDec(CDbl(ctlValue)))
+                                        field.LoadValueToControl(record, CDec(CDbl(ctlValue)))
                                         boolSet = True
                                     Catch ex3 As Exception
                                     End Try
                                 ElseIf ex.Message.Contains(GetText(21954)) Then
                                     Try
-                                        o.LoadValueToControl(e, ToFieldNumber(CDbl(ctlValue)))
+                                        field.LoadValueToControl(record, ToFieldNumber(CDbl(ctlValue)))
                                         boolSet = True
                                     Catch ex3 As Exception
                                     End Try
@@ -206,14 +207,14 @@ Partial Friend Module ActivityFactory
                                     ' A failure while showing this message is swallowed and is not
                                     ' rethrown.
                                     If Not boolSet And ShowErrorMessages() Then
-                                        MsgBox(GetText(21986) & CallByName(o, GetText(3202), CallType.Get).ToString() & GetText(22050) & ctlValue & GetText(20718) & GetText(4608) & ex.Message)
+                                        MsgBox(GetText(21986) & CallByName(field, GetText(3202), CallType.Get).ToString() & GetText(22050) & ctlValue & GetText(20718) & GetText(4608) & ex.Message)
                                     End If
                                 Catch ex3 As Exception
                                 End Try
                             End Try
                         Else
                             Try
-                                Dim typeName As String = DirectCast(NormalizeTypeName(GetRecordTypeName(GetRecordTypeKey(e.GetType()))), String)
+                                Dim typeName As String = DirectCast(NormalizeTypeName(GetRecordTypeName(GetRecordTypeKey(record.GetType()))), String)
                                 ' A record type that matches none of the cases leaves contextKind
                                 ' at its default value.
                                 Select Case typeName
@@ -226,8 +227,8 @@ Partial Friend Module ActivityFactory
                                     Case GetText(12644)
                                         contextKind = RecordContext.Opportunity
                                 End Select
-                                PrepareRecordContext(CallByName(o, GetText(3202), CallType.Get).ToString(), contextKind, False)
-                                o.LoadValueToControl(e, ctlValue)
+                                PrepareRecordContext(CallByName(field, GetText(3202), CallType.Get).ToString(), contextKind, False)
+                                field.LoadValueToControl(record, ctlValue)
                             Catch ex2 As Exception
                                 Throw ex2
                             End Try
@@ -239,7 +240,7 @@ Partial Friend Module ActivityFactory
                         Try
                             If Not noThrow Then
                                 If ShowErrorMessages() Then
-                                    MsgBox(GetText(22066) & CallByName(o, GetText(3202), CallType.Get).ToString() & GetText(21590) & ex2.Message)
+                                    MsgBox(GetText(22066) & CallByName(field, GetText(3202), CallType.Get).ToString() & GetText(21590) & ex2.Message)
                                 End If
                             Else
                                 Throw ex2

@@ -12,108 +12,108 @@ Namespace Act.Framework.FieldUpdates
 Partial Friend Module ActivityFactory
 	
 	''' <summary>
-	''' Turns raw value o into the typed value for field e, which is late-bound. Empty, null and
-	''' unconvertible input gives Nothing, except for booleans.
+	''' Turns the raw value into the typed value for the field, which is late-bound. Empty, null
+	''' and unconvertible input gives Nothing, except for booleans.
 	''' </summary>
-	Function ConvertValue(ByVal e As Object, ByVal o As Object) As Object
+	Function ConvertValue(ByVal field As Object, ByVal value As Object) As Object
 		Try
 		' Any error in this first pass is swallowed, and conversion continues with the Select Case
 		' below.
 		Try
-			If e.DataType <> Framework.Database.FieldDataType.Boolean And e.DataType <> Framework.Database.FieldDataType.DateOnly _
-			 And e.DataType <> Framework.Database.FieldDataType.TimeOnly And e.DataType <> Framework.Database.FieldDataType.DateAndTime Then
-				If o Is Nothing Then Return Nothing
-				If TypeOf (o) Is DBNull Then Return Nothing
-				If TypeOf (o) Is String And o = "" Then Return Nothing
-				If TypeOf (o) Is String And o = String.Empty Then Return Nothing
-			ElseIf e.DataType = Framework.Database.FieldDataType.DateOnly Or e.DataType = Framework.Database.FieldDataType.TimeOnly _
-			 Or e.DataType = Framework.Database.FieldDataType.DateAndTime Then
-				If o Is Nothing Then Return Nothing
+			If field.DataType <> Framework.Database.FieldDataType.Boolean And field.DataType <> Framework.Database.FieldDataType.DateOnly _
+			 And field.DataType <> Framework.Database.FieldDataType.TimeOnly And field.DataType <> Framework.Database.FieldDataType.DateAndTime Then
+				If value Is Nothing Then Return Nothing
+				If TypeOf (value) Is DBNull Then Return Nothing
+				If TypeOf (value) Is String And value = "" Then Return Nothing
+				If TypeOf (value) Is String And value = String.Empty Then Return Nothing
+			ElseIf field.DataType = Framework.Database.FieldDataType.DateOnly Or field.DataType = Framework.Database.FieldDataType.TimeOnly _
+			 Or field.DataType = Framework.Database.FieldDataType.DateAndTime Then
+				If value Is Nothing Then Return Nothing
 				Try
-					Dim d As DateTime = CDate(o)
+					Dim d As DateTime = CDate(value)
 				Catch ex As Exception
 					Return Nothing
 				End Try
-			ElseIf e.DataType = Framework.Database.FieldDataType.Boolean Then
+			ElseIf field.DataType = Framework.Database.FieldDataType.Boolean Then
 				' Booleans never yield Nothing here. Text like "yes" makes Convert.ToBoolean
 				' throw, and the result is False.
 				Try
-					Return Convert.ToBoolean(o)
+					Return Convert.ToBoolean(value)
 				Catch ex As Exception
 					Return False
 				End Try
-			ElseIf CType(e, MutableEntityFieldDescriptor).TableName = "Opportunity" And CType(e, MutableEntityFieldDescriptor).FullName = "Status" Then
-				Select Case Convert.ToString(o)
+			ElseIf CType(field, MutableEntityFieldDescriptor).TableName = "Opportunity" And CType(field, MutableEntityFieldDescriptor).FullName = "Status" Then
+				Select Case Convert.ToString(value)
 					Case "Open" : Return Opportunities.OpportunityStatus.Open
 					Case "Won" : Return Opportunities.OpportunityStatus.Won
 					Case "Lost" : Return Opportunities.OpportunityStatus.Lost
 					Case "Inactive" : Return Opportunities.OpportunityStatus.Inactive
 				End Select
 			Else
-				If o Is Nothing Then Return Nothing
-				If TypeOf (o) Is DBNull Then Return Nothing
-				If TypeOf (o) Is String And o = "" Then Return Nothing
-				If TypeOf (o) Is String And o = String.Empty Then Return Nothing
+				If value Is Nothing Then Return Nothing
+				If TypeOf (value) Is DBNull Then Return Nothing
+				If TypeOf (value) Is String And value = "" Then Return Nothing
+				If TypeOf (value) Is String And value = String.Empty Then Return Nothing
 			End If
 		Catch : End Try
 
-		Select Case e.DataType
+		Select Case field.DataType
 			Case Framework.Database.FieldDataType.DateAndTime
 				Try
-					Dim t As DateTime = CDate(o)
+					Dim t As DateTime = CDate(value)
 					' And binds tighter than Or, so this drops 1 Jan 1900 and any year after 2200.
 					' Only the date is checked, so 1900-01-01 14:30 also becomes Nothing.
 					If t.Day = 1 And t.Month = 1 And t.Year = 1900 Or t.Year > 2200 Then Return Nothing
-					Return CDate(o)
+					Return CDate(value)
 				Catch ex As Exception
 					Return Nothing
 				End Try
 			Case Framework.Database.FieldDataType.Enumeration
 				Try
 
-				If CType(e, MutableEntityFieldDescriptor).FullName = "Gender" And CType(e, MutableEntityFieldDescriptor).TableName = "Contact" Then
-					Return Convert.ToString(o)
-				ElseIf CType(e, MutableEntityFieldDescriptor).FullName = "Gender" And CType(e, MutableEntityFieldDescriptor).TableName = "Opportunity" Then
+				If CType(field, MutableEntityFieldDescriptor).FullName = "Gender" And CType(field, MutableEntityFieldDescriptor).TableName = "Contact" Then
+					Return Convert.ToString(value)
+				ElseIf CType(field, MutableEntityFieldDescriptor).FullName = "Gender" And CType(field, MutableEntityFieldDescriptor).TableName = "Opportunity" Then
 				End If
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 				Catch ex As Exception
-					Return Convert.ToString(o)
+					Return Convert.ToString(value)
 				End Try
 			Case Framework.Database.FieldDataType.Currency
 				' Non-numeric text makes CDec throw. The outer Catch then returns Nothing.
-				Return CDec(o)
+				Return CDec(value)
 			Case Framework.Database.FieldDataType.DateOnly
 				Try
-					Dim t As DateTime = CDate(o)
+					Dim t As DateTime = CDate(value)
 					If t.Day = 1 And t.Month = 1 And t.Year = 1900 Or t.Year > 2200 Then Return Nothing
-					Return CDate(o)
+					Return CDate(value)
 				Catch ex As Exception
 					Return Nothing
 				End Try
 			Case Framework.Database.FieldDataType.TimeOnly
 				Try
-				Dim t As DateTime = CDate(o)
+				Dim t As DateTime = CDate(value)
 				If t.Day = 1 And t.Month = 1 And t.Year = 1900 Or t.Year > 2200 Then Return Nothing
-				Return CDate(o)
+				Return CDate(value)
 				Catch ex As Exception
 					Return Nothing
 				End Try
 			Case Framework.Database.FieldDataType.Decimal
-				Return CDec(o)
+				Return CDec(value)
 			Case Framework.Database.FieldDataType.Text
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.Rtf
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.ExtendedText
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.EMail
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.List
 				Try
 				' Opportunity status text becomes OpportunityStatus. Text matching none of the
 				' four cases skips every Return and ends at the final Return Nothing.
-				If CType(e, MutableEntityFieldDescriptor).TableName = "Opportunity" And CType(e, MutableEntityFieldDescriptor).FullName = "Status" Then
-					Select Case Convert.ToString(o)
+				If CType(field, MutableEntityFieldDescriptor).TableName = "Opportunity" And CType(field, MutableEntityFieldDescriptor).FullName = "Status" Then
+					Select Case Convert.ToString(value)
 						Case "Open"
 							Return OpportunityStatus.Open
 					Case "Won"
@@ -124,24 +124,24 @@ Partial Friend Module ActivityFactory
 						Return OpportunityStatus.Inactive
 					End Select
 				Else
-					Return CStr(o)
+					Return CStr(value)
 					End If
 				Catch ex As Exception
-					Return CStr(o)
+					Return CStr(value)
 				End Try
 			Case Framework.Database.FieldDataType.Website
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.AnnualEvent
 				' Unlike the other date types, annual events skip the 1900/2200 placeholder check.
-				Return CDate(o)
+				Return CDate(value)
 			Case Framework.Database.FieldDataType.Phone
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.ExternalLink
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 			Case Framework.Database.FieldDataType.Boolean
-				Return Convert.ToBoolean(o)
+				Return Convert.ToBoolean(value)
 			Case Else
-				Return Convert.ToString(o)
+				Return Convert.ToString(value)
 		End Select
 		Catch ex As Exception
 			Return Nothing
@@ -152,33 +152,33 @@ Partial Friend Module ActivityFactory
 
 	''' <summary>
 	''' Dispatches on the exact runtime type name. A type with any other name is left unchanged. If
-	''' o is not a User, the cast throws.
+	''' owner is not a User, the cast throws.
 	''' </summary>
-	Sub AssignOwner(ByRef e As Object, ByVal o As Object)
+	Sub AssignOwner(ByRef record As Object, ByVal owner As Object)
 
-		Dim me_ As String = e.GetType.Name
-		Dim l As User = o
+		Dim typeName As String = record.GetType.Name
+		Dim ownerUser As User = owner
 
-		Select Case me_
+		Select Case typeName
 			Case "Note"
-				DirectCast(e, Note).Owner = l
+				DirectCast(record, Note).Owner = ownerUser
 			Case "Opportunity"
-				Dim p As Opportunity = e
+				Dim p As Opportunity = record
 				' Opportunity owner is set through SetValue with the owner field name, not an
 				' Owner property.
-				p.SetValue(OpportunityEntity.FIELDNAME_OWNER, l)
+				p.SetValue(OpportunityEntity.FIELDNAME_OWNER, ownerUser)
 			Case "Company"
-				Dim p As Company = e
-				p.Owner = l
+				Dim p As Company = record
+				p.Owner = ownerUser
 			Case "Contact"
-				Dim p As Contact = e
-				p.Owner = l
+				Dim p As Contact = record
+				p.Owner = ownerUser
 			Case "Group"
-				Dim p As Group = e
-				p.Owner = l
+				Dim p As Group = record
+				p.Owner = ownerUser
 			Case "History"
-				Dim p As History = e
-				p.Owner = l
+				Dim p As History = record
+				p.Owner = ownerUser
 		End Select
 
 	End Sub
