@@ -1,12 +1,12 @@
 Namespace Act.Framework.FieldUpdates
     Partial Module ActivityFactory
 
-        Public Function GetTypeKind(e As Type) As ColumnPosition
+        Public Function GetTypeKind(valueType As Type) As ColumnPosition
             ' Name has no namespace, so a Nullable(Of Integer) gives "Nullable`1" and falls to
-            ' Case Else as Normal. A null e throws here.
-            Dim eval As String = e.Name
+            ' Case Else as Normal. A null valueType throws here.
+            Dim typeName As String = valueType.Name
             ' Cases are tried in order, and the first match wins.
-            Select Case eval
+            Select Case typeName
                 Case "Boolean", ""
                     Return ColumnPosition.CheckBox
                 Case "Int32", "", "", "", "", "", "", ""
@@ -27,12 +27,12 @@ Namespace Act.Framework.FieldUpdates
         ''' <summary>
         ''' Nothing and any unlisted type, including Decimal and Long, return Normal.
         ''' </summary>
-        Public Function GetObjectKind(e As Object) As ColumnPosition
-            If TypeOf (e) Is Integer Then Return ColumnPosition.Numeric
-            If TypeOf (e) Is String Then Return ColumnPosition.Normal
-            If TypeOf (e) Is Double Then Return ColumnPosition.CurrencyVB
-            If TypeOf (e) Is DateTime Then Return ColumnPosition.TextDate
-            If TypeOf (e) Is Boolean Then Return ColumnPosition.CheckBox
+        Public Function GetObjectKind(value As Object) As ColumnPosition
+            If TypeOf (value) Is Integer Then Return ColumnPosition.Numeric
+            If TypeOf (value) Is String Then Return ColumnPosition.Normal
+            If TypeOf (value) Is Double Then Return ColumnPosition.CurrencyVB
+            If TypeOf (value) Is DateTime Then Return ColumnPosition.TextDate
+            If TypeOf (value) Is Boolean Then Return ColumnPosition.CheckBox
             Return ColumnPosition.Normal
         End Function
 
