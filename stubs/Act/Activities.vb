@@ -66,7 +66,7 @@ Namespace Act.Framework.Activities
         Public Property Groups As Object
         Public Property Companies As Object
         Private linkedOpportunities As Object
-        ''' <summary>The linked opportunities; called with a list, as CreateActivity (.3) does, it links that list.</summary>
+        ''' <summary>The linked opportunities; called with a list, as CreateActivity does, it links that list.</summary>
         Public Property Opportunities(Optional ByVal list As Object = Nothing) As Object
             Get
                 If list IsNot Nothing Then linkedOpportunities = list

@@ -71,19 +71,7 @@ Namespace Act.Framework.FieldUpdates
             End Get
         End Property
 
-        Friend ReadOnly Property subGetAct As Global.Act.Framework.ActFramework
-            Get
-                Return ActFramework
-            End Get
-        End Property
-
         Friend ReadOnly Property CurrentFramework As Global.Act.Framework.ActFramework
-            Get
-                Return ActFramework
-            End Get
-        End Property
-
-        Friend ReadOnly Property db As Global.Act.Framework.ActFramework
             Get
                 Return ActFramework
             End Get
@@ -96,17 +84,17 @@ Namespace Act.Framework.FieldUpdates
         Friend Sub Attach(ByVal framework As Global.Act.Framework.ActFramework, ByVal fileTransfer As Object)
             ActFramework = framework
             _scriptHelper = fileTransfer
-            ' The user list cached by the scheduling calls (.vb, .3) is the former session's.
+            ' The user list cached by the scheduling calls is the former session's.
             _cachedGrantors = Nothing
         End Sub
 
-        ' Kept between calls: once a way of adding products fails, it is skipped (see .4). Set
-        ' after an indexed write fails once (see .12).
+        ' Kept between calls: once a way of adding products fails, it is skipped (see
+        ' CreateOpportunity). Set after an indexed write fails once (see UpdateFieldValue).
         Friend bOkay2, bOkay3, bOkay4 As Boolean
         Friend useLoadValueToControl As Boolean
 
         ' CriteriaTools' texts. The contact table marker and the excluded prefix are the values
-        ' ActivityFactory.6.vb shows in the same places; the others are hidden texts and stay
+        ' BuildCriteria shows in the same places; the others are hidden texts and stay
         ' blank, except the search text of a String.Replace, which can't be.
         Friend Const PARAM_ContactTable As String = "$#@!"
         Friend Const PARAM_ExcludedPrefix As String = "Van_"
@@ -331,8 +319,8 @@ Namespace Act.Framework.FieldUpdates
             Next
         End Sub
 
-        ' SetRequired, SetPrimary, SetGenerateHistory and SetDropDownList follow ApplyLengthAttribute
-        ' (.8): the field of the context's record type gets the setting, and is saved under a lock.
+        ' SetRequired, SetPrimary, SetGenerateHistory and SetDropDownList follow ApplyLengthAttribute:
+        ' the field of the context's record type gets the setting, and is saved under a lock.
         Friend Sub SetRequired(ByVal fieldName As Object, ByVal context As RecordContext, ByVal value As Boolean)
             ApplyFieldSetting(fieldName, context, "IsRequired", value)
         End Sub
@@ -696,7 +684,7 @@ Namespace Act.Framework.FieldUpdates
             Return value
         End Function
 
-        ' Record types by name (.12).
+        ' Record types by name (UpdateFieldValue).
 
         Friend Function GetRecordTypeKey(ByVal recordType As Type) As String
             Return recordType.FullName
@@ -721,7 +709,7 @@ Namespace Act.Framework.FieldUpdates
             Return New TypeMismatchInfo(Trim(mismatch.FieldName), mismatch.TypeName)
         End Function
 
-        ' The catalog that FormatFieldValue (.15) reads.
+        ' The catalog that FormatFieldValue reads.
 
         ''' <summary>
         ''' Readies EntryList: an empty catalog until entries are put in.

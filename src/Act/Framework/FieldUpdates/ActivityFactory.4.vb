@@ -47,7 +47,7 @@ Partial Module ActivityFactory
         Try
 
             Dim newOpp As Act.Framework.Opportunities.Opportunity = Nothing
-            Dim cProcesses() As Act.Framework.Opportunities.Process = subGetAct.StageManager.ActiveProcesses
+            Dim cProcesses() As Act.Framework.Opportunities.Process = CurrentFramework.StageManager.ActiveProcesses
             Dim cStage As Act.Framework.Opportunities.Stage = Nothing
             Dim iPCount As Integer
             Dim iSCount As Integer
@@ -166,12 +166,12 @@ Partial Module ActivityFactory
             ' An unknown user name, or a GetUser that throws, falls back to the current user.
             user = Nothing
             Try
-                user = subGetAct.Users.GetUser(DirectCast(sUserName, String))
+                user = CurrentFramework.Users.GetUser(DirectCast(sUserName, String))
                 If user Is Nothing Then
-                    user = subGetAct.CurrentUser
+                    user = CurrentFramework.CurrentUser
                 End If
             Catch ex As Exception
-                user = subGetAct.CurrentUser
+                user = CurrentFramework.CurrentUser
             End Try
 
             ' With no stage matched, the first stage of the first active process is used. An empty
@@ -406,7 +406,7 @@ Partial Module ActivityFactory
                     ' before 1970) but still counts as missing here.
                     If Not ExpectedCloseDate.Year <= 1970 Then
                         If Not ActualCloseDate.Year <= 1970 Then
-                            newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                            newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                  cStage, _
                                                                                  OpenDate, _
                                                                                  ExpectedCloseDate, _
@@ -433,7 +433,7 @@ Partial Module ActivityFactory
 
 
                         Else
-                            newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                            newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                  cStage, _
                                                                                  OpenDate, _
                                                                                  ExpectedCloseDate, _
@@ -462,7 +462,7 @@ Partial Module ActivityFactory
                         End If
                     Else
                         If Not ActualCloseDate.Year <= 1970 Then
-                            newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                            newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                  cStage, _
                                                                                  OpenDate, _
                                                                                  Date.MaxValue, _
@@ -488,7 +488,7 @@ Partial Module ActivityFactory
                                                                                  OpenDate)
 
                         Else
-                            newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                            newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                  cStage, _
                                                                                  OpenDate, _
                                                                                  Date.MaxValue, _
@@ -522,7 +522,7 @@ Partial Module ActivityFactory
                     Try
                         If Not ExpectedCloseDate.Year <= 1970 Then
                             If Not ActualCloseDate.Year <= 1970 Then
-                                newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                                newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                      cStage, _
                                                                                      OpenDate, _
                                                                                      ExpectedCloseDate, _
@@ -549,7 +549,7 @@ Partial Module ActivityFactory
 
 
                             Else
-                                newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                                newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                      cStage, _
                                                                                      OpenDate, _
                                                                                      ExpectedCloseDate, _
@@ -577,7 +577,7 @@ Partial Module ActivityFactory
                             End If
                         Else
                             If Not ActualCloseDate.Year <= 1970 Then
-                                newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                                newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                      cStage, _
                                                                                      OpenDate, _
                                                                                      Date.MaxValue, _
@@ -603,7 +603,7 @@ Partial Module ActivityFactory
                                                                                      OpenDate)
 
                             Else
-                                newOpp = subGetAct.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
+                                newOpp = CurrentFramework.Opportunities.Add(sName, productDescription & DirectCast(sCustomTextBoxLabel, String), bPrivate, Contacts, _
                                                                                      cStage, _
                                                                                      OpenDate, _
                                                                                      Date.MaxValue, _
@@ -636,7 +636,7 @@ Partial Module ActivityFactory
                         ' close date and privacy. Everything else is set one property at a time
                         ' below. If this Add throws too, the outer handler shows the error and
                         ' newOpp stays Nothing.
-                        newOpp = subGetAct.Opportunities.Add(sName, sStatus, cStage, ExpectedCloseDate, bPrivate)
+                        newOpp = CurrentFramework.Opportunities.Add(sName, sStatus, cStage, ExpectedCloseDate, bPrivate)
 
                         Try
                             ' Links are first set late-bound as a property. If that fails, the IDs
@@ -690,13 +690,13 @@ Partial Module ActivityFactory
                         ' is read unguarded.
                         If NullToString(productDescription.Trim() & DirectCast(sCustomTextBoxLabel, String).Trim()).Trim().Length > 0 Then
                             Dim noteType As Act.Framework.Notes.NoteType = Nothing
-                            Dim noteTypes() As Act.Framework.Notes.NoteType = subGetAct.Notes.GetNoteTypes()
+                            Dim noteTypes() As Act.Framework.Notes.NoteType = CurrentFramework.Notes.GetNoteTypes()
                             For iNote As Integer = 0 To noteTypes.Length - 1
                                 If noteTypes(iNote).Name = CryptoHelper.DecryptResourceString(7460) Then
                                     noteType = noteTypes(iNote)
                                 End If
                             Next
-                            Dim oNote As Act.Framework.Notes.Note = DirectCast(CallByName(subGetAct.Notes, CryptoHelper.DecryptResourceString(4114), CallType.Method, _
+                            Dim oNote As Act.Framework.Notes.Note = DirectCast(CallByName(CurrentFramework.Notes, CryptoHelper.DecryptResourceString(4114), CallType.Method, _
                                                                                            noteType, _
                                                                                            productDescription & DirectCast(sCustomTextBoxLabel, String), _
                                                                                            Now, _
@@ -704,7 +704,7 @@ Partial Module ActivityFactory
                                                                                            Contacts, _
                                                                                            Groups, _
                                                                                            Companies, _
-                                                                                           CallByName(subGetAct.Opportunities, CryptoHelper.DecryptResourceString(4048), CallType.Get, newOpp), _
+                                                                                           CallByName(CurrentFramework.Opportunities, CryptoHelper.DecryptResourceString(4048), CallType.Get, newOpp), _
                                                                                            Nothing, _
                                                                                            user.ID, _
                                                                                            user.ID), Act.Framework.Notes.Note)
@@ -932,7 +932,7 @@ Partial Module ActivityFactory
                             If Not bOkay4 And Not bSkip2 Then
                                 Try
                                     Dim conList As New System.Collections.Generic.List(Of Object)
-                                    Dim con As Object = CallByName(CObj(subGetAct).Products.Find(Of Act.Framework.Opportunities.OpportunityProduct)(CryptoHelper.DecryptResourceString(8410)), CryptoHelper.DecryptResourceString(8450), CallType.Get)
+                                    Dim con As Object = CallByName(CObj(CurrentFramework).Products.Find(Of Act.Framework.Opportunities.OpportunityProduct)(CryptoHelper.DecryptResourceString(8410)), CryptoHelper.DecryptResourceString(8450), CallType.Get)
 
                                     con.Name = sReturn
                                     CallByName(con, CryptoHelper.DecryptResourceString(7184), CallType.Let, decBasePriceValue)
@@ -971,7 +971,7 @@ Partial Module ActivityFactory
                             ' is set only if the save succeeds.
                             If Not bOkay3 And Not bSkip2 Then
                                 Try
-                                    Dim con As Object = CallByName(CObj(subGetAct.Products).CreateNew, CryptoHelper.DecryptResourceString(8450), CallType.Get)
+                                    Dim con As Object = CallByName(CObj(CurrentFramework.Products).CreateNew, CryptoHelper.DecryptResourceString(8450), CallType.Get)
                                     CallByName(con, CryptoHelper.DecryptResourceString(7218), CallType.Let, 0)
                                     con.Name = sReturn
                                     CallByName(con, CryptoHelper.DecryptResourceString(7184), CallType.Let, decBasePriceValue)
@@ -999,7 +999,7 @@ Partial Module ActivityFactory
                                     End Try
 
                                     Try
-                                        CallByName(con, CryptoHelper.DecryptResourceString(4980), CallType.Method, CallByName(subGetAct.Opportunities, CryptoHelper.DecryptResourceString(4048), CallType.Get, newOpp))
+                                        CallByName(con, CryptoHelper.DecryptResourceString(4980), CallType.Method, CallByName(CurrentFramework.Opportunities, CryptoHelper.DecryptResourceString(4048), CallType.Get, newOpp))
                                     Catch
 
                                     End Try
@@ -1037,7 +1037,7 @@ Partial Module ActivityFactory
             End Try
 
             Try
-                CallByName(newOpp, CryptoHelper.DecryptResourceString(8594), CallType.Method, user, subGetAct.Features)
+                CallByName(newOpp, CryptoHelper.DecryptResourceString(8594), CallType.Method, user, CurrentFramework.Features)
             Catch
 
             End Try
@@ -1077,7 +1077,7 @@ Partial Module ActivityFactory
             End Try
 
             Try
-                CallByName(newOpp, CryptoHelper.DecryptResourceString(8688), CallType.Method, ExpectedCloseDate, subGetAct.Histories)
+                CallByName(newOpp, CryptoHelper.DecryptResourceString(8688), CallType.Method, ExpectedCloseDate, CurrentFramework.Histories)
             Catch
 
             End Try

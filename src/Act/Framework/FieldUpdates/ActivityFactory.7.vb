@@ -51,7 +51,7 @@ Namespace Act.Framework.FieldUpdates
                 sortCriteria = New ActivitySortCriteria(sortField, ListSortDirection.Ascending)
                 ' The query window is two days wider on each side; the loop below applies the
                 ' exact range.
-                list = db.Activities.GetActivities(sortCriteria, filters, dateSelectedBegin.AddDays(-2), dateSelectedEnd.AddDays(2))
+                list = CurrentFramework.Activities.GetActivities(sortCriteria, filters, dateSelectedBegin.AddDays(-2), dateSelectedEnd.AddDays(2))
 
                 ReDim found(list.Count - 1)
                 For i = 0 To list.Count - 1
@@ -105,7 +105,7 @@ Namespace Act.Framework.FieldUpdates
 
         Public Function FindMatchingOpportunities(fields As Object, values As Object) As Opportunity()
             Dim arr As New ArrayList
-            Dim ops As OpportunityList = db.Opportunities.GetOpportunities(Nothing)
+            Dim ops As OpportunityList = CurrentFramework.Opportunities.GetOpportunities(Nothing)
             Dim match As Boolean = True
             Dim x As Integer
             For Each opp As Opportunity In ops
