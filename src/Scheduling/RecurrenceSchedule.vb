@@ -296,9 +296,9 @@ Namespace Scheduling
                 End If
             Next
 
-            ' A fifth occurrence (count 4) is turned into 6 before the cast.
-            If intCount = 4 Then
-                intCount = 6
+            ' A fifth occurrence is turned into FifthLast before the cast.
+            If intCount = WeekOrdinal.Fifth Then
+                intCount = WeekOrdinal.FifthLast
             End If
 
             dt = Now
@@ -310,8 +310,8 @@ Namespace Scheduling
                 End If
             Next
 
-            If Not bFound And intCount = 3 Then
-                intCount = 5
+            If Not bFound And intCount = WeekOrdinal.Fourth Then
+                intCount = WeekOrdinal.FourthLast
             End If
 
             Return CType(intCount, WeekOrdinal)
