@@ -11,7 +11,7 @@ Namespace Act.Framework.FieldUpdates
         ''' </summary>
         Public Function ImportPhoneTemplate(ByVal value As Object, ByVal context As RecordContext) As String
             Dim result As String
-            Dim templateType As RecordType = CType(ToRecordType(context), RecordType)
+            Dim templateType As RecordType = ToRecordType(context)
             Dim template As PhoneTemplate
 
             ' Any exception from the suffix check is swallowed, so the value goes on unchanged.

@@ -14,8 +14,8 @@ Namespace Act.Framework.FieldUpdates
             f = FindField(fields, fieldName)
             Dim result As String = ""
             For i = 0 To GetAttributeCount(GetAttributes(f)) - 1
-                If CStr(GetAttributeAt(GetAttributes(f), i).GetType().ToString()) = CStr(DecodeString(13106)) Then
-                    result = CStr(FormatValue(GetDefaultValueOf(CType(GetAttributeAt(GetAttributes(f), i), DefaultValueAttribute))))
+                If GetAttributeAt(GetAttributes(f), i).GetType().ToString() = DecodeString(13106) Then
+                    result = FormatValue(GetDefaultValueOf(CType(GetAttributeAt(GetAttributes(f), i), DefaultValueAttribute)))
                 End If
             Next
             Return result
@@ -73,7 +73,7 @@ Namespace Act.Framework.FieldUpdates
 
             If doAdd Then
                 Dim cleanName As String = CStr(fieldName)
-                cleanName = CStr(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(fieldName, DecodeString(4964), ""), DecodeString(4190), ""), DecodeString(122), ""), DecodeString(13198), ""), DecodeString(13204), ""), DecodeString(6194), ""), DecodeString(13210), ""), DecodeString(13216), ""))
+                cleanName = ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(ReplaceText(fieldName, DecodeString(4964), ""), DecodeString(4190), ""), DecodeString(122), ""), DecodeString(13198), ""), DecodeString(13204), ""), DecodeString(6194), ""), DecodeString(13210), ""), DecodeString(13216), "")
                 Dim f As New FieldDescriptor(cleanName, rt, dt)
                 LockDatabase(GetDatabase(GetFramework()), CType(4, DatabaseLockReason))
                 Try
@@ -91,18 +91,18 @@ Namespace Act.Framework.FieldUpdates
                     If TextContains(GetExceptionMessage(ex), DecodeString(13222)) Then
                         UnlockDatabase(GetDatabase(GetFramework()))
                         RefreshFields(context)
-                        Throw New Exception(CStr(DecodeString(13292)))
+                        Throw New Exception(DecodeString(13292))
                     End If
                     UnlockDatabase(GetDatabase(GetFramework()))
-                    Throw New Exception(CStr(GetExceptionMessage(ex)), ex)
+                    Throw New Exception(GetExceptionMessage(ex), ex)
                 End Try
 
                 If cleanName <> CStr(fieldName) Then
-                    Dim cn As New SqlConnection(CStr(GetConnectionString()))
+                    Dim cn As New SqlConnection(GetConnectionString())
                     Try
                         OpenConnection(cn)
                         ChangeDatabase(cn, GetDatabaseName(GetFramework()))
-                        ExecuteCommand(New SqlCommand(CStr(DecodeString(13320)) & CStr(ReplaceText(fieldName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13412)) & CStr(ReplaceText(cleanName, DecodeString(5520), DecodeString(13404))) & CStr(DecodeString(13462)) & CStr(AsText(GetEnumName(GetType(ActivityFactory.RecordContext), context))) & CStr(DecodeString(13724)), cn))
+                        ExecuteCommand(New SqlCommand(DecodeString(13320) & ReplaceText(fieldName, DecodeString(5520), DecodeString(13404)) & DecodeString(13412) & ReplaceText(cleanName, DecodeString(5520), DecodeString(13404)) & DecodeString(13462) & GetEnumName(GetType(ActivityFactory.RecordContext), context) & DecodeString(13724), cn))
                     Catch ex As Exception
                         CloseConnection(cn)
                         UnlockDatabase(GetDatabase(GetFramework()))
@@ -197,7 +197,7 @@ Namespace Act.Framework.FieldUpdates
                     If (f Is Nothing) Then
                         Dim rfd As FieldDescriptorCollection = GetFieldDescriptors(GetFieldManager(GetFramework()), rt)
                         For j As Integer = 0 To GetFieldCount(rfd) - 1
-                            If CStr(AsText(GetFieldName(GetFieldAt(rfd, j)))) = CStr(fieldName) Or CStr(AsText(GetFieldDisplayName(GetFieldAt(rfd, j)))) = CStr(fieldName) Then
+                            If AsText(GetFieldName(GetFieldAt(rfd, j))) = CStr(fieldName) Or AsText(GetFieldDisplayName(GetFieldAt(rfd, j))) = CStr(fieldName) Then
                                 f = GetFieldAt(rfd, j)
                                 Exit For
                             End If
@@ -214,7 +214,7 @@ Namespace Act.Framework.FieldUpdates
                 End If
 
             Catch ex As Exception
-                result = CStr(GetExceptionMessage(ex))
+                result = GetExceptionMessage(ex)
             End Try
 
             Try
