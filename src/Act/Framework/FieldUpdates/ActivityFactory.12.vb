@@ -15,27 +15,27 @@ Partial Friend Module ActivityFactory
     Public Sub UpdateFieldValue(ByVal record As Object, ByVal field As Object, ByRef value As Object, Optional ByVal noThrow As Boolean = False)
         ' Holds the text of the current step. The outermost handler puts it into its message, so
         ' each stage sets it before acting.
-        Dim m_eventUid As String
+        Dim stepMarker As String
         Dim ctlValue As Object
         Dim m As Object
         Dim contextKind As RecordContext
 
         If field IsNot Nothing Then
-            m_eventUid = ""
+            stepMarker = ""
             ctlValue = value
 
             Try
-                m_eventUid = GetText(21134)
+                stepMarker = GetText(21134)
                 ' Nothing is treated as an empty string so that it takes the clearing path below.
                 If ctlValue Is Nothing Then ctlValue = ""
-                m_eventUid = GetText(21192)
+                stepMarker = GetText(21192)
 
                 If TypeOf ctlValue Is String Then
-                    m_eventUid = GetText(21252)
+                    stepMarker = GetText(21252)
                     ' Both the GetText(3878) marker and an empty string mean the field is cleared
                     ' instead of converted.
                     If ctlValue = GetText(3878) Or ctlValue = "" Then
-                        m_eventUid = GetText(21330)
+                        stepMarker = GetText(21330)
                         ' Each field type is cleared with a value its control accepts: "",
                         ' Nothing, or False for type 0. Types 10, 11, 12 and 13 load three values
                         ' in turn, so the control ends up holding Nothing. If an earlier load
@@ -43,69 +43,69 @@ Partial Friend Module ActivityFactory
                         ' failure.
                         Select Case field.FieldType
                             Case CType(13, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, GetText(3878))
                                 field.LoadValueToControl(record, "")
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(15, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(1, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(8, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(10, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, GetText(3878))
                                 field.LoadValueToControl(record, "")
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(12, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, GetText(3878))
                                 field.LoadValueToControl(record, "")
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(9, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(16, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(2, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(3, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(5, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(7, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(17, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(14, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(11, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, GetText(3878))
                                 field.LoadValueToControl(record, "")
                                 field.LoadValueToControl(record, Nothing)
                             Case CType(4, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(6, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, "")
                             Case CType(0, FieldDataType)
-                                m_eventUid = GetText(21394)
+                                stepMarker = GetText(21394)
                                 field.LoadValueToControl(record, False)
                         End Select
-                        m_eventUid = GetText(21456)
+                        stepMarker = GetText(21456)
 
                         ' Clearing never reaches conversion or the write below. A field type not
                         ' listed above loads nothing but still exits here.
@@ -271,7 +271,7 @@ Partial Friend Module ActivityFactory
                 If Not noThrow Then
                     ' Errors whose message contains the GetText(22314) text are never shown.
                     If Not ex.Message.Contains(GetText(22314)) AndAlso ShowErrorMessages() Then
-                        MsgBox(GetText(22346) & m_eventUid & GetText(21590) & ex.Message)
+                        MsgBox(GetText(22346) & stepMarker & GetText(21590) & ex.Message)
                     End If
                 Else
                     Throw ex
