@@ -111,7 +111,6 @@ Partial Module ActivityFactory
                             Try
                                 tempUser = App.Users.GetUserByFullName(assignedUser).Name
                             Catch ex3 As Exception
-                                App.GetCurrentUser()
                                 tempUser = App.GetCurrentUser().Name
                             End Try
                         End Try
@@ -257,15 +256,6 @@ Partial Module ActivityFactory
             End Try
 
             tempAct.LookupResultValue = actText
-
-            Try
-                Dim groupCount As Integer = reg_grps.Count
-            Catch ex As Exception
-            End Try
-            Try
-                Dim accountCount As Integer = reg_accts.Count
-            Catch ex As Exception
-            End Try
 
             ' The activity always gets at least one regarding contact. The grantor's contact is
             ' used first, otherwise the current user's contact.

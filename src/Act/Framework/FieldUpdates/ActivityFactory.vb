@@ -73,8 +73,7 @@ Partial Friend Module ActivityFactory
 
 			hNew.Update()
 
-			Dim historyId As Guid = hNew.ID
-			Return historyId.ToString()
+			Return hNew.ID.ToString()
 
 		Catch ex As Exception
 			' The error text collects the outer exception and then each inner exception in turn,
